@@ -3,7 +3,7 @@ Imports GaldeLio.Common6.UI.CommonUiMethods
 Imports GaldeLio.MyriadCore6.ServiceMessaging
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.Messaging
-Imports GaldeLio.My.Resources
+Imports GaldeLio.MyriadPlayoutCore6.My.Resources
 
 Namespace MyriadUtilityCL6
 
@@ -18,7 +18,7 @@ Module AiActions
 
 		Const Method_Name = NameOf(GenerateAiVoiceLinkAsync)
 
-		DebugMode.EnterMethod2($"", Method_Name, "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadUtilityCL6\AiActions.vb", 13)
+		___BRDebug.EnterMethod2($"", Method_Name, "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadUtilityCL6\AiActions.vb", 13)
 
 		' Created outside the Try, so an exception from the constructor reaches the caller, not
 		' the Catch below.
@@ -52,7 +52,7 @@ Module AiActions
 				Console.ForegroundColor = ConsoleColor.Red
 				Console.WriteLine(result?.FailOrExceptionMessage())
 				Console.ResetColor()
-				DebugMode.Append2($"Failed to prepare: {result?.FailOrExceptionMessage()}")
+				___BRDebug.Append2($"Failed to prepare: {result?.FailOrExceptionMessage()}")
 				Return result
 			End If
 
@@ -92,7 +92,7 @@ Module AiActions
 
 						Case GenerateAiVoiceLinksMyriadTask.GenerateAiVoiceLinksTaskParams.GenerateModeEnum.LogHours
 							Dim TopicOut As New TopicStructure(TopicStructure.TopicEnum.log, ToInvariantString(taskParams.StationId))
-							Dim cMsg As New LogHoursChangedMessage With {.e = New ILog.LogHoursChangedEventArgs(taskParams.StartDateUtc, taskParams.EndDateUtc, ILog.HoursChangeTypeEnum.AiVoiceLinkChanged)}
+							Dim cMsg As New LogHoursChangedMessage With {.LogHoursChangedEventArgs = New ILog.LogHoursChangedEventArgs(taskParams.StartDateUtc, taskParams.EndDateUtc, ILog.HoursChangeTypeEnum.AiVoiceLinkChanged)}
 							Await AzureMessagingProvider.SendTopicMessageAsync(TopicOut, cMsg)
 
 					End Select
@@ -123,7 +123,7 @@ Module AiActions
 			Console.ResetColor()
 			Return New BooleanResult(failMessage, ex)
 		Finally
-			DebugMode.ExitMethod2($"", Method_Name, "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadUtilityCL6\AiActions.vb", 252)
+			___BRDebug.ExitMethod2($"", Method_Name, "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadUtilityCL6\AiActions.vb", 252)
 		End Try
 
 	End Function
@@ -136,7 +136,7 @@ Module AiActions
 
 		Const Method_Name = NameOf(GenerateAiVoiceLinksForHoursAsync)
 
-		DebugMode.EnterMethod2($"", Method_Name, "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadUtilityCL6\AiActions.vb", 261)
+		___BRDebug.EnterMethod2($"", Method_Name, "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadUtilityCL6\AiActions.vb", 261)
 
 		Console.WriteLine(String.Format(PlayoutStringResources.GeneratingAILinksFromValueToValueText, startDateLocal.ToString("g"), endDateLocal.ToString("g")))
 
@@ -161,7 +161,7 @@ Module AiActions
 				Console.ForegroundColor = ConsoleColor.Red
 				Console.WriteLine(result?.FailOrExceptionMessage())
 				Console.ResetColor()
-				DebugMode.Append2($"Failed to prepare: {result?.FailOrExceptionMessage()}")
+				___BRDebug.Append2($"Failed to prepare: {result?.FailOrExceptionMessage()}")
 				Return result
 			End If
 
@@ -199,7 +199,7 @@ Module AiActions
 			Console.ResetColor()
 			Return New BooleanResult(failMessage, ex)
 		Finally
-			DebugMode.ExitMethod2($"", Method_Name, "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadUtilityCL6\AiActions.vb", 336)
+			___BRDebug.ExitMethod2($"", Method_Name, "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadUtilityCL6\AiActions.vb", 336)
 		End Try
 
 	End Function

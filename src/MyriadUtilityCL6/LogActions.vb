@@ -1,7 +1,7 @@
 Imports GaldeLio.Common6
 Imports GaldeLio.Common6.CommonMethods
 Imports GaldeLio.Common6.Metrics
-Imports GaldeLio.My.Resources
+Imports GaldeLio.Localisation.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.Adverts
 Imports GaldeLio.MyriadDatabaseCore6.AzureMethods
@@ -9,13 +9,13 @@ Imports GaldeLio.MyriadDatabaseCore6.ILog
 Imports GaldeLio.MyriadDatabaseCore6.MyriadLog
 Imports GaldeLio.MyriadDatabaseCore6.MyriadLog.DeleteHoursParams
 Imports GaldeLio.MyriadDatabaseCore6.Messaging
-Imports GaldeLio.My.Resources
+Imports GaldeLio.MyriadDatabaseCore6.My.Resources
 Imports GaldeLio.MyriadMediaEngineCore6
-Imports GaldeLio.My.Resources
+Imports GaldeLio.MyriadCore6.My.Resources
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadCore6.ServiceMessaging
 Imports GaldeLio.MyriadPlayoutCore6
-Imports GaldeLio.My.Resources
+Imports GaldeLio.MyriadPlayoutCore6.My.Resources
 
 Namespace MyriadUtilityCL6
 Public Module LogActions

@@ -7,14 +7,14 @@ Imports GaldeLio.Common6
 Imports GaldeLio.Common6.Metrics
 Imports GaldeLio.Common6.UI
 Imports GaldeLio.Directory6
-Imports GaldeLio.My.Resources
+Imports GaldeLio.Localisation.My.Resources
 Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadCore6.Connections
 Imports GaldeLio.MyriadCore6.Connections.Responses
 Imports GaldeLio.MyriadCore6.ServiceMessaging
 Imports GaldeLio.MyriadDatabaseCore6
 Imports GaldeLio.MyriadDatabaseCore6.AzureMethods
-Imports GaldeLio.My.Resources
+Imports GaldeLio.MyriadDatabaseCore6.My.Resources
 Imports GaldeLio.MyriadDatabaseCore6.MyriadMedia
 Imports GaldeLio.MyriadDatabaseCore6.SharedSettings
 Imports GaldeLio.MyriadDatabaseCore6.Stations
@@ -23,7 +23,7 @@ Imports GaldeLio.MyriadDatabaseCore6.TransportTapes
 Imports GaldeLio.MyriadMediaEngineCore6
 Imports GaldeLio.MyriadPlayoutCore6
 Imports GaldeLio.MyriadPlayoutCore6.Connections.SignalR
-Imports GaldeLio.My.Resources
+Imports GaldeLio.MyriadPlayoutCore6.My.Resources
 Imports GaldeLio.MyriadPlayoutCore6.Replication
 
 Namespace MyriadUtilityCL6
@@ -1556,9 +1556,9 @@ Partial Module Program
 
                                     'Rather than dying in the water if we don't have a ComputerAddress to connect to (or ConnectByProfile) we check if there is any replication connection configured
 
-                                    Dim opResult As ObjectResult(Of List(Of RemoteDatabaseSettings)) = _MyriadDatabase.ReadDatabaseConnectionsAsync(Of RemoteDatabaseSettings)(ConnectionTypeEnum.Playout, True).GetAwaiter.GetResult
+                                    Dim connectionsResult As ObjectResult(Of List(Of RemoteDatabaseSettings)) = _MyriadDatabase.ReadDatabaseConnectionsAsync(Of RemoteDatabaseSettings)(ConnectionTypeEnum.Playout, True).GetAwaiter.GetResult
 
-                                    RemoteDatabaseSettings = opResult?.Result?.FirstOrDefault()
+                                    RemoteDatabaseSettings = connectionsResult?.Result?.FirstOrDefault()
 
                                 End If
                             End If
@@ -2434,8 +2434,6 @@ _CMDLineSilent).GetAwaiter.GetResult
                             If Res <> 0 Then
                                 Return Res
                             End If
-
-                        Case ActionModeEnum.PrepareReplication
 
 
                     End Select

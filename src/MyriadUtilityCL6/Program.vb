@@ -181,11 +181,6 @@ Partial Module Program
             AddEventToDirectoryAsync(eventItem)
         End If
     End Sub
-    Friend Enum ActionModeEnum
-        Unknown = -1
-        Import = 0
-        Export = 1
-    End Enum
     ''' <summary>
     ''' The mode stays Unknown until it is assigned.
     ''' </summary>

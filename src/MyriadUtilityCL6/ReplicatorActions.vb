@@ -60,7 +60,7 @@ Namespace MyriadUtilityCL6
         Friend Async Function ReplicateWithRemoteAsync(replicationActions As MyriadCore6.Connections.ReplicationActionsFlags, stationId As Integer?, attrStationId As Integer, startDateUtc As Date, endDateUtc As Date, localReplication As IReplicationPartner, remoteReplication As IReplicationPartner, remoteReference As String, ct As CancellationToken) As Task(Of Integer)
             Const methodName As String = "ReplicateWithRemoteAsync"
             EnterMethod(methodName)
-            Program.Progress = New ProgressClassTracker(String.Format(Global.GaldeLio.My.Resources.PlayoutStringResources.ReplicatingWithRemoteSystemValueText, replicationActions.ToString))
+            Program.Progress = New ProgressClassTracker(String.Format(Global.GaldeLio.MyriadPlayoutCore6.My.Resources.PlayoutStringResources.ReplicatingWithRemoteSystemValueText, replicationActions.ToString))
             Console.WriteLine()
 
             ' Val yields 0 when the argument is missing or not numeric, so an absent switch passes
@@ -72,7 +72,7 @@ Namespace MyriadUtilityCL6
             _ReplicationLog = New AppLog
             'NOTE - there may already be a _ctsMain running log that we could potentially attach to.  If the replicator is a separate instance, it will be writing its own Log
             _ReplicationLog.SetupLogging(Path.Combine(_MyriadDatabase.FileLocations.Logs, "Replication"), My.Computer.Name.ToUpper, AppLog.FileFlags.Primary Or AppLog.FileFlags.KeepOpen, True)
-            _ReplicationLog.Add(AppLogItemStruct.SourceTypeEnum.Replication, String.Format(Global.GaldeLio.My.Resources.DatabaseResources.CommandLineColon0Text, Environment.CommandLine))
+            _ReplicationLog.Add(AppLogItemStruct.SourceTypeEnum.Replication, String.Format(Global.GaldeLio.MyriadDatabaseCore6.My.Resources.DatabaseResources.CommandLineColon0Text, Environment.CommandLine))
 
             'The replication group should (normally) just be the sourceProcessorName
             Dim changedSinceGroup As String = GetArgStringSection(Environment.GetCommandLineArgs, "/ChangedSinceGroup")

@@ -1,0 +1,24 @@
+#!/usr/bin/env bash
+# Builds the program, its stand-ins and the tests, starts the stand-ins the tests need, runs the
+# tests under Mono and prints "N passed, N failed". Exits non-zero when a test fails.
+set -uo pipefail
+cd "$(dirname "$0")/.."
+
+dotnet build tests/GaldeLio.Tests.vbproj -nologo -v q || exit 1
+
+packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
+runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
+
+log=$(mktemp)
+timeout 3000 mono "$runner" tests/bin/Debug/net48/GaldeLio.Tests.dll -noshadow -parallel none 2>&1 | tee "$log"
+status=${PIPESTATUS[0]}
+
+summary=$(grep -E "Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+" "$log" | tail -1)
+total=$(sed -E 's/.*Total: ([0-9]+).*/\1/' <<<"$summary")
+errors=$(sed -E 's/.*Errors: ([0-9]+).*/\1/' <<<"$summary")
+failed=$(sed -E 's/.*Failed: ([0-9]+).*/\1/' <<<"$summary")
+skipped=$(sed -E 's/.*Skipped: ([0-9]+).*/\1/' <<<"$summary")
+rm -f "$log"
+if [ -z "$summary" ]; then echo "0 passed, 1 failed"; exit 1; fi
+echo "$((total - failed - skipped)) passed, $((failed + errors)) failed"
+exit "$status"
