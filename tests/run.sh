@@ -1,10 +1,13 @@
 #!/usr/bin/env bash
-# Builds the program, its stand-ins and the tests, starts the stand-ins the tests need, runs the
-# tests under Mono and prints "N passed, N failed". Exits non-zero when a test fails.
+# Builds the program, its stand-ins and the tests, runs the tests under Mono and prints
+# "N passed, N failed". Each test that needs a stand-in starts its own (see TestSystem.vb) and
+# stops it when done. Exits non-zero when a test fails.
 set -uo pipefail
 cd "$(dirname "$0")/.."
 
-dotnet build tests/GaldeLio.Tests.vbproj -nologo -v q || exit 1
+for project in stubs/SqlServer/SqlServer.vbproj tests/GaldeLio.Tests.vbproj; do
+    dotnet build "$project" -nologo -v q -clp:ErrorsOnly || exit 1
+done
 
 packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
 runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"

@@ -16,20 +16,50 @@ Namespace MyriadDatabaseCore6
     End Class
 
     ''' <summary>
-    ''' The databases on a server and what kind each one is.
+    ''' The databases on a server and what kind each one is: each of ours says so in its
+    ''' DatabaseDescription table.
     ''' </summary>
     Public NotInheritable Class Databases
 
         Public Shared Function CheckDatabaseExists(connectionString As String, databaseName As String, silentMode As Boolean) As Boolean
-            Throw New NotImplementedException()
+            Return ReadDatabaseNames(connectionString).Contains(databaseName, StringComparer.OrdinalIgnoreCase)
         End Function
 
+        ''' <summary>
+        ''' The descriptions of the server's databases of the given type and at least the given
+        ''' version (-1: any).
+        ''' </summary>
         Public Shared Function ReadAllDatabaseDescriptions(connectionString As String, databaseType As DatabaseDescription.DatabaseTypeEnum, minimumVersion As Integer, silentMode As Boolean) As List(Of DatabaseDescription)
-            Throw New NotImplementedException()
+            Dim settings As New SqlConnectionSettings(connectionString)
+            Dim descriptions As New List(Of DatabaseDescription)
+            For Each name As String In ReadDatabaseNames(connectionString)
+                Using connection As SqlConnection = settings.GetDatabaseConnection(name, silentMode)
+                    descriptions.AddRange(ReadDatabaseDescriptions(connection, databaseType, silentMode).Where(Function(d) d.Version >= minimumVersion))
+                End Using
+            Next
+            Return descriptions
         End Function
 
+        ''' <summary>
+        ''' What the connection's database is (a list, for a server that holds several in one);
+        ''' only those of databaseType when one is given. A database that doesn't describe itself
+        ''' is Unknown.
+        ''' </summary>
         Public Shared Function ReadDatabaseDescriptions(connection As SqlConnection, databaseType As DatabaseDescription.DatabaseTypeEnum?, silentMode As Boolean) As List(Of DatabaseDescription)
-            Throw New NotImplementedException()
+            Dim descriptions As List(Of DatabaseDescription)
+            Try
+                descriptions = ReadAsync(connection, "SELECT DatabaseType, Version FROM DatabaseDescription",
+                                         Function(r) New DatabaseDescription With {.DBName = connection.Database, .DatabaseType = CType(r.GetInt32(0), DatabaseDescription.DatabaseTypeEnum), .Version = r.GetInt32(1)}).GetAwaiter.GetResult()
+            Catch ex As SqlException
+                descriptions = New List(Of DatabaseDescription) From {New DatabaseDescription With {.DBName = connection.Database}}
+            End Try
+            Return descriptions.Where(Function(d) Not databaseType.HasValue OrElse d.DatabaseType = databaseType.Value).ToList
+        End Function
+
+        Private Shared Function ReadDatabaseNames(connectionString As String) As List(Of String)
+            Using connection As SqlConnection = New SqlConnectionSettings(connectionString).GetDatabaseConnection("master", True)
+                Return ReadAsync(connection, "SELECT name FROM sys.databases", Function(r) r.GetString(0)).GetAwaiter.GetResult()
+            End Using
         End Function
 
     End Class
@@ -49,8 +79,11 @@ Namespace MyriadDatabaseCore6
             DebugConfig = config
         End Sub
 
-        Public Shared Function WriteDatabaseSettingsAsync(database As MyriadDatabase, settings As DatabaseSettings) As Task
-            Throw New NotImplementedException()
+        ''' <summary>
+        ''' Writes the settings groups (media, remote) into the database's settings table.
+        ''' </summary>
+        Public Shared Async Function WriteDatabaseSettingsAsync(database As MyriadDatabase, settings As DatabaseSettings) As Task
+            Await settings.WriteGroupsAsync()
         End Function
 
         Public Shared Function RunDatabaseMaintenanceOnConnectionAsync(connection As SqlConnection, minimumPages As Integer?, rebuildPercentage As Integer?, reorganisePercentage As Integer?) As Task(Of StringResult)

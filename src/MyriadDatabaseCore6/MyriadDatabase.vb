@@ -1,5 +1,5 @@
+Imports System.Data.SqlClient
 Imports GaldeLio.Directory6
-Imports GaldeLio.MyriadDatabaseCore6.Stations.Settings.Connections
 
 Namespace MyriadDatabaseCore6
 
@@ -53,10 +53,15 @@ Namespace MyriadDatabaseCore6
     End Class
 
     ''' <summary>
-    ''' A playout database: its stations, settings, media library and logs.
+    ''' A playout database: its stations, settings, media library and logs. Each operation opens its
+    ''' own (pooled) connection.
     ''' </summary>
     Partial Public Class MyriadDatabase : Inherits MyriadDatabaseBase
 
+        ''' <summary>
+        ''' Raised for each action written to the history, so the host can pass it on (e.g. to the
+        ''' security database's event log).
+        ''' </summary>
         Public Event LogActionEvent(sender As MyriadDatabase, eventItem As EventItem)
 
         Public ReadOnly Property FileLocations As FileLocationsClass
@@ -66,11 +71,13 @@ Namespace MyriadDatabaseCore6
         Public ReadOnly Property Stations As New Dictionary(Of Integer, StationInfo)
         Public Property DatabaseSettings As DatabaseSettings
         Public ReadOnly Property Media As MyriadMedia
+        Private _ConnectionSettings As SqlConnectionSettings
 
         Public Sub New(owner As Object, fileLocations As FileLocationsClass, directoryDatabase As DirectoryDatabase)
             Me.FileLocations = fileLocations
             Me.DirectoryDatabase = directoryDatabase
             Media = New MyriadMedia(Me)
+            DatabaseSettings = New DatabaseSettings(Me)
         End Sub
 
         Public ReadOnly Property MaxMediaId As Integer
@@ -79,65 +86,110 @@ Namespace MyriadDatabaseCore6
             End Get
         End Property
 
-        Public Function OpenDatabaseAsync(databaseName As String, connectionString As String, params As OpenDatabaseParams) As Task(Of Boolean)
-            Throw New NotImplementedException()
+        Friend Function OpenConnection() As SqlConnection
+            Return _ConnectionSettings.GetDatabaseConnection(DatabaseName, True)
         End Function
 
-        Public Function RegisterLocationAsync(params As RegisterLocationParams) As Task(Of IntegerResult)
-            Throw New NotImplementedException()
+        ''' <summary>
+        ''' Opens the named playout database: it must describe itself as one. Reads its settings
+        ''' (when asked) and its stations.
+        ''' </summary>
+        Public Async Function OpenDatabaseAsync(databaseName As String, connectionString As String, params As OpenDatabaseParams) As Task(Of Boolean)
+            Me.DatabaseName = databaseName
+            _ConnectionSettings = New SqlConnectionSettings(connectionString)
+            Try
+                Using connection As SqlConnection = OpenConnection()
+                    Dim description As DatabaseDescription = Databases.ReadDatabaseDescriptions(connection, Nothing, params.SilentMode).FirstOrDefault
+                    If description?.DatabaseType <> DatabaseDescription.DatabaseTypeEnum.Playout Then Return False
+                End Using
+                If params.ReadSettings Then DatabaseSettings.ReadGroups()
+                Stations.Clear()
+                For Each station As StationInfo In Await ReadStationsAsync()
+                    Stations(station.StationId) = station
+                Next
+                Return True
+            Catch ex As SqlException
+                ReportError($"opening the database '{databaseName}'", ex, params.SilentMode)
+                Return False
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Records this computer and program as a location of the database (once: a later run of
+        ''' the same program and profile on it updates the same row) and returns its id.
+        ''' </summary>
+        Public Async Function RegisterLocationAsync(params As RegisterLocationParams) As Task(Of IntegerResult)
+            Using connection As SqlConnection = OpenConnection()
+                Dim existing As Object = Await ScalarAsync(connection, "SELECT LocationId FROM Locations WHERE MachineName = @machine AND SoftwareType = @type AND ProfileName = @profile",
+                                                          "@machine", params.MachineName, "@type", CInt(params.SoftwareType), "@profile", params.ProfileName)
+                If existing IsNot Nothing Then
+                    Await ExecuteAsync(connection, "UPDATE Locations SET SoftwareVersion = @version, LastSeenUtc = @now WHERE LocationId = @id",
+                                       "@version", params.SoftwareVersion, "@now", Date.UtcNow, "@id", existing)
+                    Return New IntegerResult(CInt(existing))
+                End If
+                Dim id As Object = Await ScalarAsync(connection, "INSERT INTO Locations (MachineName, SoftwareType, SoftwareVersion, ProfileName, Description, LastSeenUtc) VALUES (@machine, @type, @version, @profile, @description, @now); SELECT SCOPE_IDENTITY()",
+                                                     "@machine", params.MachineName, "@type", CInt(params.SoftwareType), "@version", params.SoftwareVersion, "@profile", params.ProfileName, "@description", params.Description, "@now", Date.UtcNow)
+                Return New IntegerResult(CInt(id))
+            End Using
         End Function
 
         Public Sub CloseDatabase()
-            Throw New NotImplementedException()
+            Stations.Clear()
         End Sub
 
+        Private Async Function ReadStationsAsync() As Task(Of List(Of StationInfo))
+            Using connection As SqlConnection = OpenConnection()
+                Return Await ReadAsync(connection, "SELECT StationId, StationName, StationReference, StationType, IsEnabled, ParentStationId, AttributesStationId FROM Stations ORDER BY StationId",
+                                 Function(r) New StationInfo With {.StationId = r.GetInt32(0), .StationName = r.GetString(1), .StationReference = SafeItem(r, "StationReference", ""),
+                                                                   .StationType = CType(r.GetInt32(3), StationInfo.StationTypeEnum), .IsEnabled = r.GetBoolean(4),
+                                                                   .ParentStationId = r.GetInt32(5), .AttributesStationId = r.GetInt32(6)})
+            End Using
+        End Function
+
         Public Function GetStationInfo(stationId As Integer) As StationInfo
-            Throw New NotImplementedException()
+            Dim station As StationInfo = Nothing
+            Stations.TryGetValue(stationId, station)
+            Return station
         End Function
 
+        ''' <summary>
+        ''' The stations of a type (Station: every type), read afresh from the database.
+        ''' </summary>
         Public Function ReadStationInfos(stationType As StationInfo.StationTypeEnum, enabledOnly As Boolean, silentMode As Boolean) As List(Of StationInfo)
-            Throw New NotImplementedException()
+            Return ReadStationsAsync().GetAwaiter.GetResult().
+                Where(Function(s) (stationType = StationInfo.StationTypeEnum.Station OrElse s.StationType = stationType) AndAlso (s.IsEnabled OrElse Not enabledOnly)).ToList
         End Function
 
-        Public Function ReadStationInfoAsync(stationId As Integer, silentMode As Boolean) As Task(Of StationInfo)
-            Throw New NotImplementedException()
+        Public Async Function ReadStationInfoAsync(stationId As Integer, silentMode As Boolean) As Task(Of StationInfo)
+            Return (Await ReadStationsAsync()).FirstOrDefault(Function(s) s.StationId = stationId)
         End Function
 
         Public Function GetEnabledStationsByType(stationType As StationInfo.StationTypeEnum, silentMode As Boolean) As List(Of StationInfo)
-            Throw New NotImplementedException()
+            Return ReadStationInfos(stationType, True, silentMode)
         End Function
 
+        ''' <summary>
+        ''' The station whose attributes (categories and the like) the station uses: its own id
+        ''' unless it shares another's; -1 for a station that isn't there.
+        ''' </summary>
         Public Function GetStationAttributesId(stationId As Integer) As Integer
-            Throw New NotImplementedException()
+            Dim station As StationInfo = GetStationInfo(stationId)
+            If station Is Nothing Then Return -1
+            Return If(station.AttributesStationId > 0, station.AttributesStationId, station.StationId)
         End Function
 
+        ''' <summary>
+        ''' Writes an action to the database's history (stationId -1: not a station's) and passes it
+        ''' on through LogActionEvent.
+        ''' </summary>
         Public Sub LogActionToHistory(eventItem As EventItem, stationId As Integer)
-            Throw New NotImplementedException()
+            Using connection As SqlConnection = OpenConnection()
+                ExecuteAsync(connection, "INSERT INTO History (EventDateUtc, StationId, EventTypeId, EventGroupId, Description, Status, LocationId) VALUES (@date, @station, @type, @group, @description, @status, @location)",
+                             "@date", eventItem.EventDateUtc, "@station", stationId, "@type", eventItem.EventTypeId, "@group", eventItem.EventGroupId,
+                             "@description", eventItem.Description, "@status", CInt(eventItem.Status), "@location", LocationId).GetAwaiter.GetResult()
+            End Using
+            RaiseEvent LogActionEvent(Me, eventItem)
         End Sub
-
-        Public Function GetSharedPlayoutLog(stationId As Integer, silentMode As Boolean) As MyriadLog
-            Throw New NotImplementedException()
-        End Function
-
-        Public Function CheckAndRunHousekeepingAsync(force As Boolean, stations As List(Of StationInfo)) As Task(Of Boolean)
-            Throw New NotImplementedException()
-        End Function
-
-        Public Function RunDatabaseMaintenanceAsync(minimumPages As Integer?, rebuildPercentage As Integer?, reorganisePercentage As Integer?) As Task(Of StringResult)
-            Throw New NotImplementedException()
-        End Function
-
-        Public Function CheckAndSetMasterKeyAsync() As Task(Of BooleanResult)
-            Throw New NotImplementedException()
-        End Function
-
-        Public Function ReadDatabaseConnectionAsync(Of T As RemoteDatabaseSettings)(connectionType As ConnectionTypeEnum, connectionNumber As Integer) As Task(Of ObjectResult(Of T))
-            Throw New NotImplementedException()
-        End Function
-
-        Public Function ReadDatabaseConnectionsAsync(Of T As RemoteDatabaseSettings)(connectionType As ConnectionTypeEnum, enabledOnly As Boolean) As Task(Of ObjectResult(Of List(Of T)))
-            Throw New NotImplementedException()
-        End Function
 
     End Class
 
@@ -163,39 +215,6 @@ Namespace MyriadDatabaseCore6
                 Return ParentStationId > 0
             End Get
         End Property
-    End Class
-
-    ''' <summary>
-    ''' The playout database's settings: named values with defaults in code, and the groups of
-    ''' them that the program reads as properties.
-    ''' </summary>
-    Public Class DatabaseSettings
-        Public ReadOnly Property Media As New MediaSettings
-        Public ReadOnly Property Remote As New RemoteSettings
-
-        Default Public Property Item(name As String, defaultValue As String) As String
-            Get
-                Throw New NotImplementedException()
-            End Get
-            Set(value As String)
-                Throw New NotImplementedException()
-            End Set
-        End Property
-
-        Public Class MediaSettings
-            Public Property MaxMediaId As Integer = 99999
-            Public Property DefaultImageFileExtension As String = "jpg"
-            Public Property PrimaryAudioFormat As New Multimedia6.AudioFormat With {.FormatType = Multimedia6.AudioFormat.FormatTypeEnum.Wav}
-
-            Public Function GetExportFiletitle(item As MediaItem, filenameFormat As String) As String
-                Throw New NotImplementedException()
-            End Function
-        End Class
-
-        Public Class RemoteSettings
-            Public Property ConnectToRemotePlayout As Boolean
-            Public Property StoreReplicationInformation As Boolean
-        End Class
     End Class
 
 End Namespace

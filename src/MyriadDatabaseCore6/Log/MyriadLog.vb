@@ -144,3 +144,19 @@ Namespace MyriadDatabaseCore6
     End Class
 
 End Namespace
+
+Namespace MyriadDatabaseCore6
+
+    Partial Public Class MyriadDatabase
+
+        ''' <summary>
+        ''' The station's log, shared by everything in this process that works on it; Nothing for a
+        ''' station the database doesn't have.
+        ''' </summary>
+        Public Function GetSharedPlayoutLog(stationId As Integer, silentMode As Boolean) As MyriadLog
+            Throw New NotImplementedException()
+        End Function
+
+    End Class
+
+End Namespace

@@ -55,7 +55,7 @@ Namespace MyriadDatabaseCore6
         ''' Media ids run from 1 to the database's MaxMediaId.
         ''' </summary>
         Public Function IsMediaIdValid(mediaId As Double) As Boolean
-            Throw New NotImplementedException()
+            Return mediaId >= 1 AndAlso mediaId <= _Database.MaxMediaId
         End Function
 
         Public Function GetItemFilename(mediaId As Integer, formatType As Multimedia6.AudioFormat.FormatTypeEnum) As String

@@ -33,3 +33,19 @@ Namespace MyriadDatabaseCore6.Stations.Settings.Connections
     End Class
 
 End Namespace
+
+Namespace MyriadDatabaseCore6
+
+    Partial Public Class MyriadDatabase
+
+        Public Function ReadDatabaseConnectionAsync(Of T As Stations.Settings.Connections.RemoteDatabaseSettings)(connectionType As Stations.Settings.Connections.ConnectionTypeEnum, connectionNumber As Integer) As Task(Of ObjectResult(Of T))
+            Throw New NotImplementedException()
+        End Function
+
+        Public Function ReadDatabaseConnectionsAsync(Of T As Stations.Settings.Connections.RemoteDatabaseSettings)(connectionType As Stations.Settings.Connections.ConnectionTypeEnum, enabledOnly As Boolean) As Task(Of ObjectResult(Of List(Of T)))
+            Throw New NotImplementedException()
+        End Function
+
+    End Class
+
+End Namespace

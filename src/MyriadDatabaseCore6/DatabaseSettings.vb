@@ -1,0 +1,71 @@
+Imports System.Data.SqlClient
+Imports Newtonsoft.Json
+
+Namespace MyriadDatabaseCore6
+
+    ''' <summary>
+    ''' The playout database's settings: rows of its Settings table under station 0, read by name
+    ''' with a default in code. The groups (Media, Remote) are one row each, as JSON, so that what a
+    ''' row lacks keeps its default.
+    ''' </summary>
+    Partial Public Class DatabaseSettings
+
+        Private ReadOnly _Database As MyriadDatabase
+
+        Public ReadOnly Property Media As New MediaSettings
+        Public ReadOnly Property Remote As New RemoteSettings
+
+        Public Sub New(database As MyriadDatabase)
+            _Database = database
+        End Sub
+
+        Default Public Property Item(name As String, defaultValue As String) As String
+            Get
+                Using connection As SqlConnection = _Database.OpenConnection()
+                    Return If(CStr(ScalarAsync(connection, "SELECT Value FROM Settings WHERE StationId = 0 AND Name = @name", "@name", name).GetAwaiter.GetResult()), defaultValue)
+                End Using
+            End Get
+            Set(value As String)
+                Using connection As SqlConnection = _Database.OpenConnection()
+                    WriteSettingAsync(connection, 0, name, value).GetAwaiter.GetResult()
+                End Using
+            End Set
+        End Property
+
+        Friend Shared Function WriteSettingAsync(connection As SqlConnection, stationId As Integer, name As String, value As String) As Task(Of Integer)
+            Return ExecuteAsync(connection, "DELETE FROM Settings WHERE StationId = @station AND Name = @name; INSERT INTO Settings (StationId, Name, Value) VALUES (@station, @name, @value)",
+                                "@station", stationId, "@name", name, "@value", value)
+        End Function
+
+        Friend Sub ReadGroups()
+            Dim media As String = Item(NameOf(Me.Media), "")
+            If media > "" Then JsonConvert.PopulateObject(media, Me.Media)
+            Dim remote As String = Item(NameOf(Me.Remote), "")
+            If remote > "" Then JsonConvert.PopulateObject(remote, Me.Remote)
+        End Sub
+
+        Friend Async Function WriteGroupsAsync() As Task
+            Using connection As SqlConnection = _Database.OpenConnection()
+                Await WriteSettingAsync(connection, 0, NameOf(Media), JsonConvert.SerializeObject(Media))
+                Await WriteSettingAsync(connection, 0, NameOf(Remote), JsonConvert.SerializeObject(Remote))
+            End Using
+        End Function
+
+        Public Class MediaSettings
+            Public Property MaxMediaId As Integer = 99999
+            Public Property DefaultImageFileExtension As String = "jpg"
+            Public Property PrimaryAudioFormat As New Multimedia6.AudioFormat With {.FormatType = Multimedia6.AudioFormat.FormatTypeEnum.Wav}
+
+            Public Function GetExportFiletitle(item As MediaItem, filenameFormat As String) As String
+                Throw New NotImplementedException()
+            End Function
+        End Class
+
+        Public Class RemoteSettings
+            Public Property ConnectToRemotePlayout As Boolean
+            Public Property StoreReplicationInformation As Boolean
+        End Class
+
+    End Class
+
+End Namespace

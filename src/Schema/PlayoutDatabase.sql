@@ -1,0 +1,43 @@
+-- A playout database: its stations, settings, locations, history, media and logs.
+CREATE TABLE DatabaseDescription (DatabaseType INT NOT NULL, Version INT NOT NULL)
+GO
+INSERT INTO DatabaseDescription (DatabaseType, Version) VALUES (1, 1)
+GO
+-- Named settings; StationId 0 holds the database's own, other ids a station's.
+CREATE TABLE Settings (
+    StationId INT NOT NULL,
+    Name NVARCHAR(200) NOT NULL,
+    Value NVARCHAR(MAX),
+    PRIMARY KEY (StationId, Name))
+GO
+-- AttributesStationId names the station whose attributes (e.g. categories) this one uses; 0 is its own.
+CREATE TABLE Stations (
+    StationId INT NOT NULL PRIMARY KEY,
+    StationName NVARCHAR(100) NOT NULL,
+    StationReference NVARCHAR(100),
+    StationType INT NOT NULL DEFAULT 1,
+    IsEnabled BIT NOT NULL DEFAULT 1,
+    ParentStationId INT NOT NULL DEFAULT 0,
+    AttributesStationId INT NOT NULL DEFAULT 0)
+GO
+INSERT INTO Stations (StationId, StationName, StationReference) VALUES (1, 'Station 1', 'STATION1')
+GO
+CREATE TABLE Locations (
+    LocationId INT IDENTITY(1,1) PRIMARY KEY,
+    MachineName NVARCHAR(100) NOT NULL,
+    SoftwareType INT NOT NULL,
+    SoftwareVersion NVARCHAR(50),
+    ProfileName NVARCHAR(100),
+    Description NVARCHAR(200),
+    LastSeenUtc DATETIME NOT NULL)
+GO
+CREATE TABLE History (
+    HistoryId INT IDENTITY(1,1) PRIMARY KEY,
+    EventDateUtc DATETIME NOT NULL,
+    StationId INT NOT NULL,
+    EventTypeId INT NOT NULL,
+    EventGroupId INT NOT NULL,
+    Description NVARCHAR(MAX),
+    Status INT NOT NULL,
+    LocationId INT NOT NULL)
+GO
