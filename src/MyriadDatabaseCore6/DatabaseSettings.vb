@@ -55,9 +55,21 @@ Namespace MyriadDatabaseCore6
             Public Property MaxMediaId As Integer = 99999
             Public Property DefaultImageFileExtension As String = "jpg"
             Public Property PrimaryAudioFormat As New Multimedia6.AudioFormat With {.FormatType = Multimedia6.AudioFormat.FormatTypeEnum.Wav}
+            ''' <summary>The folder of the media files; "" for the default (see MyriadMedia.MediaFolder).</summary>
+            Public Property MediaFolder As String = ""
 
+            ''' <summary>
+            ''' The title (no folder, no extension) an exported item's file is named with:
+            ''' filenameFormat ("" for "{Title}") with {MediaId}, {Title}, {Artist} and
+            ''' {ExternalReference} filled in, and what a file name can't hold made "_".
+            ''' </summary>
             Public Function GetExportFiletitle(item As MediaItem, filenameFormat As String) As String
-                Throw New NotImplementedException()
+                Dim title As String = If(filenameFormat > "", filenameFormat, "{Title}").Replace("{MediaId}", CStr(item.MediaId)).
+                    Replace("{Title}", item.Title).Replace("{Artist}", item.Artist).Replace("{ExternalReference}", item.ExternalReference)
+                For Each c As Char In IO.Path.GetInvalidFileNameChars()
+                    title = title.Replace(c, "_"c)
+                Next
+                Return title.Trim
             End Function
         End Class
 

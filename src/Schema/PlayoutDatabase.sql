@@ -41,3 +41,21 @@ CREATE TABLE History (
     Status INT NOT NULL,
     LocationId INT NOT NULL)
 GO
+-- Media items; each one's audio (and image) are files in the media folder named from MediaId.
+-- Dates are UTC; ExpiryDateUtc NULL means the item never expires. ContentExists: 0 unknown, 1 yes, 2 no.
+CREATE TABLE Media (
+    MediaId INT NOT NULL PRIMARY KEY,
+    ItemType INT NOT NULL,
+    Title NVARCHAR(200) NOT NULL,
+    Artist NVARCHAR(200),
+    ExternalReference NVARCHAR(100),
+    MediaLocation NVARCHAR(MAX),
+    LengthMs INT NOT NULL,
+    AddedDateUtc DATETIME NOT NULL,
+    EditedDateUtc DATETIME NOT NULL,
+    ExpiryDateUtc DATETIME,
+    ContentExists INT NOT NULL,
+    ImageFile NVARCHAR(MAX))
+GO
+CREATE INDEX IX_Media_ExternalReference ON Media (ExternalReference)
+GO
