@@ -59,3 +59,13 @@ CREATE TABLE Media (
 GO
 CREATE INDEX IX_Media_ExternalReference ON Media (ExternalReference)
 GO
+-- Attributes of media items as a station sees them (AttributesStationId: the station whose
+-- attributes they are). AttributeType: 1 category, 2 type, 3 gender, 4 era, 5 characteristic;
+-- Value is the category (type, ...) number. An item may hold several of one type.
+CREATE TABLE ItemAttributes (
+    MediaId INT NOT NULL,
+    AttributesStationId INT NOT NULL,
+    AttributeType INT NOT NULL,
+    Value INT NOT NULL,
+    PRIMARY KEY (MediaId, AttributesStationId, AttributeType, Value))
+GO
