@@ -26,4 +26,19 @@ if [ ! -f "$profiles/Profile1.json" ]; then
     printf '{"FileLocations":{"SqlConnectionSettings":{"ConnectionString":"Data Source=127.0.0.1,%s;User ID=sa;Password=stand-in;"}}}\n' "$port" >"$profiles/Profile1.json"
 fi
 
+# With /AzureStation= it also starts the Azure stand-in (stubs/Azure) on 127.0.0.1:14340, where the
+# program's settings look for the key vault, data in AZURE_DATA; on first use it holds the sign-in
+# the program's settings give and the settings of a station "Station1" using Playout1.
+if printf '%s\n' "$@" | grep -qi '^/AzureStation='; then
+    azure_data=${AZURE_DATA:-$HOME/.local/share/GaldeLio/AzureData}
+    dotnet build "$here/stubs/Azure/Azure.vbproj" -nologo -v q >/dev/null || exit 1
+    mkdir -p "$azure_data/secrets"
+    [ -f "$azure_data/signin.json" ] || echo '{"TenantId":"galdelio-tenant","AppId":"galdelio-utility","Password":"stand-in"}' >"$azure_data/signin.json"
+    [ -f "$azure_data/secrets/Station1" ] || printf '{"CultureCode":"en-GB","SharedSettings":{"FileLocations":{"SqlConnectionSettings":{"ConnectionString":"Data Source=127.0.0.1,%s;User ID=sa;Password=stand-in;"}}},"DatabasesLocationSettings":{"databaseName":"Playout1"},"ServiceBusEndPoint":"http://127.0.0.1:14340/"}\n' "$port" >"$azure_data/secrets/Station1"
+    if ! (exec 3<>/dev/tcp/127.0.0.1/14340) 2>/dev/null; then
+        nohup mono "$here/stubs/Azure/bin/Debug/net48/Azure.exe" --port 14340 --data "$azure_data" >"$azure_data/server.log" 2>&1 &
+        for _ in $(seq 50); do (exec 3<>/dev/tcp/127.0.0.1/14340) 2>/dev/null && break; sleep 0.1; done
+    fi
+fi
+
 exec mono "$here/src/bin/Debug/net48/GaldeLio.exe" "$@"

@@ -41,6 +41,40 @@ Namespace My
             End Set
         End Property
 
+        ''' <summary>
+        ''' The key vault (and its sign-in) that /AzureStation reads a station's settings from.
+        ''' </summary>
+        <ApplicationScopedSetting(), DefaultSettingValue("http://127.0.0.1:14340/")>
+        Public ReadOnly Property AzureVaultEndPoint As String
+            Get
+                Return CStr(Me(NameOf(AzureVaultEndPoint)))
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The tenant, app id and password that this program signs in to the key vault with.
+        ''' </summary>
+        <ApplicationScopedSetting(), DefaultSettingValue("galdelio-tenant")>
+        Public ReadOnly Property AzureTenantId As String
+            Get
+                Return CStr(Me(NameOf(AzureTenantId)))
+            End Get
+        End Property
+
+        <ApplicationScopedSetting(), DefaultSettingValue("galdelio-utility")>
+        Public ReadOnly Property AzureAppId As String
+            Get
+                Return CStr(Me(NameOf(AzureAppId)))
+            End Get
+        End Property
+
+        <ApplicationScopedSetting(), DefaultSettingValue("stand-in")>
+        Public ReadOnly Property AzurePassword As String
+            Get
+                Return CStr(Me(NameOf(AzurePassword)))
+            End Get
+        End Property
+
     End Class
 
     <HideModuleName()>

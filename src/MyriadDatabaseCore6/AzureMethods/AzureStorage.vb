@@ -1,3 +1,9 @@
+Imports System.Net.Http
+Imports System.Net.Http.Headers
+Imports System.Text
+Imports Newtonsoft.Json
+Imports Newtonsoft.Json.Linq
+
 Namespace MyriadDatabaseCore6.AzureMethods
 
     ''' <summary>
@@ -11,7 +17,9 @@ Namespace MyriadDatabaseCore6.AzureMethods
     End Class
 
     ''' <summary>
-    ''' A station's settings kept in the key vault, reached with the station's key.
+    ''' A station's settings kept in the key vault, reached with the station's key: the secret
+    ''' named by the key holds its <see cref="AzureSettings"/> as JSON, and "key-name" secrets are
+    ''' the station's own versions of the shared secrets.
     ''' </summary>
     Public NotInheritable Class AzureStorage
 
@@ -28,6 +36,8 @@ Namespace MyriadDatabaseCore6.AzureMethods
         End Class
 
         Private Shared _StationKey As String
+        ' Carries the token of the sign-in once connected.
+        Private Shared _Vault As HttpClient
 
         Public Shared Property CurrentSettings As AzureSettings
         Public Shared Property IsConnected As Boolean
@@ -41,43 +51,84 @@ Namespace MyriadDatabaseCore6.AzureMethods
             Return Not String.IsNullOrWhiteSpace(stationKey)
         End Function
 
-        Public Shared Function ConnectToAzureAsync(readSettings As Boolean, profileName As String, tenantId As String, appId As String, password As String, silentMode As Boolean) As Task(Of BooleanResult)
-            Throw New NotImplementedException()
+        ''' <summary>
+        ''' Signs in to the key vault that the application's settings name and, when asked, reads
+        ''' the station's settings into <see cref="CurrentSettings"/>.
+        ''' </summary>
+        Public Shared Async Function ConnectToAzureAsync(readSettings As Boolean, profileName As String, tenantId As String, appId As String, password As String, silentMode As Boolean) As Task(Of BooleanResult)
+            Dim vaultAddress As String = Global.GaldeLio.My.Settings.AzureVaultEndPoint
+            Try
+                _Vault = New HttpClient With {.BaseAddress = New Uri(vaultAddress.TrimEnd("/"c) & "/")}
+                Dim signIn As String = JsonConvert.SerializeObject(New With {tenantId, appId, password})
+                Using response As HttpResponseMessage = Await _Vault.PostAsync("token", New StringContent(signIn, Encoding.UTF8, "application/json"))
+                    If Not response.IsSuccessStatusCode Then Return New BooleanResult($"The key vault at {vaultAddress} refused the sign-in of app '{appId}' in tenant '{tenantId}'")
+                    Dim token As String = JObject.Parse(Await response.Content.ReadAsStringAsync()).Value(Of String)("access_token")
+                    _Vault.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", token)
+                End Using
+
+                If readSettings Then
+                    Dim settings As StringResult = Await ReadSecretAsync(_StationKey)
+                    If Not settings.IsSuccess Then Return New BooleanResult($"The key vault holds no settings for station '{_StationKey}'")
+                    CurrentSettings = JsonConvert.DeserializeObject(Of AzureSettings)(settings.Result)
+                End If
+                IsConnected = True
+                Return New BooleanResult(True)
+            Catch ex As Exception When TypeOf ex Is HttpRequestException OrElse TypeOf ex Is JsonException OrElse TypeOf ex Is UriFormatException
+                Return New BooleanResult(ReportError($"connecting to the key vault at {vaultAddress}", ex, silentMode), ex)
+            End Try
         End Function
 
+        ''' <summary>
+        ''' The station's own version of a secret (named "key-secretName").
+        ''' </summary>
         Public Shared Function ReadStationSecretAsync(secretName As String) As Task(Of StringResult)
-            Throw New NotImplementedException()
+            Return ReadSecretAsync($"{_StationKey}-{secretName}")
         End Function
 
-        Public Shared Function ReadSecretAsync(secretName As String) As Task(Of StringResult)
-            Throw New NotImplementedException()
+        ''' <summary>
+        ''' A secret of the key vault; fails when the vault holds none of that name.
+        ''' </summary>
+        Public Shared Async Function ReadSecretAsync(secretName As String) As Task(Of StringResult)
+            If _Vault Is Nothing Then Return New StringResult With {.FailMessage = "Not connected to the key vault"}
+            Using response As HttpResponseMessage = Await _Vault.GetAsync("secrets/" & Uri.EscapeDataString(secretName))
+                If Not response.IsSuccessStatusCode Then Return New StringResult With {.FailMessage = $"The key vault holds no secret '{secretName}' ({CInt(response.StatusCode)})"}
+                Return New StringResult(JObject.Parse(Await response.Content.ReadAsStringAsync()).Value(Of String)("value"))
+            End Using
         End Function
 
     End Class
 
+    ''' <summary>
+    ''' The sign-in values of the key vault, from the application's settings.
+    ''' </summary>
     Public Module AzureVault
 
         Public Function GetVaultTenantId() As String
-            Throw New NotImplementedException()
+            Return Global.GaldeLio.My.Settings.AzureTenantId
         End Function
 
         Public Function GetVaultAppId() As String
-            Throw New NotImplementedException()
+            Return Global.GaldeLio.My.Settings.AzureAppId
         End Function
 
         Public Function GetVaultPassword() As String
-            Throw New NotImplementedException()
+            Return Global.GaldeLio.My.Settings.AzurePassword
         End Function
 
     End Module
 
     ''' <summary>
-    ''' Sends and receives the messages between the applications of a station through topics.
+    ''' Sends the messages between the applications of a station through the topics of the
+    ''' service bus at <see cref="EndPoint"/>; <see cref="ClientName"/> names this one's
+    ''' subscriptions and goes with its messages.
     ''' </summary>
     Public Class AzureMessagingProvider : Implements IDisposable
 
         Public ReadOnly Property EndPoint As String
         Public ReadOnly Property ClientName As String
+        Private _Client As HttpClient
+        ' Sends that callers may not have awaited (event handlers), awaited on disconnecting.
+        Private ReadOnly _Sending As New List(Of Task)
 
         Public Sub New(endPoint As String, clientName As String)
             Me.EndPoint = endPoint
@@ -85,22 +136,73 @@ Namespace MyriadDatabaseCore6.AzureMethods
         End Sub
 
         Public Function CreateServiceClient() As BooleanResult
-            Throw New NotImplementedException()
+            Dim address As Uri = Nothing
+            If Not Uri.TryCreate(If(EndPoint, "").TrimEnd("/"c) & "/", UriKind.Absolute, address) Then Return New BooleanResult($"The service bus address '{EndPoint}' is not an address")
+            _Client = New HttpClient With {.BaseAddress = address}
+            Return New BooleanResult(True)
         End Function
 
-        Public Function AddTopicAsync(handler As Object, topics As List(Of MyriadCore6.ServiceMessaging.TopicStructure)) As Task(Of BooleanResult)
-            Throw New NotImplementedException()
+        ''' <summary>
+        ''' The topic's name on the service bus, e.g. "StationId-1".
+        ''' </summary>
+        Private Shared Function TopicName(topic As MyriadCore6.ServiceMessaging.TopicStructure) As String
+            Return Uri.EscapeDataString($"{topic.Topic}-{topic.TopicReference}")
         End Function
 
+        ''' <summary>
+        ''' Subscribes this client to the topics. The program only makes itself known to them:
+        ''' its callers pass no handler, and it receives no messages.
+        ''' </summary>
+        Public Async Function AddTopicAsync(handler As Object, topics As List(Of MyriadCore6.ServiceMessaging.TopicStructure)) As Task(Of BooleanResult)
+            If _Client Is Nothing Then Return New BooleanResult("No service bus client was created")
+            Try
+                For Each topic In topics
+                    Using response As HttpResponseMessage = Await _Client.PutAsync($"topics/{TopicName(topic)}/subscriptions/{Uri.EscapeDataString(ClientName)}", New StringContent(""))
+                        response.EnsureSuccessStatusCode()
+                    End Using
+                Next
+                Return New BooleanResult(True)
+            Catch ex As HttpRequestException
+                Return New BooleanResult(ReportError("subscribing to a topic", ex), ex)
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Posts the message (as JSON, with its type and sender) to the topic. A message that
+        ''' can't be sent is reported, not thrown: it must not stop the work that sent it.
+        ''' </summary>
         Public Function SendTopicMessageAsync(topic As MyriadCore6.ServiceMessaging.TopicStructure, message As Object) As Task
-            Throw New NotImplementedException()
+            Dim sending As Task = PostMessageAsync(TopicName(topic), message)
+            SyncLock _Sending
+                _Sending.Add(sending)
+            End SyncLock
+            Return sending
         End Function
 
+        Private Async Function PostMessageAsync(topicName As String, message As Object) As Task
+            Try
+                If _Client Is Nothing Then Throw New InvalidOperationException("No service bus client was created")
+                Dim body As String = JsonConvert.SerializeObject(New With {.Label = message.GetType.Name, .From = ClientName, .Body = message})
+                Using response As HttpResponseMessage = Await _Client.PostAsync($"topics/{topicName}/messages", New StringContent(body, Encoding.UTF8, "application/json"))
+                    response.EnsureSuccessStatusCode()
+                End Using
+            Catch ex As Exception
+                ReportError($"sending a message to the topic {topicName}", ex)
+            End Try
+        End Function
+
+        ''' <summary>
+        ''' Waits for the messages still being sent.
+        ''' </summary>
         Public Function DisconnectAsync() As Task
-            Throw New NotImplementedException()
+            SyncLock _Sending
+                Return Task.WhenAll(_Sending.ToArray)
+            End SyncLock
         End Function
 
         Public Sub Dispose() Implements IDisposable.Dispose
+            _Client?.Dispose()
+            _Client = Nothing
         End Sub
 
     End Class
