@@ -41,3 +41,18 @@ CREATE TABLE History (
     Status INT NOT NULL,
     LocationId INT NOT NULL)
 GO
+-- A station's log. ItemSequence = the UTC hour as yyyyMMddHH * 10000 + the item's index in the hour;
+-- index 0 is the hour-start item, which alone uses AdvertsMerged. ReferenceLength is in seconds.
+CREATE TABLE LogItems (
+    StationId INT NOT NULL,
+    ItemSequence BIGINT NOT NULL,
+    ItemType INT NOT NULL,
+    MediaId INT NOT NULL DEFAULT 0,
+    ExternalReference NVARCHAR(100),
+    Title NVARCHAR(200),
+    Artist NVARCHAR(200),
+    ReferenceDateTimeUtc DATETIME NOT NULL,
+    ReferenceLength FLOAT,
+    AdvertsMerged BIT NOT NULL DEFAULT 0,
+    PRIMARY KEY (StationId, ItemSequence))
+GO

@@ -1,3 +1,7 @@
+Imports System.Data.SqlClient
+Imports System.Globalization
+Imports GaldeLio.MyriadCore6
+
 Namespace MyriadDatabaseCore6
 
     ''' <summary>
@@ -109,37 +113,308 @@ Namespace MyriadDatabaseCore6
             _StationId = stationId
         End Sub
 
+#Region "Sequences"
+
+        ''' <summary>
+        ''' Items are addressed by sequence: the UTC hour as yyyyMMddHH times ItemsPerHour, plus the
+        ''' item's index in the hour, 0 being the hour-start item; e.g. 20240301100003 is the third
+        ''' item of 2024-03-01 10:00 UTC.
+        ''' </summary>
+        Public Const ItemsPerHour As Long = 10000
+
         Public Shared Function GetSequenceWithHourStartIndex(hourUtc As Date) As Long
-            Throw New NotImplementedException()
+            Return CLng(hourUtc.ToString("yyyyMMddHH", CultureInfo.InvariantCulture)) * ItemsPerHour
         End Function
 
         Public Shared Function GetSequenceWithLastIndex(hourUtc As Date) As Long
-            Throw New NotImplementedException()
+            Return GetSequenceWithHourStartIndex(hourUtc) + ItemsPerHour - 1
         End Function
 
-        Public Function ReadItems(firstSequence As Long, lastSequence As Long, additionalInfo As MyriadCore6.LogItemAdditionalInfoEnum, filter As String, silentMode As Boolean) As List(Of LogItem)
-            Throw New NotImplementedException()
+        ''' <summary>
+        ''' The UTC hour that a sequence is in.
+        ''' </summary>
+        Public Shared Function GetHourFromSequence(sequence As Long) As Date
+            Return Date.ParseExact(CStr(sequence \ ItemsPerHour), "yyyyMMddHH", CultureInfo.InvariantCulture, DateTimeStyles.AssumeUniversal Or DateTimeStyles.AdjustToUniversal)
         End Function
 
-        Public Function ReadHourStartItemsAsync(firstHourUtc As Date, lastHourUtc As Date, filter As String, silentMode As Boolean) As Task(Of List(Of LogItem))
-            Throw New NotImplementedException()
+        Private Shared Function GetHour(timeUtc As Date) As Date
+            Return New Date(timeUtc.Year, timeUtc.Month, timeUtc.Day, timeUtc.Hour, 0, 0, DateTimeKind.Utc)
         End Function
 
-        Public Function ImportLogAsync(params As ImportLogParams) As Task(Of BooleanResult)
-            Throw New NotImplementedException()
+#End Region
+
+#Region "Reading and writing hours"
+
+        ''' <summary>
+        ''' The items from firstSequence to lastSequence in order; filter, when given, names the item
+        ''' types to keep, separated by commas (e.g. "AdvertBreak,Advert"). Items carry their own
+        ''' titles and lengths, so additionalInfo asks for nothing more. Nothing on a database error.
+        ''' </summary>
+        Public Function ReadItems(firstSequence As Long, lastSequence As Long, additionalInfo As LogItemAdditionalInfoEnum, filter As String, silentMode As Boolean) As List(Of LogItem)
+            Try
+                Return ReadItemsAsync(firstSequence, lastSequence, filter).GetAwaiter.GetResult()
+            Catch ex As SqlException
+                ReportError("reading the log", ex, silentMode)
+                Return Nothing
+            End Try
         End Function
 
-        Public Function MergeAdvertLogAsync(params As MergeAdvertLogsParams, reporting As ImportLogReportingEnum, progress As ProgressClass) As Task(Of MergeAdvertLogResult)
-            Throw New NotImplementedException()
+        ''' <summary>
+        ''' The hour-start items of the hours from firstHourUtc to lastHourUtc (those that exist).
+        ''' </summary>
+        Public Async Function ReadHourStartItemsAsync(firstHourUtc As Date, lastHourUtc As Date, filter As String, silentMode As Boolean) As Task(Of List(Of LogItem))
+            Try
+                Return (Await ReadItemsAsync(GetSequenceWithHourStartIndex(firstHourUtc), GetSequenceWithLastIndex(lastHourUtc), filter)).Where(Function(i) i.ItemType = MyriadItemTypes.HourStart).ToList
+            Catch ex As SqlException
+                ReportError("reading the log's hours", ex, silentMode)
+                Return Nothing
+            End Try
         End Function
 
-        Public Function DeleteHoursAsync(params As DeleteHoursParams, reporting As ImportLogReportingEnum, progress As ProgressClass) As Task(Of Boolean)
-            Throw New NotImplementedException()
+        Friend Async Function ReadItemsAsync(firstSequence As Long, lastSequence As Long, filter As String) As Task(Of List(Of LogItem))
+            Dim items As List(Of LogItem)
+            Using connection As SqlConnection = MyriadDatabase.OpenConnection()
+                items = Await ReadAsync(connection, "SELECT ItemSequence, ItemType, MediaId, ExternalReference, Title, Artist, ReferenceDateTimeUtc, ReferenceLength, AdvertsMerged FROM LogItems WHERE StationId = @station AND ItemSequence BETWEEN @first AND @last ORDER BY ItemSequence",
+                                        AddressOf ReadLogItem, "@station", StationId, "@first", firstSequence, "@last", lastSequence)
+            End Using
+            If filter > "" Then
+                Dim types = filter.Split(","c).Select(Function(t) t.Trim.ToUpperInvariant).ToList
+                items = items.Where(Function(i) types.Contains(i.ItemType.ToString.ToUpperInvariant)).ToList
+            End If
+            Return items
         End Function
 
-        Public Function RemoveAdvertsAsync(params As RemoveAdvertsParams, progress As ProgressItem, silentMode As Boolean) As Task(Of RemoveAdvertsResult)
-            Throw New NotImplementedException()
+        Private Shared Function ReadLogItem(r As SqlDataReader) As LogItem
+            Dim item As New LogItem With {
+                .ItemSequence = r.GetInt64(0), .ItemType = CType(r.GetInt32(1), MyriadItemTypes), .MediaId = r.GetInt32(2),
+                .ExternalReference = SafeItem(r, "ExternalReference", ""), .Title = SafeItem(r, "Title", ""), .Artist = SafeItem(r, "Artist", ""),
+                .ReferenceDateTimeUtc = Date.SpecifyKind(r.GetDateTime(6), DateTimeKind.Utc), .AdvertsMerged = r.GetBoolean(8)}
+            If Not r.IsDBNull(7) Then item.ReferenceLength = TimeSpan.FromSeconds(r.GetDouble(7))
+            item.HourStartDateTimeUtc = GetHourFromSequence(item.ItemSequence)
+            item.EstimatedStartDateTimeUtc = item.ReferenceDateTimeUtc
+            Return item
         End Function
+
+        ''' <summary>
+        ''' Replaces an hour of the log with its hour-start item (index 0, carrying advertsMerged)
+        ''' and the given items in order (indexes from 1, set in the items). Hour-start items among
+        ''' them are left out. Raises no event: the caller tells of the change as a whole.
+        ''' </summary>
+        Public Async Function WriteHourAsync(hourUtc As Date, items As IEnumerable(Of LogItem), advertsMerged As Boolean) As Task
+            Dim hour = GetHour(hourUtc)
+            Dim first = GetSequenceWithHourStartIndex(hour)
+            Dim all = {New LogItem With {.ItemType = MyriadItemTypes.HourStart, .ReferenceDateTimeUtc = hour, .AdvertsMerged = advertsMerged}}.
+                Concat(items.Where(Function(i) i.ItemType <> MyriadItemTypes.HourStart)).ToList
+            Dim sql As New Text.StringBuilder("DELETE FROM LogItems WHERE StationId = @station AND ItemSequence BETWEEN @first AND @last; " &
+                                             "INSERT INTO LogItems (StationId, ItemSequence, ItemType, MediaId, ExternalReference, Title, Artist, ReferenceDateTimeUtc, ReferenceLength, AdvertsMerged) VALUES ")
+            Dim parameters As New List(Of Object) From {"@station", StationId, "@first", first, "@last", first + ItemsPerHour - 1}
+            For i = 0 To all.Count - 1
+                With all(i)
+                    .ItemSequence = first + i
+                    .HourStartDateTimeUtc = hour
+                    sql.Append(If(i > 0, ", ", "")).Append($"(@station, @q{i}, @t{i}, @m{i}, @e{i}, @ti{i}, @a{i}, @d{i}, @l{i}, @am{i})")
+                    parameters.AddRange({$"@q{i}", .ItemSequence, $"@t{i}", CInt(.ItemType), $"@m{i}", .MediaId, $"@e{i}", .ExternalReference, $"@ti{i}", .Title, $"@a{i}", .Artist,
+                                         $"@d{i}", Date.SpecifyKind(.ReferenceDateTimeUtc, DateTimeKind.Utc), $"@l{i}", .ReferenceLength?.TotalSeconds, $"@am{i}", .AdvertsMerged})
+                End With
+            Next
+            Using connection As SqlConnection = MyriadDatabase.OpenConnection()
+                Await ExecuteAsync(connection, sql.ToString, parameters.ToArray)
+            End Using
+        End Function
+
+        Private Sub RaiseHoursChanged(hoursUtc As List(Of Date), changeType As HoursChangeTypeEnum)
+            If hoursUtc.Count > 0 Then RaiseEvent HoursChangedEvent(Me, New LogHoursChangedEventArgs(hoursUtc.Min, hoursUtc.Max, changeType))
+        End Sub
+
+#End Region
+
+#Region "Import, merge and remove"
+
+        ''' <summary>
+        ''' The days whose log files cover startUtc to endUtc: UTC or local dates as the files are named.
+        ''' </summary>
+        Private Shared Iterator Function GetFileDays(startUtc As Date, endUtc As Date, useUtc As Boolean) As IEnumerable(Of Date)
+            Dim day = If(useUtc, startUtc.ToUniversalTime, startUtc.ToLocalTime).Date
+            Dim lastDay = If(useUtc, endUtc.ToUniversalTime, endUtc.ToLocalTime).Date
+            Do While day <= lastDay
+                Yield day
+                day = day.AddDays(1)
+            Loop
+        End Function
+
+        ''' <summary>
+        ''' The items of a day's log file (fileName, or the one the settings name for the day), shown
+        ''' as an action of the progress; Nothing, with the failure added to result, when there is
+        ''' no such file or it can't be read.
+        ''' </summary>
+        Private Shared Async Function LoadDayAsync(settings As StationSettings.LogFileSettings, day As Date, fileName As String, progress As ProgressClass, result As OperationResult) As Task(Of List(Of LogItem))
+            If Not fileName > "" Then fileName = settings.GetRelatedFilenames(day).FirstOrDefault
+            Dim logFile As New ScheduledLogFile
+            Dim failure As String = ""
+            If fileName = "" Then
+                failure = $"no log file {settings.GetFilenames(day).FirstOrDefault}"
+            ElseIf Not Await logFile.LoadFileAsync(fileName, day, True, ScheduledLogFile.LoadPeriodEnum.Day, -1) Then
+                failure = $"{fileName} can't be read"
+            End If
+            progress?.AddAction($"{day:yyyy-MM-dd}: {If(failure > "", failure, IO.Path.GetFileName(fileName))}")
+            If failure = "" Then Return logFile.LogItems
+            result.FailMessage &= $"{day:yyyy-MM-dd}: {failure}. "
+            Return Nothing
+        End Function
+
+        ''' <summary>
+        ''' Reads each day's main log file into the log's hours between the dates: an hour that
+        ''' exists is kept unless OverwriteExisting, otherwise replaced by the file's items of that
+        ''' hour. Fails (after doing the other days) when a day's file is missing or unreadable.
+        ''' </summary>
+        Public Async Function ImportLogAsync(params As ImportLogParams) As Task(Of BooleanResult)
+            Dim result As New BooleanResult(True)
+            Dim written As New List(Of Date)
+            Dim kept = 0
+            Try
+                For Each fileDay In GetFileDays(params.StartDateUtc, params.EndDateUtc, StationSettings.MainLogs.UseUTCForFilenames)
+                    Dim items = Await LoadDayAsync(StationSettings.MainLogs, fileDay, "", params.Progress, result)
+                    If items Is Nothing Then Continue For
+                    Dim hours = items.Where(Function(i) i.ItemType <> MyriadItemTypes.HourStart AndAlso i.ReferenceDateTimeUtc >= params.StartDateUtc AndAlso i.ReferenceDateTimeUtc <= params.EndDateUtc).
+                        OrderBy(Function(i) i.ReferenceDateTimeUtc).GroupBy(Function(i) GetHour(i.ReferenceDateTimeUtc)).ToList
+                    If hours.Count = 0 Then Continue For
+                    Dim existing = (Await ReadItemsAsync(GetSequenceWithHourStartIndex(hours.First.Key), GetSequenceWithLastIndex(hours.Last.Key), "HourStart")).Select(Function(i) i.HourStartDateTimeUtc).ToList
+                    Dim dayWritten As New List(Of Date)
+                    For Each hourItems In hours
+                        If existing.Contains(hourItems.Key) AndAlso Not params.OverwriteExisting Then
+                            kept += 1
+                        Else
+                            Await WriteHourAsync(hourItems.Key, hourItems, False)
+                            dayWritten.Add(hourItems.Key)
+                        End If
+                    Next
+                    RaiseHoursChanged(dayWritten, HoursChangeTypeEnum.Imported)
+                    written.AddRange(dayWritten)
+                Next
+            Catch ex As SqlException
+                Return New BooleanResult(ReportError("importing the main log", ex, True), ex)
+            End Try
+            params.Progress?.AddAction($"{written.Count} hours imported, {kept} kept")
+            Return result
+        End Function
+
+        ''' <summary>
+        ''' Puts each day's advert log into the log's breaks between the dates. In an advert log a
+        ''' break line is followed by its adverts (adverts before any break line make a break at the
+        ''' first one's time). A break goes into the log's break at the same time, or is added at its
+        ''' time (making the hour if need be); a break that already holds adverts keeps them unless
+        ''' OverWriteExistingBreaks. Hours changed are marked merged when MarkHoursMerged.
+        ''' </summary>
+        Public Async Function MergeAdvertLogAsync(params As MergeAdvertLogsParams, reporting As ImportLogReportingEnum, progress As ProgressClass) As Task(Of MergeAdvertLogResult)
+            Dim result As New MergeAdvertLogResult With {.Result = True}
+            Try
+                For Each fileDay In GetFileDays(params.StartDateUtc, params.EndDateUtc, StationSettings.AdvertLogs.UseUTCForFilenames)
+                    Dim items = Await LoadDayAsync(StationSettings.AdvertLogs, fileDay, params.AdvertLogFile, progress, result)
+                    If items Is Nothing Then Continue For
+                    Dim breaks As New List(Of List(Of LogItem))
+                    For Each item In items
+                        If item.ItemType = MyriadItemTypes.AdvertBreak Then
+                            breaks.Add(New List(Of LogItem) From {item})
+                        ElseIf item.IsAdvert Then
+                            If breaks.Count = 0 Then breaks.Add(New List(Of LogItem) From {New LogItem With {.ItemType = MyriadItemTypes.AdvertBreak, .ReferenceDateTimeUtc = item.ReferenceDateTimeUtc}})
+                            breaks.Last.Add(item)
+                        End If
+                    Next
+                    Dim changed As New List(Of Date)
+                    For Each hourItems In breaks.Where(Function(b) b(0).ReferenceDateTimeUtc >= params.StartDateUtc AndAlso b(0).ReferenceDateTimeUtc <= params.EndDateUtc).GroupBy(Function(b) GetHour(b(0).ReferenceDateTimeUtc))
+                        result.TotalBreaksFound += hourItems.Count
+                        Dim logItems = Await ReadItemsAsync(GetSequenceWithHourStartIndex(hourItems.Key), GetSequenceWithLastIndex(hourItems.Key), "")
+                        Dim merged = logItems.Any(Function(i) i.ItemType = MyriadItemTypes.HourStart AndAlso i.AdvertsMerged)
+                        logItems.RemoveAll(Function(i) i.ItemType = MyriadItemTypes.HourStart)
+                        Dim hourChanged = False
+                        For Each advertBreak In hourItems
+                            Dim breakTime = advertBreak(0).ReferenceDateTimeUtc
+                            Dim index = logItems.FindIndex(Function(i) i.ItemType = MyriadItemTypes.AdvertBreak AndAlso i.ReferenceDateTimeUtc = breakTime)
+                            If index < 0 Then
+                                index = logItems.FindIndex(Function(i) i.ReferenceDateTimeUtc > breakTime)
+                                If index < 0 Then index = logItems.Count
+                                logItems.Insert(index, advertBreak(0))
+                            End If
+                            Dim count = 0
+                            Do While index + 1 + count < logItems.Count AndAlso logItems(index + 1 + count).IsAdvert
+                                count += 1
+                            Loop
+                            If count > 0 AndAlso Not params.OverWriteExistingBreaks Then Continue For
+                            logItems.RemoveRange(index + 1, count)
+                            logItems.InsertRange(index + 1, advertBreak.Skip(1))
+                            result.TotalAdvertsMerged += advertBreak.Count - 1
+                            hourChanged = True
+                        Next
+                        If hourChanged Then
+                            Await WriteHourAsync(hourItems.Key, logItems, merged OrElse params.MarkHoursMerged)
+                            changed.Add(hourItems.Key)
+                        End If
+                    Next
+                    RaiseHoursChanged(changed, HoursChangeTypeEnum.AdvertsChanged)
+                Next
+            Catch ex As SqlException
+                result.Exception = ex
+                ReportError("merging the advert log", ex, True)
+            End Try
+            progress?.AddAction($"{result.TotalAdvertsMerged} adverts merged into {result.TotalBreaksFound} breaks")
+            Return result
+        End Function
+
+        ''' <summary>
+        ''' Deletes the log's hours from FirstHourUtc to LastHourUtc (whole hours).
+        ''' </summary>
+        Public Async Function DeleteHoursAsync(params As DeleteHoursParams, reporting As ImportLogReportingEnum, progress As ProgressClass) As Task(Of Boolean)
+            Dim first = GetSequenceWithHourStartIndex(params.FirstHourUtc)
+            Dim last = GetSequenceWithLastIndex(params.LastHourUtc)
+            Try
+                Using connection As SqlConnection = MyriadDatabase.OpenConnection()
+                    Dim hours = CInt(Await ScalarAsync(connection, "SELECT COUNT(*) FROM LogItems WHERE StationId = @station AND ItemSequence BETWEEN @first AND @last AND ItemType = @hourStart",
+                                                       "@station", StationId, "@first", first, "@last", last, "@hourStart", CInt(MyriadItemTypes.HourStart)))
+                    Await ExecuteAsync(connection, "DELETE FROM LogItems WHERE StationId = @station AND ItemSequence BETWEEN @first AND @last", "@station", StationId, "@first", first, "@last", last)
+                    progress?.AddAction($"{hours} hours removed")
+                End Using
+            Catch ex As SqlException
+                ReportError("deleting log hours", ex, True)
+                Return False
+            End Try
+            RaiseHoursChanged(New List(Of Date) From {GetHourFromSequence(first), GetHourFromSequence(last)}, HoursChangeTypeEnum.Deleted)
+            Return True
+        End Function
+
+        ''' <summary>
+        ''' Empties the breaks of the hours from StartDateUtc to EndDateUtc: their adverts (only
+        ''' those of AdvertMediaIds when given) are deleted, the breaks stay. With MarkHoursUnmerged
+        ''' the hours are marked as not merged, so adverts can be merged into them again.
+        ''' </summary>
+        Public Async Function RemoveAdvertsAsync(params As RemoveAdvertsParams, progress As ProgressItem, silentMode As Boolean) As Task(Of RemoveAdvertsResult)
+            Dim first = GetSequenceWithHourStartIndex(params.StartDateUtc)
+            Dim last = GetSequenceWithLastIndex(params.EndDateUtc)
+            Dim range As Object() = {"@station", StationId, "@first", first, "@last", last}
+            Dim sql = "DELETE FROM LogItems WHERE StationId = @station AND ItemSequence BETWEEN @first AND @last AND ItemType IN (@advert, @recordingAd)"
+            Dim parameters = range.Concat({"@advert", CInt(MyriadItemTypes.Advert), "@recordingAd", CInt(MyriadItemTypes.RecordingAd)}).ToList
+            If params.AdvertMediaIds IsNot Nothing Then
+                sql &= " AND MediaId IN (NULL" & String.Concat(params.AdvertMediaIds.Select(Function(id, k) $", @m{k}")) & ")"
+                parameters.AddRange(params.AdvertMediaIds.SelectMany(Function(id, k) New Object() {$"@m{k}", id}))
+            End If
+            Dim result As New RemoveAdvertsResult With {.Result = True}
+            Try
+                Using connection As SqlConnection = MyriadDatabase.OpenConnection()
+                    result.AdvertsRemoved = Await ExecuteAsync(connection, sql, parameters.ToArray)
+                    If params.MarkHoursUnmerged Then
+                        Await ExecuteAsync(connection, "UPDATE LogItems SET AdvertsMerged = @merged WHERE StationId = @station AND ItemSequence BETWEEN @first AND @last AND ItemType = @hourStart",
+                                           range.Concat({"@merged", False, "@hourStart", CInt(MyriadItemTypes.HourStart)}).ToArray)
+                    End If
+                End Using
+            Catch ex As SqlException
+                ReportError("removing adverts from the log", ex, silentMode)
+                Return New RemoveAdvertsResult With {.Exception = ex}
+            End Try
+            If progress IsNot Nothing Then progress.Caption = $"{result.AdvertsRemoved} adverts removed from the log"
+            RaiseHoursChanged(New List(Of Date) From {GetHourFromSequence(first), GetHourFromSequence(last)}, HoursChangeTypeEnum.AdvertsChanged)
+            Return result
+        End Function
+
+#End Region
 
     End Class
 
@@ -149,12 +424,26 @@ Namespace MyriadDatabaseCore6
 
     Partial Public Class MyriadDatabase
 
+        Private ReadOnly _PlayoutLogs As New Dictionary(Of Integer, MyriadLog)
+
         ''' <summary>
-        ''' The station's log, shared by everything in this process that works on it; Nothing for a
-        ''' station the database doesn't have.
+        ''' The station's log, shared by everything in this process that works on it, with the
+        ''' station's settings read when it is first asked for; Nothing for a station the database
+        ''' doesn't have.
         ''' </summary>
         Public Function GetSharedPlayoutLog(stationId As Integer, silentMode As Boolean) As MyriadLog
-            Throw New NotImplementedException()
+            If Not Stations.ContainsKey(stationId) Then Return Nothing
+            Dim log As MyriadLog = Nothing
+            If Not _PlayoutLogs.TryGetValue(stationId, log) Then
+                Try
+                    log = New MyriadLog(Me, stationId) With {.StationSettings = StationSettings.Read(Me, stationId)}
+                Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is Newtonsoft.Json.JsonException
+                    ReportError($"reading the settings of station {stationId}", ex, silentMode)
+                    Return Nothing
+                End Try
+                _PlayoutLogs(stationId) = log
+            End If
+            Return log
         End Function
 
     End Class
