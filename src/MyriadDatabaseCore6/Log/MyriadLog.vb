@@ -106,7 +106,7 @@ Namespace MyriadDatabaseCore6
                 Return _StationId
             End Get
         End Property
-        Public Property StationSettings As StationSettings
+        Public Property StationSettings As New StationSettings
 
         Public Sub New(database As MyriadDatabase, stationId As Integer)
             MyriadDatabase = database
@@ -198,7 +198,8 @@ Namespace MyriadDatabaseCore6
         ''' <summary>
         ''' Replaces an hour of the log with its hour-start item (index 0, carrying advertsMerged)
         ''' and the given items in order (indexes from 1, set in the items). Hour-start items among
-        ''' them are left out. Raises no event: the caller tells of the change as a whole.
+        ''' them are left out. Raises no event: the caller tells of the change as a whole. One command
+        ''' of ten parameters an item, so an hour holds at most 200 items (SQL Server's 2,100).
         ''' </summary>
         Public Async Function WriteHourAsync(hourUtc As Date, items As IEnumerable(Of LogItem), advertsMerged As Boolean) As Task
             Dim hour = GetHour(hourUtc)
@@ -252,13 +253,15 @@ Namespace MyriadDatabaseCore6
             Dim logFile As New ScheduledLogFile
             Dim failure As String = ""
             If fileName = "" Then
-                failure = $"no log file {settings.GetFilenames(day).FirstOrDefault}"
+                fileName = settings.GetFilenames(day).FirstOrDefault
+                failure = "missing"
             ElseIf Not Await logFile.LoadFileAsync(fileName, day, True, ScheduledLogFile.LoadPeriodEnum.Day, -1) Then
-                failure = $"{fileName} can't be read"
+                failure = "unreadable"
             End If
-            progress?.AddAction($"{day:yyyy-MM-dd}: {If(failure > "", failure, IO.Path.GetFileName(fileName))}")
+            ' The console shows 50 characters of a caption, so it names the file alone.
+            progress?.AddAction($"{day:yyyy-MM-dd}: {IO.Path.GetFileName(fileName)} {failure}")
             If failure = "" Then Return logFile.LogItems
-            result.FailMessage &= $"{day:yyyy-MM-dd}: {failure}. "
+            result.FailMessage &= $"{fileName} {failure}. "
             Return Nothing
         End Function
 
