@@ -154,8 +154,8 @@ Namespace MyriadDatabaseCore6
 
         ''' <summary>
         ''' Deletes the item's files (every file of its title in the media folder) and then its
-        ''' row. False when the id holds no item, or a file can't be deleted: the row then stays,
-        ''' so the item can still be found and deleted again.
+        ''' row and attributes. False when the id holds no item, or a file can't be deleted: the
+        ''' row then stays, so the item can still be found and deleted again.
         ''' </summary>
         Public Async Function DeleteItemAsync(mediaId As Integer, progress As ProgressClass, silentMode As Boolean) As Task(Of Boolean)
             Try
@@ -166,7 +166,7 @@ Namespace MyriadDatabaseCore6
                     Next
                 End If
                 Using connection As SqlConnection = _Database.OpenConnection()
-                    Await ExecuteAsync(connection, "DELETE FROM Media WHERE MediaId = @id", "@id", mediaId)
+                    Await ExecuteAsync(connection, "DELETE FROM ItemAttributes WHERE MediaId = @id; DELETE FROM Media WHERE MediaId = @id", "@id", mediaId)
                 End Using
                 progress?.CurrentAction?.SetProgress(1, 1)
                 Return True
