@@ -6,7 +6,7 @@ Imports System.IO.Compression
 ''' </summary>
 Public Class MediaItemTests
 
-    Private Shared Function MediaFolder(system As TestSystem) As String
+    Friend Shared Function MediaFolder(system As TestSystem) As String
         Return Path.Combine(system.Home, ".local", "share", "GaldeLio", "Media", "Playout1")
     End Function
 
@@ -14,7 +14,7 @@ Public Class MediaItemTests
     ''' A tone of the given length in seconds, with title and artist tags, in the format of the
     ''' file name's extension.
     ''' </summary>
-    Private Shared Function MakeAudio(system As TestSystem, name As String, seconds As Integer, title As String, artist As String) As String
+    Friend Shared Function MakeAudio(system As TestSystem, name As String, seconds As Integer, title As String, artist As String) As String
         Dim fileName As String = Path.Combine(system.Home, name)
         RunTool("ffmpeg", $"-v error -y -f lavfi -i sine=duration={seconds} -metadata title=""{title}"" -metadata artist=""{artist}"" ""{fileName}""")
         Return fileName

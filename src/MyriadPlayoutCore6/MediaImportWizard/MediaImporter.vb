@@ -90,13 +90,14 @@ Namespace MyriadPlayoutCore6.MediaImportWizard
         ''' <summary>Each item's progress goes to ItemProgress's current action rather than a new one of its own.</summary>
         Public Property UseExistingItemProgress As Boolean
         Public Property TotalImportProgress As ProgressClass
+        ''' <summary>The list file gives each file its media id; there is no other way here.</summary>
         Public Property MediaAllocationType As MediaIdAllocationEnum = MediaIdAllocationEnum.UseListOfMediaIds
         Public Property ConvertAudioType As ConvertAudioTypeEnum
-        ''' <summary>Chevrons in titles and artists become round brackets (the playout's texts use chevrons as markup).</summary>
+        ''' <summary>Chevrons (&lt; &gt;) in the items' titles and artists become round brackets.</summary>
         Public Property SanitiseTitleArtistChevrons As Boolean
         Public Property NormalisationMode As NormalisationModeEnum
         Public Property OverwriteMode As OverwriteModeEnum
-        ''' <summary>New items get ItemType; without it they are songs and replacing items keep their type.</summary>
+        ''' <summary>Every imported item gets ItemType; without it a new item is a song and a replaced one keeps its type.</summary>
         Public Property SetItemType As Boolean
         Public Property ItemType As MediaItemTypes
         Public ReadOnly Property ImportItems As New List(Of MediaImportItem)
@@ -122,7 +123,7 @@ Namespace MyriadPlayoutCore6.MediaImportWizard
 
         ''' <summary>
         ''' Adds the files named in the list files. A line is a media file and its media id,
-        ''' separated by the line's last comma, e.g. "Adverts\Car Sale.mp3, 1000"; a relative file is
+        ''' separated by the line's last comma, e.g. "Adverts/Car Sale.mp3, 1000"; a relative file is
         ''' found from the list file's folder, blank lines are passed over. A line that can't be
         ''' imported (no file or id, an id out of range or listed before, a missing file) is added
         ''' as Failed with its reason. The result is the number of items added as Pending.
@@ -207,25 +208,27 @@ Namespace MyriadPlayoutCore6.MediaImportWizard
 
         ''' <summary>
         ''' Imports the pending items, each as one item of the media library (an item chosen to be
-        ''' replaced is deleted first, files and all). A failed item is marked Failed with its reason
-        ''' and the rest go on. The result is the number imported or replaced.
+        ''' replaced is deleted first, files and all, as ImportMediaFile does). A failed item is
+        ''' marked Failed with its reason and the rest go on, so the result is never a failure: it
+        ''' is the number imported or replaced.
         ''' </summary>
         Public Async Function RunImportAsync(items As List(Of MediaImportItem), silentMode As Boolean) As Task(Of IntegerResult)
             Dim pending As List(Of MediaImportItem) = items.Where(Function(i) i.Status = MediaImportItem.StatusEnum.Pending).ToList
             Dim total As ProgressItem = TotalImportProgress?.AddAction($"Importing {pending.Count} media files")
             Dim done As Integer = 0
-            Try
-                For Each item As MediaImportItem In pending
-                    Dim action As ProgressItem = If(UseExistingItemProgress, ItemProgress?.CurrentAction,
-                        ItemProgress?.AddAction(String.Format(GeneralResources.ImportingFileValueIntoValueText, item.ResolvedMediaFile, item.DestSettings.MediaId)))
+            For Each item As MediaImportItem In pending
+                Dim action As ProgressItem = If(UseExistingItemProgress, ItemProgress?.CurrentAction,
+                    ItemProgress?.AddAction(String.Format(GeneralResources.ImportingFileValueIntoValueText, item.ResolvedMediaFile, item.DestSettings.MediaId)))
+                Try
                     Await ImportItemAsync(item, silentMode)
-                    If item.Status <> MediaImportItem.StatusEnum.Failed Then done += 1
-                    If Not UseExistingItemProgress Then action?.SetProgress(1, 1)
-                    total?.SetProgress(pending.IndexOf(item) + 1, pending.Count)
-                Next
-            Catch ex As Exception
-                Return New IntegerResult(done) With {.FailMessage = ReportError("importing the media files", ex, silentMode), .Exception = ex}
-            End Try
+                Catch ex As Exception
+                    item.Status = MediaImportItem.StatusEnum.Failed
+                    item.Message = ReportError($"importing {item.ResolvedMediaFile} into media id {item.DestSettings.MediaId}", ex, silentMode)
+                End Try
+                If item.Status <> MediaImportItem.StatusEnum.Failed Then done += 1
+                If Not UseExistingItemProgress Then action?.SetProgress(1, 1)
+                total?.SetProgress(pending.IndexOf(item) + 1, pending.Count)
+            Next
             Return New IntegerResult(done)
         End Function
 
