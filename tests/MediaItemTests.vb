@@ -6,7 +6,7 @@ Imports System.IO.Compression
 ''' </summary>
 Public Class MediaItemTests
 
-    Private Shared Function MediaFolder(system As TestSystem) As String
+    Friend Shared Function MediaFolder(system As TestSystem) As String
         Return Path.Combine(system.Home, ".local", "share", "GaldeLio", "Media", "Playout1")
     End Function
 
@@ -14,7 +14,7 @@ Public Class MediaItemTests
     ''' A tone of the given length in seconds, with title and artist tags, in the format of the
     ''' file name's extension.
     ''' </summary>
-    Private Shared Function MakeAudio(system As TestSystem, name As String, seconds As Integer, title As String, artist As String) As String
+    Friend Shared Function MakeAudio(system As TestSystem, name As String, seconds As Integer, title As String, artist As String) As String
         Dim fileName As String = Path.Combine(system.Home, name)
         RunTool("ffmpeg", $"-v error -y -f lavfi -i sine=duration={seconds} -metadata title=""{title}"" -metadata artist=""{artist}"" ""{fileName}""")
         Return fileName
@@ -24,7 +24,7 @@ Public Class MediaItemTests
         Return RunTool("ffprobe", $"-v error -show_entries format=format_name,bit_rate -of compact ""{fileName}""")
     End Function
 
-    Private Shared Function RunTool(tool As String, arguments As String) As String
+    Friend Shared Function RunTool(tool As String, arguments As String) As String
         Using process As Process = Process.Start(New ProcessStartInfo(tool, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
             Dim output As String = process.StandardOutput.ReadToEnd()
             process.WaitForExit()
@@ -36,7 +36,7 @@ Public Class MediaItemTests
         Return system.Query("Playout1", "SELECT Title, Artist, LengthMs, MediaLocation, ImageFile, ExternalReference FROM Media WHERE MediaId = @id", "@id", mediaId).SingleOrDefault
     End Function
 
-    Private Shared Sub Import(system As TestSystem, fileName As String, mediaId As Integer)
+    Friend Shared Sub Import(system As TestSystem, fileName As String, mediaId As Integer)
         Assert.Contains("Result: Success", system.Run("/action=ImportMediaFile", $"/filename={fileName}", $"/mediaId={mediaId}", "/silent").Output)
     End Sub
 

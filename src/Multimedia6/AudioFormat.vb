@@ -4,7 +4,8 @@ Imports Newtonsoft.Json.Linq
 Namespace Multimedia6
 
     ''' <summary>
-    ''' An audio file format: its type and, for compressed types, the bit rate in kbps.
+    ''' An audio file format: its type and, for compressed types, the bit rate in kbps; channels
+    ''' and sample rate (Hz) when they are fixed (0: as the source has them).
     ''' </summary>
     Public Class AudioFormat
         Public Enum FormatTypeEnum
@@ -19,6 +20,8 @@ Namespace Multimedia6
 
         Public Property FormatType As FormatTypeEnum
         Public Property BitRate As Integer
+        Public Property Channels As Integer
+        Public Property SampleRate As Integer
     End Class
 
     ''' <summary>
@@ -73,12 +76,14 @@ Namespace Multimedia6
         End Function
 
         ''' <summary>
-        ''' Writes source to destination in the format its extension names, at the format's bit rate
-        ''' when it has one; the tags go with it.
+        ''' Writes source to destination in the format its extension names, at the format's bit rate,
+        ''' channels and sample rate when it has them; the tags go with it.
         ''' </summary>
         Public Sub ConvertAudioFile(source As String, destination As String, format As AudioFormat)
-            Dim bitRate As String = If(format?.BitRate > 0, $"-b:a {format.BitRate}k ", "")
-            RunTool("ffmpeg", $"-nostdin -v error -y -i ""{source}"" -vn {bitRate}""{destination}""")
+            Dim options As String = If(format?.BitRate > 0, $"-b:a {format.BitRate}k ", "")
+            If format?.Channels > 0 Then options &= $"-ac {format.Channels} "
+            If format?.SampleRate > 0 Then options &= $"-ar {format.SampleRate} "
+            RunTool("ffmpeg", $"-nostdin -v error -y -i ""{source}"" -vn {options}""{destination}""")
         End Sub
 
         ''' <summary>

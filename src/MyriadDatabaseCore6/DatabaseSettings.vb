@@ -57,6 +57,10 @@ Namespace MyriadDatabaseCore6
             Public Property PrimaryAudioFormat As New Multimedia6.AudioFormat With {.FormatType = Multimedia6.AudioFormat.FormatTypeEnum.Wav}
             ''' <summary>The folder of the media files; "" for the default (see MyriadMedia.MediaFolder).</summary>
             Public Property MediaFolder As String = ""
+            ''' <summary>The folder of the items' previews; "" for the default (see MyriadMedia.PreviewsFolder).</summary>
+            Public Property PreviewsFolder As String = ""
+            ''' <summary>A preview is a small copy for listening over a slow link: mono 22 kHz MP3 at 32 kbps.</summary>
+            Public Property PreviewAudioFormat As New Multimedia6.AudioFormat With {.FormatType = Multimedia6.AudioFormat.FormatTypeEnum.Mp3, .BitRate = 32, .Channels = 1, .SampleRate = 22050}
 
             ''' <summary>
             ''' The title (no folder, no extension) an exported item's file is named with:

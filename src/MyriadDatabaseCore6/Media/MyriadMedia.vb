@@ -73,6 +73,17 @@ Namespace MyriadDatabaseCore6
         End Property
 
         ''' <summary>
+        ''' The folder of the items' preview files: the Media settings' PreviewsFolder, or by default
+        ''' Previews in the media folder.
+        ''' </summary>
+        Public ReadOnly Property PreviewsFolder As String
+            Get
+                Dim folder As String = _Database.DatabaseSettings.Media.PreviewsFolder
+                Return If(folder > "", folder, Path.Combine(MediaFolder, "Previews"))
+            End Get
+        End Property
+
+        ''' <summary>
         ''' The file title (no folder, no extension) of a media id's files, e.g. 01000: the id
         ''' padded so that the folder lists in id order.
         ''' </summary>
