@@ -22,7 +22,7 @@ Public Class PreviewTests
             Assert.Contains("sample_rate=22050|channels=1|bit_rate=32000", MediaItemTests.RunTool("ffprobe", $"-v error -show_entries stream=sample_rate,channels,bit_rate -of compact ""{preview}"""))
 
             Assert.Contains("Previews up to date: 3" & vbLf & "Previews created: 0", Previews(system, "/startMediaId=1", "/endMediaId=1000").Output)
-            ' The same file again: the stored copy keeps the old file time.
+            ' The same file again: stored anew, though the source's file time is old.
             MediaItemTests.Import(system, wav, 2)
             Assert.Contains("Previews up to date: 2" & vbLf & "Previews created: 1", Previews(system, "/startMediaId=1", "/endMediaId=1000").Output)
 

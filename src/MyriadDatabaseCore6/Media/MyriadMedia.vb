@@ -217,6 +217,9 @@ Namespace MyriadDatabaseCore6
                     Directory.CreateDirectory(MediaFolder)
                     If GetAudioFormatTypeFromFileExtension(fileName) = primary.FormatType Then
                         File.Copy(fileName, item.MediaLocation, True)
+                        ' A copy keeps its source's file time, but the stored file's should tell when it was
+                        ' stored, so that previews older than it are made again.
+                        File.SetLastWriteTimeUtc(item.MediaLocation, Date.UtcNow)
                     Else
                         ConvertAudioFile(fileName, item.MediaLocation, primary)
                         ' A compressed source's length is an estimate; the converted file's is exact.

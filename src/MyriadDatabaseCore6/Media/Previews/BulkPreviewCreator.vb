@@ -46,10 +46,7 @@ Namespace MyriadDatabaseCore6.Media.Previews
                 If CurrentProgress IsNot Nothing Then CurrentProgress.Caption = item.ToString
                 Dim preview As String = Path.Combine(folder, MyriadMedia.GetMediaItemFileTitle(item.MediaId) & GetFileExtension(format.FormatType))
                 If File.Exists(item.MediaLocation) Then
-                    ' A stored copy keeps its source's file time, so the item's edited time is what
-                    ' tells that its audio was imported again.
-                    Dim audioTimeUtc As Date = {File.GetLastWriteTimeUtc(item.MediaLocation), item.EditedDateUtc}.Max
-                    If File.Exists(preview) AndAlso File.GetLastWriteTimeUtc(preview) > audioTimeUtc Then
+                    If File.Exists(preview) AndAlso File.GetLastWriteTimeUtc(preview) > File.GetLastWriteTimeUtc(item.MediaLocation) Then
                         result.FilesUpToDate += 1
                     Else
                         Try
