@@ -43,7 +43,8 @@ Namespace MyriadDatabaseCore6
         ''' <summary>
         ''' What the connection's database is (a list, for a server that holds several in one);
         ''' only those of databaseType when one is given. A database that doesn't describe itself
-        ''' is Unknown.
+        ''' is an older media database (AutoTrackMedia) when it has Songs and Links tables, else
+        ''' Unknown.
         ''' </summary>
         Public Shared Function ReadDatabaseDescriptions(connection As SqlConnection, databaseType As DatabaseDescription.DatabaseTypeEnum?, silentMode As Boolean) As List(Of DatabaseDescription)
             Dim descriptions As List(Of DatabaseDescription)
@@ -51,9 +52,19 @@ Namespace MyriadDatabaseCore6
                 descriptions = ReadAsync(connection, "SELECT DatabaseType, Version FROM DatabaseDescription",
                                          Function(r) New DatabaseDescription With {.DBName = connection.Database, .DatabaseType = CType(r.GetInt32(0), DatabaseDescription.DatabaseTypeEnum), .Version = r.GetInt32(1)}).GetAwaiter.GetResult()
             Catch ex As SqlException
-                descriptions = New List(Of DatabaseDescription) From {New DatabaseDescription With {.DBName = connection.Database}}
+                descriptions = New List(Of DatabaseDescription) From {New DatabaseDescription With {.DBName = connection.Database,
+                    .DatabaseType = If(HasSongsAndLinks(connection), DatabaseDescription.DatabaseTypeEnum.AutoTrackMedia, DatabaseDescription.DatabaseTypeEnum.Unknown)}}
             End Try
             Return descriptions.Where(Function(d) Not databaseType.HasValue OrElse d.DatabaseType = databaseType.Value).ToList
+        End Function
+
+        Private Shared Function HasSongsAndLinks(connection As SqlConnection) As Boolean
+            Try
+                ReadAsync(connection, "SELECT 1 FROM Songs WHERE 1 = 0 UNION ALL SELECT 1 FROM Links WHERE 1 = 0", Function(r) 0).GetAwaiter.GetResult()
+                Return True
+            Catch ex As SqlException
+                Return False
+            End Try
         End Function
 
         Private Shared Function ReadDatabaseNames(connectionString As String) As List(Of String)
@@ -66,8 +77,21 @@ Namespace MyriadDatabaseCore6
 
     Public NotInheritable Class DatabaseMethods
 
-        Public Shared Function ExecuteReaderRetryAsync(command As SqlCommand, retries As Integer, delayMilliseconds As Integer) As Task(Of SqlDataReader)
-            Throw New NotImplementedException()
+        ''' <summary>
+        ''' Runs the command's query, trying again after delayMilliseconds when the server fails it
+        ''' (e.g. a deadlock or a timeout), up to retries tries in all; the last failure is thrown.
+        ''' </summary>
+        Public Shared Async Function ExecuteReaderRetryAsync(command As SqlCommand, retries As Integer, delayMilliseconds As Integer) As Task(Of SqlDataReader)
+            Dim attempt As Integer = 1
+            Do
+                Try
+                    Return Await command.ExecuteReaderAsync()
+                Catch ex As SqlException When attempt < retries
+                    ___BRDebug.Append($"query failed (try {attempt} of {retries}): {ex.Message}")
+                End Try
+                attempt += 1
+                Await Task.Delay(delayMilliseconds)
+            Loop
         End Function
 
     End Class

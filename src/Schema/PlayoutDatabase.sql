@@ -43,6 +43,8 @@ CREATE TABLE History (
 GO
 -- Media items; each one's audio (and image) are files in the media folder named from MediaId.
 -- Dates are UTC; ExpiryDateUtc NULL means the item never expires. ContentExists: 0 unknown, 1 yes, 2 no.
+-- RunStartDateUtc/RunEndDateUtc (NULL: no limit) bound when the item may be played; HourRestrictions
+-- is kept as imported; Copyright holds the copyright fields as JSON, e.g. {"ISRC":"..."}.
 CREATE TABLE Media (
     MediaId INT NOT NULL PRIMARY KEY,
     ItemType INT NOT NULL,
@@ -55,7 +57,16 @@ CREATE TABLE Media (
     EditedDateUtc DATETIME NOT NULL,
     ExpiryDateUtc DATETIME,
     ContentExists INT NOT NULL,
-    ImageFile NVARCHAR(MAX))
+    ImageFile NVARCHAR(MAX),
+    Album NVARCHAR(200),
+    Description NVARCHAR(MAX),
+    DisplayAs NVARCHAR(200),
+    Year INT NOT NULL DEFAULT 0,
+    IsSweeper BIT NOT NULL DEFAULT 0,
+    RunStartDateUtc DATETIME,
+    RunEndDateUtc DATETIME,
+    HourRestrictions NVARCHAR(200),
+    Copyright NVARCHAR(MAX))
 GO
 CREATE INDEX IX_Media_ExternalReference ON Media (ExternalReference)
 GO

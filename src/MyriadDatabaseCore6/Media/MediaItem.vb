@@ -66,6 +66,16 @@ Namespace MyriadDatabaseCore6
         Public Property ExpiryDateUtc As Date?
         Public Property ContentExists As ContentExistsEnum
         Public Property ImageFile As String = ""
+        Public Property Album As String = ""
+        Public Property Description As String = ""
+        Public Property DisplayAs As String = ""
+        Public Property Year As Integer
+        Public Property IsSweeper As Boolean
+        Public Property RunStartDateUtc As Date?
+        Public Property RunEndDateUtc As Date?
+        Public Property HourRestrictions As String = ""
+        ''' <summary>The copyright fields by name, e.g. ISRC, Composer, Publisher.</summary>
+        Public Property Copyright As New Dictionary(Of String, String)
         Public Property Attributes As New List(Of ItemAttribute)
 
         Public Overrides Function ToString() As String

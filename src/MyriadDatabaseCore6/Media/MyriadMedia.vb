@@ -114,7 +114,9 @@ Namespace MyriadDatabaseCore6
             Return {"@MediaId", item.MediaId, "@ItemType", CInt(item.ItemType), "@Title", item.Title, "@Artist", item.Artist,
                     "@ExternalReference", item.ExternalReference, "@MediaLocation", item.MediaLocation, "@LengthMs", CInt(item.Length.TotalMilliseconds),
                     "@AddedDateUtc", item.AddedDateUtc, "@EditedDateUtc", item.EditedDateUtc, "@ExpiryDateUtc", item.ExpiryDateUtc,
-                    "@ContentExists", CInt(item.ContentExists), "@ImageFile", item.ImageFile}
+                    "@ContentExists", CInt(item.ContentExists), "@ImageFile", item.ImageFile,
+                    "@Album", item.Album, "@Description", item.Description, "@DisplayAs", item.DisplayAs, "@Year", item.Year, "@IsSweeper", item.IsSweeper,
+                    "@RunStartDateUtc", item.RunStartDateUtc, "@RunEndDateUtc", item.RunEndDateUtc, "@HourRestrictions", item.HourRestrictions, "@Copyright", JsonConvert.SerializeObject(item.Copyright)}
         End Function
 
         ''' <summary>
@@ -125,7 +127,10 @@ Namespace MyriadDatabaseCore6
                 .Title = SafeItem(r, "Title", ""), .Artist = SafeItem(r, "Artist", ""), .ExternalReference = SafeItem(r, "ExternalReference", ""),
                 .MediaLocation = SafeItem(r, "MediaLocation", ""), .Length = TimeSpan.FromMilliseconds(CInt(r("LengthMs"))),
                 .AddedDateUtc = CDate(r("AddedDateUtc")), .EditedDateUtc = CDate(r("EditedDateUtc")), .ExpiryDateUtc = SafeItem(Of Date?)(r, "ExpiryDateUtc", Nothing),
-                .ContentExists = CType(CInt(r("ContentExists")), ContentExistsEnum), .ImageFile = SafeItem(r, "ImageFile", "")}
+                .ContentExists = CType(CInt(r("ContentExists")), ContentExistsEnum), .ImageFile = SafeItem(r, "ImageFile", ""),
+                .Album = SafeItem(r, "Album", ""), .Description = SafeItem(r, "Description", ""), .DisplayAs = SafeItem(r, "DisplayAs", ""), .Year = CInt(r("Year")), .IsSweeper = CBool(r("IsSweeper")),
+                .RunStartDateUtc = SafeItem(Of Date?)(r, "RunStartDateUtc", Nothing), .RunEndDateUtc = SafeItem(Of Date?)(r, "RunEndDateUtc", Nothing), .HourRestrictions = SafeItem(r, "HourRestrictions", ""),
+                .Copyright = If(JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(SafeItem(r, "Copyright", "")), New Dictionary(Of String, String))}
         End Function
 
         ''' <summary>
