@@ -24,7 +24,7 @@ Public Class MediaItemTests
         Return RunTool("ffprobe", $"-v error -show_entries format=format_name,bit_rate -of compact ""{fileName}""")
     End Function
 
-    Private Shared Function RunTool(tool As String, arguments As String) As String
+    Friend Shared Function RunTool(tool As String, arguments As String) As String
         Using process As Process = Process.Start(New ProcessStartInfo(tool, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True})
             Dim output As String = process.StandardOutput.ReadToEnd()
             process.WaitForExit()
@@ -36,7 +36,7 @@ Public Class MediaItemTests
         Return system.Query("Playout1", "SELECT Title, Artist, LengthMs, MediaLocation, ImageFile, ExternalReference FROM Media WHERE MediaId = @id", "@id", mediaId).SingleOrDefault
     End Function
 
-    Private Shared Sub Import(system As TestSystem, fileName As String, mediaId As Integer)
+    Friend Shared Sub Import(system As TestSystem, fileName As String, mediaId As Integer)
         Assert.Contains("Result: Success", system.Run("/action=ImportMediaFile", $"/filename={fileName}", $"/mediaId={mediaId}", "/silent").Output)
     End Sub
 

@@ -73,6 +73,17 @@ Namespace MyriadDatabaseCore6
         End Property
 
         ''' <summary>
+        ''' The folder of the items' preview files: the Media settings' PreviewsFolder, or by default
+        ''' Previews in the media folder.
+        ''' </summary>
+        Public ReadOnly Property PreviewsFolder As String
+            Get
+                Dim folder As String = _Database.DatabaseSettings.Media.PreviewsFolder
+                Return If(folder > "", folder, Path.Combine(MediaFolder, "Previews"))
+            End Get
+        End Property
+
+        ''' <summary>
         ''' The file title (no folder, no extension) of a media id's files, e.g. 01000: the id
         ''' padded so that the folder lists in id order.
         ''' </summary>
@@ -103,7 +114,9 @@ Namespace MyriadDatabaseCore6
             Return {"@MediaId", item.MediaId, "@ItemType", CInt(item.ItemType), "@Title", item.Title, "@Artist", item.Artist,
                     "@ExternalReference", item.ExternalReference, "@MediaLocation", item.MediaLocation, "@LengthMs", CInt(item.Length.TotalMilliseconds),
                     "@AddedDateUtc", item.AddedDateUtc, "@EditedDateUtc", item.EditedDateUtc, "@ExpiryDateUtc", item.ExpiryDateUtc,
-                    "@ContentExists", CInt(item.ContentExists), "@ImageFile", item.ImageFile}
+                    "@ContentExists", CInt(item.ContentExists), "@ImageFile", item.ImageFile,
+                    "@Album", item.Album, "@Description", item.Description, "@DisplayAs", item.DisplayAs, "@Year", item.Year, "@IsSweeper", item.IsSweeper,
+                    "@RunStartDateUtc", item.RunStartDateUtc, "@RunEndDateUtc", item.RunEndDateUtc, "@HourRestrictions", item.HourRestrictions, "@Copyright", JsonConvert.SerializeObject(item.Copyright)}
         End Function
 
         ''' <summary>
@@ -114,7 +127,10 @@ Namespace MyriadDatabaseCore6
                 .Title = SafeItem(r, "Title", ""), .Artist = SafeItem(r, "Artist", ""), .ExternalReference = SafeItem(r, "ExternalReference", ""),
                 .MediaLocation = SafeItem(r, "MediaLocation", ""), .Length = TimeSpan.FromMilliseconds(CInt(r("LengthMs"))),
                 .AddedDateUtc = CDate(r("AddedDateUtc")), .EditedDateUtc = CDate(r("EditedDateUtc")), .ExpiryDateUtc = SafeItem(Of Date?)(r, "ExpiryDateUtc", Nothing),
-                .ContentExists = CType(CInt(r("ContentExists")), ContentExistsEnum), .ImageFile = SafeItem(r, "ImageFile", "")}
+                .ContentExists = CType(CInt(r("ContentExists")), ContentExistsEnum), .ImageFile = SafeItem(r, "ImageFile", ""),
+                .Album = SafeItem(r, "Album", ""), .Description = SafeItem(r, "Description", ""), .DisplayAs = SafeItem(r, "DisplayAs", ""), .Year = CInt(r("Year")), .IsSweeper = CBool(r("IsSweeper")),
+                .RunStartDateUtc = SafeItem(Of Date?)(r, "RunStartDateUtc", Nothing), .RunEndDateUtc = SafeItem(Of Date?)(r, "RunEndDateUtc", Nothing), .HourRestrictions = SafeItem(r, "HourRestrictions", ""),
+                .Copyright = If(JsonConvert.DeserializeObject(Of Dictionary(Of String, String))(SafeItem(r, "Copyright", "")), New Dictionary(Of String, String))}
         End Function
 
         ''' <summary>
@@ -206,6 +222,9 @@ Namespace MyriadDatabaseCore6
                     Directory.CreateDirectory(MediaFolder)
                     If GetAudioFormatTypeFromFileExtension(fileName) = primary.FormatType Then
                         File.Copy(fileName, item.MediaLocation, True)
+                        ' A copy keeps its source's file time, but the stored file's should tell when it was
+                        ' stored, so that previews older than it are made again.
+                        File.SetLastWriteTimeUtc(item.MediaLocation, Date.UtcNow)
                     Else
                         ConvertAudioFile(fileName, item.MediaLocation, primary)
                         ' A compressed source's length is an estimate; the converted file's is exact.
