@@ -95,3 +95,13 @@ CREATE TABLE LogItems (
     AdvertsMerged BIT NOT NULL DEFAULT 0,
     PRIMARY KEY (StationId, ItemSequence))
 GO
+-- A station's scheduling presets: named sets of choices for ScheduleLog; the one with IsDefault is
+-- used when none is named or the named one isn't there. EmptyHoursOnly: hours that hold items are
+-- kept, otherwise every hour of the range is scheduled anew.
+CREATE TABLE SchedulePresets (
+    StationId INT NOT NULL,
+    PresetName NVARCHAR(100) NOT NULL,
+    IsDefault BIT NOT NULL DEFAULT 0,
+    EmptyHoursOnly BIT NOT NULL DEFAULT 1,
+    PRIMARY KEY (StationId, PresetName))
+GO
