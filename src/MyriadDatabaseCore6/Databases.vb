@@ -110,10 +110,6 @@ Namespace MyriadDatabaseCore6
             Await settings.WriteGroupsAsync()
         End Function
 
-        Public Shared Function RunDatabaseMaintenanceOnConnectionAsync(connection As SqlConnection, minimumPages As Integer?, rebuildPercentage As Integer?, reorganisePercentage As Integer?) As Task(Of StringResult)
-            Throw New NotImplementedException()
-        End Function
-
     End Class
 
 End Namespace

@@ -49,6 +49,10 @@ Public Class Session
     Private Conn As SqliteConnection
 
     ' The ordered rewrites from T-SQL to SQLite; they see the statement with its literals masked.
+    ' Index maintenance: ALTER INDEX ... REBUILD/REORGANIZE is REINDEX; the catalogue views come from sqlite_schema
+    ' (object and index ids are root pages), and index_physical_stats from the dbstat table: page_count counts the
+    ' leaf pages, avg_fragmentation_in_percent those (in key order) not following the one before on disk.
+    ' The database master key is the table sys_master_key in the database's file; its password is not kept.
     Private Shared ReadOnly Rewrites As String(,) = {
         {"\[?\b(BIG)?INT\]?\s+IDENTITY\s*\(\s*\d+\s*,\s*\d+\s*\)(\s+NOT\s+NULL)?\s+PRIMARY\s+KEY", "INTEGER PRIMARY KEY AUTOINCREMENT"},
         {"\b(N?VARCHAR|VARBINARY)\s*\(\s*MAX\s*\)", "$1"},
@@ -57,7 +61,16 @@ Public Class Session
         {"\bSCOPE_IDENTITY\s*\(\s*\)|@@IDENTITY\b", "last_insert_rowid()"},
         {"\bISNULL\s*\(", "IFNULL("},
         {"\bLEN\s*\(", "LENGTH("},
-        {"\b(master\.)?sys\.databases\b", "temp.sys_databases"}}
+        {"\b(master\.)?sys\.databases\b", "temp.sys_databases"},
+        {"^ALTER\s+INDEX\s+(\S+)\s+ON\s+\S+\s+(REBUILD|REORGANIZE)\b[\s\S]*", "REINDEX $1"},
+        {"^CREATE\s+MASTER\s+KEY\b[\s\S]*", "CREATE TABLE sys_master_key (CreatedUtc DATETIME)"},
+        {"\bsys\.symmetric_keys\b", "(SELECT '##MS_DatabaseMasterKey##' AS name FROM sqlite_schema WHERE name = 'sys_master_key')"},
+        {"\bsys\.tables\b", "(SELECT rootpage AS object_id, name FROM sqlite_schema WHERE type = 'table')"},
+        {"\bsys\.indexes\b", "(SELECT t.rootpage AS object_id, x.rootpage AS index_id, x.name FROM sqlite_schema x JOIN sqlite_schema t ON t.name = x.tbl_name AND t.type = 'table' WHERE x.type = 'index')"},
+        {"\bsys\.dm_db_index_physical_stats\s*\((?:[^()]|\([^()]*\))*\)",
+         "(SELECT t.rootpage AS object_id, x.rootpage AS index_id, 'IN_ROW_DATA' AS alloc_unit_type_desc, COUNT(*) AS page_count, 100.0 * TOTAL(d.pageno <> d.prev + 1) / COUNT(*) AS avg_fragmentation_in_percent " &
+         "FROM (SELECT name, pageno, LAG(pageno) OVER (PARTITION BY name ORDER BY path) AS prev FROM dbstat WHERE pagetype = 'leaf') d " &
+         "JOIN sqlite_schema x ON x.name = d.name JOIN sqlite_schema t ON t.name = x.tbl_name AND t.type = 'table' GROUP BY d.name)"}}
 
     Public Sub New(folder As String, database As String, create As Boolean)
         Me.Folder = folder
