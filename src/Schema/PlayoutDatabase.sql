@@ -95,3 +95,16 @@ CREATE TABLE LogItems (
     AdvertsMerged BIT NOT NULL DEFAULT 0,
     PRIMARY KEY (StationId, ItemSequence))
 GO
+-- Adverts that a station's own scheduler places (Scheduling.ScheduleAdverts): the advert's media
+-- item plays PlaysPerDay times a day from FirstDay to LastDay, in the hours FirstHour to LastHour
+-- (local time, both included).
+CREATE TABLE AdvertBookings (
+    BookingId INT IDENTITY(1,1) PRIMARY KEY,
+    StationId INT NOT NULL,
+    MediaId INT NOT NULL,
+    FirstDay DATETIME NOT NULL,
+    LastDay DATETIME NOT NULL,
+    FirstHour INT NOT NULL DEFAULT 0,
+    LastHour INT NOT NULL DEFAULT 23,
+    PlaysPerDay INT NOT NULL)
+GO

@@ -26,6 +26,7 @@ Namespace MyriadDatabaseCore6
                 Dim json As String = CStr(ScalarAsync(connection, "SELECT Value FROM Settings WHERE StationId = @station AND Name = @name", "@station", stationId, "@name", SettingName).GetAwaiter.GetResult())
                 If json > "" Then JsonConvert.PopulateObject(json, settings)
             End Using
+            ReadByStation(stationId) = settings
             Return settings
         End Function
 
