@@ -41,4 +41,14 @@ if printf '%s\n' "$@" | grep -qi '^/AzureStation='; then
     fi
 fi
 
+# The AI voice link actions also get the AI voice stand-in (stubs/AiVoice) on 127.0.0.1:14350, where
+# a station's AiVoice settings look for the service by default.
+if printf '%s\n' "$@" | grep -qi '^/action=GenerateAiVoiceLink'; then
+    dotnet build "$here/stubs/AiVoice/AiVoice.vbproj" -nologo -v q >/dev/null || exit 1
+    if ! (exec 3<>/dev/tcp/127.0.0.1/14350) 2>/dev/null; then
+        nohup mono "$here/stubs/AiVoice/bin/Debug/net48/AiVoice.exe" --port 14350 >"$data/aivoice.log" 2>&1 &
+        for _ in $(seq 50); do (exec 3<>/dev/tcp/127.0.0.1/14350) 2>/dev/null && break; sleep 0.1; done
+    fi
+fi
+
 exec mono "$here/src/bin/Debug/net48/GaldeLio.exe" "$@"

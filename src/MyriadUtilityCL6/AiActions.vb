@@ -35,9 +35,11 @@ Module AiActions
 			End If
 
 			' Val returns 0 for a missing or non-numeric argument, so that case is rejected by the
-			' check below. Val reads leading digits only, so "12abc" gives 12, and CInt rounds, so
+			' check below. Val reads leading digits only, so "12abc" gives 12, and CLng rounds, so
 			' "3.7" gives 4.
-			Dim logReference = CInt(Val(GetArgStringSection(Environment.GetCommandLineArgs(), "/logReference")))
+			' Mended: CLng, not CInt, as a log reference is an item sequence (yyyyMMddHH * 10000 +
+			' index), beyond Integer, and the task takes a Long.
+			Dim logReference = CLng(Val(GetArgStringSection(Environment.GetCommandLineArgs(), "/logReference")))
 			If logReference <= 0 Then
 				Console.ForegroundColor = ConsoleColor.Red
 				Console.WriteLine(PlayoutStringResources.NoCmdLineLogReferenceSuppliedText)
@@ -72,6 +74,9 @@ Module AiActions
 
 					'Send a message to tell the connected clients that the AI voice link was generated...
 
+					' Mended: the provider is made only on the /AzureStation path, so it is Nothing
+					' when running from a local profile and there is no one to tell.
+					If AzureMessagingProvider IsNot Nothing Then
 					Select Case taskParams.GenerateMode
 
 						Case GenerateAiVoiceLinksMyriadTask.GenerateAiVoiceLinksTaskParams.GenerateModeEnum.LogItem
@@ -96,6 +101,7 @@ Module AiActions
 							Await AzureMessagingProvider.SendTopicMessageAsync(TopicOut, cMsg)
 
 					End Select
+					End If
 					Console.ForegroundColor = ConsoleColor.Green
 					Console.WriteLine(PlayoutStringResources.AIVoiceLinkGenerationCompleteText)
 					Console.ResetColor()
