@@ -57,6 +57,19 @@ Public Class AzureTests
             Assert.Equal(-1, result.ExitCode)
             Assert.Contains("Database Maintenance is not needed when running in Microsoft Azure.", result.Output)
             Assert.Equal({"Utility1"}, File.ReadAllLines(Path.Combine(azure.Data, "topics", "DatabaseMaintenance-0.subscriptions")))
+
+            ' A log change made here goes to the station's topic.
+            Dim hourUtc As New Date(2024, 3, 1, 10, 0, 0, DateTimeKind.Utc)
+            system.Execute("Playout1", "INSERT INTO LogItems (StationId, ItemSequence, ItemType, ReferenceDateTimeUtc) VALUES (1, @sequence, 5, @hour)",
+                           "@sequence", GaldeLio.MyriadDatabaseCore6.MyriadLog.GetSequenceWithHourStartIndex(hourUtc), "@hour", hourUtc)
+            Dim hourLocal As String = hourUtc.ToLocalTime.ToString("yyyy-MM-ddTHH:mm:ss")
+            result = system.Run("/AzureStation=Station1", "/action=RemoveLog", $"/startdate={hourLocal}", $"/enddate={hourLocal}", "/StationId=1", "/silent")
+
+            Assert.Equal(0, result.ExitCode)
+            Assert.Empty(system.Query("Playout1", "SELECT * FROM LogItems"))
+            Dim message As String = File.ReadAllLines(Path.Combine(azure.Data, "topics", "StationId-1.messages")).Single
+            Assert.Contains("LogHoursChangedMessage", message)
+            Assert.Contains("2024-03-01T10:00:00", message)
         End Using
     End Sub
 

@@ -103,7 +103,9 @@ Public Class TestSystem : Implements IDisposable
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If Not _Server.HasExited Then _Server.Kill()
+        _Server.WaitForExit()
         _Server.Dispose()
+        Directory.Delete(Home, True)
     End Sub
 
 End Class
