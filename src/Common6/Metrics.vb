@@ -28,6 +28,9 @@ Namespace Common6
             Dim configuration As TelemetryConfiguration = TelemetryConfiguration.CreateDefault()
             configuration.ConnectionString = params.ConnectionString
             configuration.TelemetryChannel.DeveloperMode = params.IsDeveloperMode
+            ' The ingestion service refuses items whose instrumentation key isn't a GUID (such as the
+            ' placeholder a build without a key carries), so nothing is sent for them.
+            configuration.DisableTelemetry = Not Guid.TryParse(configuration.InstrumentationKey, Nothing)
             _Client = New TelemetryClient(configuration)
             _Client.Context.Cloud.RoleName = applicationName
             _Client.Context.Component.Version = GetApplicationInformationalVersion(True)
