@@ -37,8 +37,7 @@ Module AiActions
 			' Val returns 0 for a missing or non-numeric argument, so that case is rejected by the
 			' check below. Val reads leading digits only, so "12abc" gives 12, and CLng rounds, so
 			' "3.7" gives 4.
-			' Mended: CLng, not CInt, as a log reference is an item sequence (yyyyMMddHH * 10000 +
-			' index), beyond Integer, and the task takes a Long.
+			' A log reference is an item sequence (yyyyMMddHH * 10000 + index), beyond Integer.
 			Dim logReference = CLng(Val(GetArgStringSection(Environment.GetCommandLineArgs(), "/logReference")))
 			If logReference <= 0 Then
 				Console.ForegroundColor = ConsoleColor.Red
@@ -74,8 +73,8 @@ Module AiActions
 
 					'Send a message to tell the connected clients that the AI voice link was generated...
 
-					' Mended: the provider is made only on the /AzureStation path, so it is Nothing
-					' when running from a local profile and there is no one to tell.
+					' The provider is made only on the /AzureStation path; from a local profile there
+					' are no connected clients to tell.
 					If AzureMessagingProvider IsNot Nothing Then
 					Select Case taskParams.GenerateMode
 
