@@ -1,3 +1,5 @@
+Imports System.IO
+
 Namespace Common6
 
     Public Structure AppLogItemStruct
@@ -8,10 +10,15 @@ Namespace Common6
     End Structure
 
     ''' <summary>
-    ''' A log file of an application's own (one a day in its folder), apart from the debug log.
+    ''' A log file of an application's own (one a day in its folder, e.g. HOST_2024-03-01.log),
+    ''' apart from the debug log: one line an entry, its time, source, level and text.
     ''' </summary>
     Public Class AppLog
 
+        ''' <summary>
+        ''' Primary: the application's own log of its kind (the one a run writes to); KeepOpen: the
+        ''' file stays open between entries, for a log written to often.
+        ''' </summary>
         <Flags>
         Public Enum FileFlags
             None = 0
@@ -19,16 +26,53 @@ Namespace Common6
             KeepOpen = 2
         End Enum
 
+        Private _Folder As String
+        Private _Name As String
+        Private _Flags As FileFlags
+        Private _Writer As StreamWriter
+        Private ReadOnly _Lock As New Object
+
+        ''' <summary>
+        ''' Where the log goes and how; with startNow the day's file is opened (and its folder made)
+        ''' at once, so a folder that can't be written shows before the work starts.
+        ''' </summary>
         Public Sub SetupLogging(folder As String, name As String, flags As FileFlags, startNow As Boolean)
-            Throw New NotImplementedException()
+            _Folder = folder
+            _Name = name
+            _Flags = flags
+            If startNow Then Add(AppLogItemStruct.SourceTypeEnum.General, $"Log started by {Process.GetCurrentProcess.ProcessName}")
         End Sub
 
         Public Sub Add(sourceType As AppLogItemStruct.SourceTypeEnum, text As String)
-            Throw New NotImplementedException()
+            Add(sourceType, "Information", text)
         End Sub
 
+        ''' <summary>
+        ''' Writes an entry; a log that can't be written is reported to the debug log and skipped,
+        ''' as a log must not stop the work it records.
+        ''' </summary>
         Public Sub Add(sourceType As AppLogItemStruct.SourceTypeEnum, level As String, text As String)
-            Throw New NotImplementedException()
+            If _Folder Is Nothing Then Exit Sub
+            Dim file As String = Path.Combine(_Folder, $"{_Name}_{Date.Now:yyyy-MM-dd}.log")
+            SyncLock _Lock
+                Try
+                    If _Writer IsNot Nothing AndAlso CType(_Writer.BaseStream, FileStream).Name <> Path.GetFullPath(file) Then
+                        _Writer.Dispose()
+                        _Writer = Nothing
+                    End If
+                    If _Writer Is Nothing Then
+                        Directory.CreateDirectory(_Folder)
+                        _Writer = New StreamWriter(file, True) With {.AutoFlush = True}
+                    End If
+                    _Writer.WriteLine($"{Date.Now:yyyy-MM-dd HH:mm:ss}{vbTab}{sourceType}{vbTab}{level}{vbTab}{text}")
+                    If Not _Flags.HasFlag(FileFlags.KeepOpen) Then
+                        _Writer.Dispose()
+                        _Writer = Nothing
+                    End If
+                Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
+                    ReportError($"writing the log {file}", ex, True)
+                End Try
+            End SyncLock
         End Sub
 
     End Class

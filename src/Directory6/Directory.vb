@@ -83,6 +83,8 @@ Namespace Directory6
     Public Class MyriadUser
         Public Property UserId As Integer
         Public Property Username As String
+        ''' <summary>Filled only where users are copied to another security database (see DirectoryDatabase.ReadUsersAsync).</summary>
+        Public Property PasswordHash As String
         Public Property MyriadPermissions As New UserPermissions
 
         Public Class UserPermissions

@@ -82,6 +82,7 @@ CREATE TABLE ItemAttributes (
 GO
 -- A station's log. ItemSequence = the UTC hour as yyyyMMddHH * 10000 + the item's index in the hour;
 -- index 0 is the hour-start item, which alone uses AdvertsMerged. ReferenceLength is in seconds.
+-- EditedDateUtc: when the hour was last written, so that replication can tell the newer side's hour.
 CREATE TABLE LogItems (
     StationId INT NOT NULL,
     ItemSequence BIGINT NOT NULL,
@@ -93,5 +94,16 @@ CREATE TABLE LogItems (
     ReferenceDateTimeUtc DATETIME NOT NULL,
     ReferenceLength FLOAT,
     AdvertsMerged BIT NOT NULL DEFAULT 0,
+    EditedDateUtc DATETIME,
     PRIMARY KEY (StationId, ItemSequence))
+GO
+-- Stored connections to other playout systems (e.g. to replicate with), the connection as JSON:
+-- {"ConnectByProfile":true,"ProfileName":"Profile2","DatabaseName":"Playout2"} or
+-- {"ComputerAddress":"127.0.0.1","ComputerPort":6947,"Username":"sync","Password":"..."}, with
+-- "IsEnabled" and "FullReplication" (both true unless given). ConnectionType 1: a playout system.
+CREATE TABLE Connections (
+    ConnectionType INT NOT NULL,
+    ConnectionNumber INT NOT NULL,
+    Settings NVARCHAR(MAX) NOT NULL,
+    PRIMARY KEY (ConnectionType, ConnectionNumber))
 GO

@@ -5,6 +5,7 @@ INSERT INTO DatabaseDescription (DatabaseType, Version) VALUES (2, 1)
 GO
 CREATE TABLE Settings (Name NVARCHAR(200) NOT NULL PRIMARY KEY, Value NVARCHAR(MAX))
 GO
+-- Password: the SHA-256 of the password's UTF-8 bytes, as lower-case hex (e.g. `printf %s pw | sha256sum`).
 CREATE TABLE Users (
     UserId INT IDENTITY(1,1) PRIMARY KEY,
     Username NVARCHAR(100) NOT NULL,

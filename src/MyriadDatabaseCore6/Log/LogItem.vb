@@ -21,6 +21,8 @@ Namespace MyriadDatabaseCore6
         Public Property ActualLength As TimeSpan?
         Public Property HourStartDateTimeUtc As Date
         Public Property AdvertsMerged As Boolean
+        ''' <summary>When the item's hour was last written (UTC); MinValue when not known.</summary>
+        Public Property EditedDateUtc As Date
 
         ''' <summary>
         ''' An advert that sits in a break: booked (Advert) or to be recorded (RecordingAd).

@@ -174,7 +174,7 @@ Namespace MyriadDatabaseCore6
         Friend Async Function ReadItemsAsync(firstSequence As Long, lastSequence As Long, filter As String) As Task(Of List(Of LogItem))
             Dim items As List(Of LogItem)
             Using connection As SqlConnection = MyriadDatabase.OpenConnection()
-                items = Await ReadAsync(connection, "SELECT ItemSequence, ItemType, MediaId, ExternalReference, Title, Artist, ReferenceDateTimeUtc, ReferenceLength, AdvertsMerged FROM LogItems WHERE StationId = @station AND ItemSequence BETWEEN @first AND @last ORDER BY ItemSequence",
+                items = Await ReadAsync(connection, "SELECT ItemSequence, ItemType, MediaId, ExternalReference, Title, Artist, ReferenceDateTimeUtc, ReferenceLength, AdvertsMerged, EditedDateUtc FROM LogItems WHERE StationId = @station AND ItemSequence BETWEEN @first AND @last ORDER BY ItemSequence",
                                         AddressOf ReadLogItem, "@station", StationId, "@first", firstSequence, "@last", lastSequence)
             End Using
             If filter > "" Then
@@ -190,6 +190,7 @@ Namespace MyriadDatabaseCore6
                 .ExternalReference = SafeItem(r, "ExternalReference", ""), .Title = SafeItem(r, "Title", ""), .Artist = SafeItem(r, "Artist", ""),
                 .ReferenceDateTimeUtc = Date.SpecifyKind(r.GetDateTime(6), DateTimeKind.Utc), .AdvertsMerged = r.GetBoolean(8)}
             If Not r.IsDBNull(7) Then item.ReferenceLength = TimeSpan.FromSeconds(r.GetDouble(7))
+            If Not r.IsDBNull(9) Then item.EditedDateUtc = r.GetDateTime(9)
             item.HourStartDateTimeUtc = GetHourFromSequence(item.ItemSequence)
             item.EstimatedStartDateTimeUtc = item.ReferenceDateTimeUtc
             Return item
@@ -200,20 +201,21 @@ Namespace MyriadDatabaseCore6
         ''' and the given items in order (indexes from 1, set in the items). Hour-start items among
         ''' them are left out. Raises no event: the caller tells of the change as a whole. One command
         ''' of ten parameters an item, so an hour holds at most 200 items (SQL Server's 2,100).
+        ''' The hour is stamped as edited now, or at editedDateUtc (a copy keeping its source's time).
         ''' </summary>
-        Public Async Function WriteHourAsync(hourUtc As Date, items As IEnumerable(Of LogItem), advertsMerged As Boolean) As Task
+        Public Async Function WriteHourAsync(hourUtc As Date, items As IEnumerable(Of LogItem), advertsMerged As Boolean, Optional editedDateUtc As Date? = Nothing) As Task
             Dim hour = GetHour(hourUtc)
             Dim first = GetSequenceWithHourStartIndex(hour)
             Dim all = {New LogItem With {.ItemType = MyriadItemTypes.HourStart, .ReferenceDateTimeUtc = hour, .AdvertsMerged = advertsMerged}}.
                 Concat(items.Where(Function(i) i.ItemType <> MyriadItemTypes.HourStart)).ToList
             Dim sql As New Text.StringBuilder("DELETE FROM LogItems WHERE StationId = @station AND ItemSequence BETWEEN @first AND @last; " &
-                                             "INSERT INTO LogItems (StationId, ItemSequence, ItemType, MediaId, ExternalReference, Title, Artist, ReferenceDateTimeUtc, ReferenceLength, AdvertsMerged) VALUES ")
-            Dim parameters As New List(Of Object) From {"@station", StationId, "@first", first, "@last", first + ItemsPerHour - 1}
+                                             "INSERT INTO LogItems (StationId, ItemSequence, ItemType, MediaId, ExternalReference, Title, Artist, ReferenceDateTimeUtc, ReferenceLength, AdvertsMerged, EditedDateUtc) VALUES ")
+            Dim parameters As New List(Of Object) From {"@station", StationId, "@first", first, "@last", first + ItemsPerHour - 1, "@edited", If(editedDateUtc, Date.UtcNow)}
             For i = 0 To all.Count - 1
                 With all(i)
                     .ItemSequence = first + i
                     .HourStartDateTimeUtc = hour
-                    sql.Append(If(i > 0, ", ", "")).Append($"(@station, @q{i}, @t{i}, @m{i}, @e{i}, @ti{i}, @a{i}, @d{i}, @l{i}, @am{i})")
+                    sql.Append(If(i > 0, ", ", "")).Append($"(@station, @q{i}, @t{i}, @m{i}, @e{i}, @ti{i}, @a{i}, @d{i}, @l{i}, @am{i}, @edited)")
                     parameters.AddRange({$"@q{i}", .ItemSequence, $"@t{i}", CInt(.ItemType), $"@m{i}", .MediaId, $"@e{i}", .ExternalReference, $"@ti{i}", .Title, $"@a{i}", .Artist,
                                          $"@d{i}", Date.SpecifyKind(.ReferenceDateTimeUtc, DateTimeKind.Utc), $"@l{i}", .ReferenceLength?.TotalSeconds, $"@am{i}", .AdvertsMerged})
                 End With
