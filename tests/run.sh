@@ -5,7 +5,7 @@
 set -uo pipefail
 cd "$(dirname "$0")/.."
 
-for project in stubs/SqlServer/SqlServer.vbproj stubs/Azure/Azure.vbproj tests/GaldeLio.Tests.vbproj; do
+for project in stubs/SqlServer/SqlServer.vbproj stubs/Azure/Azure.vbproj stubs/ResServer/ResServer.vbproj tests/GaldeLio.Tests.vbproj; do
     dotnet build "$project" -nologo -v q -clp:ErrorsOnly || exit 1
 done
 
