@@ -16,8 +16,7 @@ Namespace Common6
     Public Class AppLog
 
         ''' <summary>
-        ''' Primary: the application's own log of its kind (the one a run writes to); KeepOpen: the
-        ''' file stays open between entries, for a log written to often.
+        ''' Primary: the application's own log of its kind; KeepOpen: a log written to often.
         ''' </summary>
         <Flags>
         Public Enum FileFlags
@@ -28,18 +27,16 @@ Namespace Common6
 
         Private _Folder As String
         Private _Name As String
-        Private _Flags As FileFlags
-        Private _Writer As StreamWriter
         Private ReadOnly _Lock As New Object
 
         ''' <summary>
-        ''' Where the log goes and how; with startNow the day's file is opened (and its folder made)
-        ''' at once, so a folder that can't be written shows before the work starts.
+        ''' Where the log goes; with startNow the day's file is begun at once, so a folder that
+        ''' can't be written shows before the work starts. Each entry is appended as it comes (a
+        ''' log kept open is written through the same way), so the file can be read during a run.
         ''' </summary>
         Public Sub SetupLogging(folder As String, name As String, flags As FileFlags, startNow As Boolean)
             _Folder = folder
             _Name = name
-            _Flags = flags
             If startNow Then Add(AppLogItemStruct.SourceTypeEnum.General, $"Log started by {Process.GetCurrentProcess.ProcessName}")
         End Sub
 
@@ -56,19 +53,8 @@ Namespace Common6
             Dim file As String = Path.Combine(_Folder, $"{_Name}_{Date.Now:yyyy-MM-dd}.log")
             SyncLock _Lock
                 Try
-                    If _Writer IsNot Nothing AndAlso CType(_Writer.BaseStream, FileStream).Name <> Path.GetFullPath(file) Then
-                        _Writer.Dispose()
-                        _Writer = Nothing
-                    End If
-                    If _Writer Is Nothing Then
-                        Directory.CreateDirectory(_Folder)
-                        _Writer = New StreamWriter(file, True) With {.AutoFlush = True}
-                    End If
-                    _Writer.WriteLine($"{Date.Now:yyyy-MM-dd HH:mm:ss}{vbTab}{sourceType}{vbTab}{level}{vbTab}{text}")
-                    If Not _Flags.HasFlag(FileFlags.KeepOpen) Then
-                        _Writer.Dispose()
-                        _Writer = Nothing
-                    End If
+                    Directory.CreateDirectory(_Folder)
+                    IO.File.AppendAllText(file, $"{Date.Now:yyyy-MM-dd HH:mm:ss}{vbTab}{sourceType}{vbTab}{level}{vbTab}{text}{Environment.NewLine}")
                 Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is UnauthorizedAccessException
                     ReportError($"writing the log {file}", ex, True)
                 End Try

@@ -17,8 +17,11 @@ Namespace Directory6
             End Using
         End Function
 
+        ''' <summary>
+        ''' A user from a row of UserId, Username, CanSyncRead, CanSyncWrite (and Password, its hash).
+        ''' </summary>
         Private Shared Function ReadUserRow(r As SqlDataReader) As MyriadUser
-            Dim user As New MyriadUser With {.UserId = r.GetInt32(0), .Username = r.GetString(1)}
+            Dim user As New MyriadUser With {.UserId = r.GetInt32(0), .Username = r.GetString(1), .PasswordHash = If(r.FieldCount > 4, r.GetString(4), Nothing)}
             user.MyriadPermissions.General.CanSyncRead = r.GetBoolean(2)
             user.MyriadPermissions.General.CanSyncWrite = r.GetBoolean(3)
             Return user
@@ -39,12 +42,7 @@ Namespace Directory6
         ''' </summary>
         Public Async Function ReadUsersAsync() As Task(Of List(Of MyriadUser))
             Using connection As SqlConnection = OpenConnection()
-                Return Await ReadAsync(connection, "SELECT UserId, Username, CanSyncRead, CanSyncWrite, Password FROM Users ORDER BY UserId",
-                                       Function(r)
-                                           Dim user As MyriadUser = ReadUserRow(r)
-                                           user.PasswordHash = r.GetString(4)
-                                           Return user
-                                       End Function)
+                Return Await ReadAsync(connection, "SELECT UserId, Username, CanSyncRead, CanSyncWrite, Password FROM Users ORDER BY UserId", AddressOf ReadUserRow)
             End Using
         End Function
 

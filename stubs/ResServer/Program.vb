@@ -1,15 +1,10 @@
-' Stand-in for the remote playout system's REST service (a stand-in, not that service): it serves
-' the project's own MyriadDatabaseReplicationPartner for a playout database, opened through a
-' profile of this computer as a stored connection by profile would open it, on 127.0.0.1:
-'   ResServer.exe --port 6947 --profile Profile2 --database Playout2
-' Every request carries the login (Basic), checked against the Users table of the profile's
-' security database; reading needs CanSyncRead, writing (Write*) CanSyncWrite.
-'   POST /User                    -> the user: {"Result":{"Username":..,"MyriadPermissions":..}}
-'   POST /StationEnablerCodeInfo  -> what the user may synchronise (the hosted service's enabler)
-'   POST /<operation>             -> the partner's operation of that name, the body its arguments
-'                                    as a JSON array, the answer its result as JSON
-' Failures answer {"FailMessage":..} (401 a wrong login, 403 a missing permission). One request at
-' a time: a replication run makes its calls one after another.
+' Stand-in for the remote playout system's REST service (a stand-in, not that service), on
+' 127.0.0.1: ResServer.exe --port 6947 --profile Profile2 --database Playout2. It serves the
+' project's own MyriadDatabaseReplicationPartner for the playout database, opened through the
+' profile as a stored connection by profile is. Each request carries its login (Basic), checked
+' against the profile's security database (reading needs CanSyncRead, Write* CanSyncWrite):
+' POST /User, /StationEnablerCodeInfo, or /<partner operation> with its arguments as a JSON array;
+' the answer is the result object as JSON. One request at a time.
 Imports System.IO
 Imports System.Net
 Imports System.Reflection
@@ -82,7 +77,7 @@ Module Program
                 Return New ObjectResult(Of StationEnablerCodeInfo)(New StationEnablerCodeInfo With {
                     .CanAnywhereSyncAnything = permissions.CanSyncRead, .CanAnywhereSyncDownload = permissions.CanSyncRead, .CanAnywhereSyncUpload = permissions.CanSyncWrite})
         End Select
-        ' Only the operations that take no file name of this computer are served.
+        ' Operations naming a file of this computer aren't served.
         Dim method As MethodInfo = GetType(MyriadDatabaseReplicationPartner).GetMethod(name)
         If method Is Nothing OrElse Not GetType(Task).IsAssignableFrom(method.ReturnType) OrElse method.GetParameters.Any(Function(p) p.Name = "fileName") Then
             status = 404

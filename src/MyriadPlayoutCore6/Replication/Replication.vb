@@ -7,16 +7,13 @@ Imports GaldeLio.MyriadDatabaseCore6
 Namespace MyriadPlayoutCore6.Replication
 
     ''' <summary>
-    ''' One side of a replication: what a playout system lets another read from and write to it.
-    ''' A playout database reached directly (MyriadDatabaseReplicationPartner) or through its
-    ''' system's REST service (ResReplicationPartner, served by the same class on the other side).
-    ''' Media items are the same item on both sides when they have the same media id.
+    ''' One side of a replication: a playout database reached directly, or through its system's REST
+    ''' service (which serves the same class). A media id names the same item on both sides.
     ''' </summary>
     Public Interface IReplicationPartner
         Property MyriadUser As MyriadUser
-        ''' <summary>Whether content may be sent to this partner.</summary>
+        ''' <summary>Whether content may be sent to (taken from) this partner.</summary>
         Property CanUploadContent As Boolean
-        ''' <summary>Whether content may be taken from this partner.</summary>
         Property CanDownloadContent As Boolean
         ''' <summary>The station that OpenStationAsync opened.</summary>
         ReadOnly Property Station As StationInfo
@@ -27,25 +24,23 @@ Namespace MyriadPlayoutCore6.Replication
         ''' <summary>The media items in the id range (0: open), each with its attributes of attributesStationId.</summary>
         Function ReadMediaAsync(firstMediaId As Integer, lastMediaId As Integer, attributesStationId As Integer) As Task(Of ObjectResult(Of List(Of MediaItem)))
         Function ExportTransportFileAsync(mediaId As Integer, fileName As String) As Task(Of BooleanResult)
-        ''' <summary>Imports the transport file into the media id, the item keeping editedDateUtc (its source's).</summary>
+        ''' <summary>The item keeps editedDateUtc (its source's), as does a log hour written.</summary>
         Function ImportTransportFileAsync(mediaId As Integer, fileName As String, editedDateUtc As Date) As Task(Of BooleanResult)
         ''' <summary>Replaces the item's attributes of attributesStationId.</summary>
         Function WriteAttributesAsync(mediaId As Integer, attributesStationId As Integer, attributes As List(Of ItemAttribute)) As Task(Of BooleanResult)
-        ''' <summary>The station's log items of the hours, hour-start items included.</summary>
         Function ReadLogAsync(stationId As Integer, firstHourUtc As Date, lastHourUtc As Date) As Task(Of ObjectResult(Of List(Of LogItem)))
-        ''' <summary>Replaces the station's hour with the items, the hour keeping editedDateUtc (its source's).</summary>
         Function WriteLogHourAsync(stationId As Integer, hourUtc As Date, items As List(Of LogItem), editedDateUtc As Date) As Task(Of BooleanResult)
         Function ReadUsersAsync() As Task(Of ObjectResult(Of List(Of MyriadUser)))
         Function WriteUserAsync(user As MyriadUser) As Task(Of BooleanResult)
         ''' <summary>When the group's last replication started; Nothing before its first.</summary>
         Function ReadReplicationInfoAsync(groupName As String) As Task(Of ObjectResult(Of Date?))
-        ''' <summary>Remembers when the group's replication started, when the database stores replication information.</summary>
+        ''' <summary>Remembers it, when the database stores replication information.</summary>
         Function WriteReplicationInfoAsync(groupName As String, startedUtc As Date) As Task(Of BooleanResult)
     End Interface
 
     ''' <summary>
-    ''' A playout database (and its security database) as a replication partner. Each operation
-    ''' takes what it works on as its arguments, so the REST service can serve it to any client.
+    ''' A playout database (and its security database) as a partner. Each operation takes what it
+    ''' works on as arguments, keeping no state, so the REST service can serve it to any client.
     ''' </summary>
     Public Class MyriadDatabaseReplicationPartner : Implements IReplicationPartner
 
@@ -62,9 +57,7 @@ Namespace MyriadPlayoutCore6.Replication
             Me.DirectoryDatabase = directoryDatabase
         End Sub
 
-        ''' <summary>
-        ''' Runs an operation, turning a failure into a result that says why.
-        ''' </summary>
+        ''' <summary>Runs an operation, a failure giving a result that says why.</summary>
         Private Shared Async Function TryAsync(context As String, work As Func(Of Task)) As Task(Of BooleanResult)
             Try
                 Await work()
@@ -224,8 +217,8 @@ Namespace MyriadPlayoutCore6.Replication
     End Class
 
     ''' <summary>
-    ''' A remote playout system reached through its REST service: each operation is a call of the
-    ''' same name, served there by a MyriadDatabaseReplicationPartner; transport files travel as bytes.
+    ''' A remote system's REST service: each operation calls the one of that name of the partner it
+    ''' serves; transport files travel as bytes.
     ''' </summary>
     Public Class ResReplicationPartner : Implements IReplicationPartner
 

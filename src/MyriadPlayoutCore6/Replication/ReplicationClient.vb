@@ -29,7 +29,6 @@ Namespace MyriadPlayoutCore6.Replication
         Public Event LogEvent(eventText As String, level As LogEventLevelEnum)
 
         Public Property ReplicationActions As ReplicationActionsFlags
-        ''' <summary>Names what ChangedMedia remembers: when this group's last replication started.</summary>
         Public Property ReplicationGroupName As String
         ''' <summary>The local station whose attributes (categories) are replicated.</summary>
         Public Property AttrStationId As Integer
@@ -39,7 +38,6 @@ Namespace MyriadPlayoutCore6.Replication
         ''' <summary>The media ids replicated; 0 leaves that end open.</summary>
         Public Property MediaRangeStartId As Integer
         Public Property MediaRangeEndId As Integer
-        ''' <summary>The hours that Scheduling and Adverts replicate.</summary>
         Public Property LogStartDateUtc As Date
         Public Property LogEndDateUtc As Date
         ''' <summary>The local station matched to the remote partner's opened station.</summary>
@@ -55,18 +53,14 @@ Namespace MyriadPlayoutCore6.Replication
             RaiseEvent LogEvent(text, level)
         End Sub
 
-        ''' <summary>
-        ''' Whether the operation succeeded; a failure is logged as an error.
-        ''' </summary>
+        ''' <summary>Whether the operation succeeded; a failure is logged as an error.</summary>
         Private Function Check(result As OperationResult, context As String) As Boolean
             If result IsNot Nothing AndAlso result.IsSuccess Then Return True
             Log($"{context} failed: {result?.FailOrExceptionMessage}", LogEventLevelEnum.Error)
             Return False
         End Function
 
-        ''' <summary>
-        ''' Which way a thing goes, given when each side last changed it (Nothing: the side lacks it).
-        ''' </summary>
+        ''' <summary>Which way a thing goes, given when each side last changed it (Nothing: the side lacks it).</summary>
         Friend Function GetDirection(localDateUtc As Date?, remoteDateUtc As Date?) As DirectionEnum
             Dim way As DirectionEnum = DirectionEnum.None
             If ReplicationActions.HasFlag(ReplicationActionsFlags.ForceUpload) Then
