@@ -82,6 +82,7 @@ CREATE TABLE ItemAttributes (
 GO
 -- A station's log. ItemSequence = the UTC hour as yyyyMMddHH * 10000 + the item's index in the hour;
 -- index 0 is the hour-start item, which alone uses AdvertsMerged. ReferenceLength is in seconds.
+-- EditedDateUtc: when the hour was last written, so that replication can tell the newer side's hour.
 CREATE TABLE LogItems (
     StationId INT NOT NULL,
     ItemSequence BIGINT NOT NULL,
@@ -93,6 +94,7 @@ CREATE TABLE LogItems (
     ReferenceDateTimeUtc DATETIME NOT NULL,
     ReferenceLength FLOAT,
     AdvertsMerged BIT NOT NULL DEFAULT 0,
+    EditedDateUtc DATETIME,
     PRIMARY KEY (StationId, ItemSequence))
 GO
 -- A station's scheduling presets: named sets of choices for ScheduleLog; the one with IsDefault is
@@ -117,4 +119,14 @@ CREATE TABLE AdvertBookings (
     FirstHour INT NOT NULL DEFAULT 0,
     LastHour INT NOT NULL DEFAULT 23,
     PlaysPerDay INT NOT NULL)
+GO
+-- Stored connections to other playout systems (e.g. to replicate with), the connection as JSON:
+-- {"ConnectByProfile":true,"ProfileName":"Profile2","DatabaseName":"Playout2"} or
+-- {"ComputerAddress":"127.0.0.1","ComputerPort":6947,"Username":"sync","Password":"..."}, with
+-- "IsEnabled" and "FullReplication" (both true unless given). ConnectionType 1: a playout system.
+CREATE TABLE Connections (
+    ConnectionType INT NOT NULL,
+    ConnectionNumber INT NOT NULL,
+    Settings NVARCHAR(MAX) NOT NULL,
+    PRIMARY KEY (ConnectionType, ConnectionNumber))
 GO
