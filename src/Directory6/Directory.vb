@@ -14,16 +14,11 @@ Namespace Directory6
     ''' Who the application is, as the security database records it.
     ''' </summary>
     Public Class ProductInfo
-        Public ReadOnly Property LicenceKey As String
-        Public ReadOnly Property ProductCode As String
         Public ReadOnly Property ApplicationName As String
-        Public ReadOnly Property ProductId As Integer
 
+        ''' <summary>Only the name is kept: events are signed with it, and nothing here checks a licence.</summary>
         Public Sub New(licenceKey As String, productCode As String, applicationName As String, productId As Integer)
-            Me.LicenceKey = licenceKey
-            Me.ProductCode = productCode
             Me.ApplicationName = applicationName
-            Me.ProductId = productId
         End Sub
     End Class
 
@@ -47,7 +42,6 @@ Namespace Directory6
     ''' </summary>
     Public NotInheritable Class DirectoryEventGroupIds
         Public Const General As Integer = 1
-        Public Const Replication As Integer = 901
         Public Const DatabaseMaintenance As Integer = 1001
     End Class
 
@@ -81,7 +75,6 @@ Namespace Directory6
     ''' A user of the system and what they may do.
     ''' </summary>
     Public Class MyriadUser
-        Public Property UserId As Integer
         Public Property Username As String
         ''' <summary>Filled only where users are copied to another security database (see DirectoryDatabase.ReadUsersAsync).</summary>
         Public Property PasswordHash As String

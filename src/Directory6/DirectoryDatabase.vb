@@ -21,7 +21,6 @@ Namespace Directory6
         Public Property DatabaseName As String = DefaultDatabaseName
         Public Property DirectorySettings As New DirectorySettings
         Public Property CurrentUser As MyriadUser
-        Public Property IsOpen As Boolean
         Private _ProfileName As String
 
         Public Sub New(productInfo As ProductInfo)
@@ -74,7 +73,6 @@ Namespace Directory6
                     DirectorySettings.StoreReplicationInformation = CStr(value) = Boolean.TrueString
                 End If
             End Using
-            IsOpen = True
             Return True
         End Function
 
@@ -99,8 +97,10 @@ Namespace Directory6
             DirectorySettings = settings
         End Sub
 
+        ''' <summary>
+        ''' Each operation opens and closes its own connection, so only the user is let go.
+        ''' </summary>
         Public Function CloseDatabaseAsync(silentMode As Boolean) As Task
-            IsOpen = False
             CurrentUser = Nothing
             Return Task.CompletedTask
         End Function

@@ -18,12 +18,12 @@ Namespace Directory6
         End Function
 
         ''' <summary>
-        ''' A user from a row of UserId, Username, CanSyncRead, CanSyncWrite (and Password, its hash).
+        ''' A user from a row of Username, CanSyncRead, CanSyncWrite (and Password, its hash).
         ''' </summary>
         Private Shared Function ReadUserRow(r As SqlDataReader) As MyriadUser
-            Dim user As New MyriadUser With {.UserId = r.GetInt32(0), .Username = r.GetString(1), .PasswordHash = If(r.FieldCount > 4, r.GetString(4), Nothing)}
-            user.MyriadPermissions.General.CanSyncRead = r.GetBoolean(2)
-            user.MyriadPermissions.General.CanSyncWrite = r.GetBoolean(3)
+            Dim user As New MyriadUser With {.Username = r.GetString(0), .PasswordHash = If(r.FieldCount > 3, r.GetString(3), Nothing)}
+            user.MyriadPermissions.General.CanSyncRead = r.GetBoolean(1)
+            user.MyriadPermissions.General.CanSyncWrite = r.GetBoolean(2)
             Return user
         End Function
 
@@ -32,7 +32,7 @@ Namespace Directory6
         ''' </summary>
         Public Async Function ReadUserAsync(username As String, password As String) As Task(Of MyriadUser)
             Using connection As SqlConnection = OpenConnection()
-                Return (Await ReadAsync(connection, "SELECT UserId, Username, CanSyncRead, CanSyncWrite FROM Users WHERE Username = @name AND Password = @password",
+                Return (Await ReadAsync(connection, "SELECT Username, CanSyncRead, CanSyncWrite FROM Users WHERE Username = @name AND Password = @password",
                                         AddressOf ReadUserRow, "@name", username, "@password", HashPassword(password))).FirstOrDefault
             End Using
         End Function
@@ -42,7 +42,7 @@ Namespace Directory6
         ''' </summary>
         Public Async Function ReadUsersAsync() As Task(Of List(Of MyriadUser))
             Using connection As SqlConnection = OpenConnection()
-                Return Await ReadAsync(connection, "SELECT UserId, Username, CanSyncRead, CanSyncWrite, Password FROM Users ORDER BY UserId", AddressOf ReadUserRow)
+                Return Await ReadAsync(connection, "SELECT Username, CanSyncRead, CanSyncWrite, Password FROM Users ORDER BY UserId", AddressOf ReadUserRow)
             End Using
         End Function
 
