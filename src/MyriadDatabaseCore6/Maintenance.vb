@@ -49,8 +49,7 @@ Namespace MyriadDatabaseCore6
                         End Using
                         ' Only a log that holds older hours is touched, so listeners hear of real deletions alone.
                         If oldest IsNot Nothing AndAlso CLng(oldest) <= MyriadLog.GetSequenceWithLastIndex(lastHour) Then
-                            Dim params As New MyriadLog.DeleteHoursParams With {.FirstHourUtc = MyriadLog.GetHourFromSequence(CLng(oldest)), .LastHourUtc = lastHour,
-                                                                                .Reason = MyriadLog.DeleteHoursParams.DeleteHoursReasonEnum.Housekeeping}
+                            Dim params As New MyriadLog.DeleteHoursParams With {.FirstHourUtc = MyriadLog.GetHourFromSequence(CLng(oldest)), .LastHourUtc = lastHour}
                             ran = ran And Await log.DeleteHoursAsync(params, MyriadLog.ImportLogReportingEnum.None, Nothing)
                         End If
                     End If

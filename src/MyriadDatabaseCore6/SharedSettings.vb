@@ -46,7 +46,6 @@ Namespace MyriadDatabaseCore6
         End Enum
 
         Public Property ProfileName As String
-        Public Property LocationType As LocationTypeFlags = LocationTypeFlags.Local
     End Class
 
     ''' <summary>
@@ -76,13 +75,15 @@ Namespace MyriadDatabaseCore6
             Return If(JObject.Parse(IO.File.ReadAllText(file)).Value(Of Boolean?)("MultiProfilesEnabled"), False)
         End Function
 
+        ''' <summary>
+        ''' The profiles of this computer; all are local (the program asks for all of them).
+        ''' </summary>
         Public Shared Function ReadAllProfiles(locationTypes As ProfileDescription.LocationTypeFlags) As List(Of ProfileDescription)
             If Not Directory.Exists(ProfilesFolder) Then Return New List(Of ProfileDescription)
             Return (From file In Directory.GetFiles(ProfilesFolder, "*.json")
                     Where Not Path.GetFileName(file).Equals(MachineSettingsFile, StringComparison.OrdinalIgnoreCase)
                     Order By file
-                    Select New ProfileDescription With {.ProfileName = Path.GetFileNameWithoutExtension(file)}).
-                    Where(Function(p) (p.LocationType And locationTypes) <> 0).ToList
+                    Select New ProfileDescription With {.ProfileName = Path.GetFileNameWithoutExtension(file)}).ToList
         End Function
 
     End Class

@@ -15,7 +15,6 @@ Namespace MyriadPlayoutCore6
         Public Class AutoScheduleParams
             Public Property StartDateUtc As Date
             Public Property EndDateUtc As Date
-            Public Property Reason As ScheduleReasonEnum
             Public Property AppCallback As IAppCallback
             Public Property SilentMode As Boolean
             Public Property Progress As ProgressClass
@@ -28,7 +27,6 @@ Namespace MyriadPlayoutCore6
             Public Sub New(owner As Object, startDateUtc As Date, endDateUtc As Date, reason As ScheduleReasonEnum, hourTemplate As Object, preset As Object)
                 Me.StartDateUtc = startDateUtc
                 Me.EndDateUtc = endDateUtc
-                Me.Reason = reason
             End Sub
         End Class
 

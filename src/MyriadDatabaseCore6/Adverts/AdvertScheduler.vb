@@ -7,7 +7,6 @@ Namespace MyriadDatabaseCore6.Adverts
         Public Property StartDateUtc As Date
         Public Property EndDateUtc As Date
         Public Property StationId As Integer
-        Public Property Reason As ScheduleReasonEnum
         ''' <summary>Hours starting before this are left as they are; Date.MinValue: no lock.</summary>
         Public Property AdvertsLockedBeforeDateTimeUtc As Date
 
@@ -19,7 +18,6 @@ Namespace MyriadDatabaseCore6.Adverts
             Me.StartDateUtc = startDateUtc
             Me.EndDateUtc = endDateUtc
             Me.StationId = stationId
-            Me.Reason = reason
             Dim settings As StationSettings = Nothing
             Dim lockHours = If(StationSettings.ReadByStation.TryGetValue(stationId, settings), settings.Scheduling.AdvertsLockHours, Nothing)
             If lockHours.HasValue Then AdvertsLockedBeforeDateTimeUtc = Date.UtcNow.AddHours(lockHours.Value)

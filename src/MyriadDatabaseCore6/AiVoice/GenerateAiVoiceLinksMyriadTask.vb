@@ -28,7 +28,6 @@ Namespace MyriadDatabaseCore6
         End Class
 
         Public ReadOnly Property Database As MyriadDatabase
-        Public ReadOnly Property DirectoryDatabase As DirectoryDatabase
         Public Property Progress As ProgressClassTracker
         Public Property TaskResult As OperationResult
 
@@ -38,7 +37,6 @@ Namespace MyriadDatabaseCore6
 
         Public Sub New(owner As Object, database As MyriadDatabase, directoryDatabase As DirectoryDatabase)
             Me.Database = database
-            Me.DirectoryDatabase = directoryDatabase
         End Sub
 
         ''' <summary>

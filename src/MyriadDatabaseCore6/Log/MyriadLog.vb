@@ -29,7 +29,6 @@ Namespace MyriadDatabaseCore6
             Public Property EndDateUtc As Date
             Public Property MarkHoursMerged As Boolean
             Public Property AdvertLogFile As String
-            Public Property Reason As ScheduleReasonEnum
             Public Property OverWriteExistingBreaks As Boolean
 
             Public Sub New(startDateUtc As Date, endDateUtc As Date, markHoursMerged As Boolean, advertLogFile As String, reason As ScheduleReasonEnum)
@@ -37,7 +36,6 @@ Namespace MyriadDatabaseCore6
                 Me.EndDateUtc = endDateUtc
                 Me.MarkHoursMerged = markHoursMerged
                 Me.AdvertLogFile = advertLogFile
-                Me.Reason = reason
             End Sub
         End Class
 
@@ -70,14 +68,12 @@ Namespace MyriadDatabaseCore6
             Public Property EndDateUtc As Date
             Public Property MarkHoursUnmerged As Boolean
             Public Property AdvertMediaIds As List(Of Integer)
-            Public Property Reason As ScheduleReasonEnum
 
             Public Sub New(startDateUtc As Date, endDateUtc As Date, markHoursUnmerged As Boolean, advertMediaIds As List(Of Integer), reason As ScheduleReasonEnum)
                 Me.StartDateUtc = startDateUtc
                 Me.EndDateUtc = endDateUtc
                 Me.MarkHoursUnmerged = markHoursUnmerged
                 Me.AdvertMediaIds = advertMediaIds
-                Me.Reason = reason
             End Sub
         End Class
 
@@ -192,7 +188,6 @@ Namespace MyriadDatabaseCore6
             If Not r.IsDBNull(7) Then item.ReferenceLength = TimeSpan.FromSeconds(r.GetDouble(7))
             If Not r.IsDBNull(9) Then item.EditedDateUtc = r.GetDateTime(9)
             item.HourStartDateTimeUtc = GetHourFromSequence(item.ItemSequence)
-            item.EstimatedStartDateTimeUtc = item.ReferenceDateTimeUtc
             Return item
         End Function
 

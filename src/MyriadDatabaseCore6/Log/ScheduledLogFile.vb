@@ -34,20 +34,15 @@ Namespace MyriadDatabaseCore6
         Private Shared ReadOnly FieldNames As String() = {"time", "type", "id", "length", "title", "artist"}
 
         Public Property LogItems As New List(Of LogItem)
-        Public ReadOnly Property Database As MyriadDatabase
-        Public ReadOnly Property StationId As Integer
         ''' <summary>Ids are written as the items' external references where they have one.</summary>
         Public Property UseExternalReference As Boolean
-        Public Property Progress As ProgressClass
 
         Public Sub New()
         End Sub
 
+        ''' <summary>The items carry all a file holds, so only the choice of ids is kept.</summary>
         Public Sub New(database As MyriadDatabase, stationId As Integer, useExternalReference As Boolean, progress As ProgressClass)
-            Me.Database = database
-            Me.StationId = stationId
             Me.UseExternalReference = useExternalReference
-            Me.Progress = progress
         End Sub
 
         ''' <summary>
@@ -137,7 +132,6 @@ Namespace MyriadDatabaseCore6
             Else
                 item.ReferenceDateTimeUtc = Date.SpecifyKind(logDate.Date.Add(TimeSpan.Parse(field(0), CultureInfo.InvariantCulture)), logDate.Kind).ToUniversalTime
             End If
-            item.EstimatedStartDateTimeUtc = item.ReferenceDateTimeUtc
             If Not Integer.TryParse(field(2), NumberStyles.None, CultureInfo.InvariantCulture, item.MediaId) Then item.ExternalReference = field(2)
             Dim length As String = field(3)
             If length > "" Then item.ReferenceLength = TimeSpan.Parse(If(length.Count(Function(c) c = ":"c) = 1, "0:" & length, length), CultureInfo.InvariantCulture)

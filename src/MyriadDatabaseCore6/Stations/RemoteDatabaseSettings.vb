@@ -10,7 +10,6 @@ Namespace MyriadDatabaseCore6.Stations.Settings.Connections
     ''' </summary>
     Public Class RemoteDatabaseSettings
         Public Property ConnectionNumber As Integer
-        Public Property ConnectionType As ConnectionTypeEnum = ConnectionTypeEnum.Playout
         Public Property IsEnabled As Boolean = True
         Public Property FullReplication As Boolean = True
         Public Property ConnectByProfile As Boolean
@@ -57,7 +56,6 @@ Namespace MyriadDatabaseCore6
                         Function(r)
                             Dim settings As T = Newtonsoft.Json.JsonConvert.DeserializeObject(Of T)(r.GetString(1))
                             settings.ConnectionNumber = r.GetInt32(0)
-                            settings.ConnectionType = connectionType
                             Return settings
                         End Function, "@type", CInt(connectionType))
                     Return New ObjectResult(Of List(Of T))(connections.Where(Function(c) c.IsEnabled OrElse Not enabledOnly).ToList)
