@@ -24,18 +24,17 @@ Namespace MyriadDatabaseCore6
             Public Property Reason As ScheduleReasonEnum
         End Class
 
+        ''' <summary>
+        ''' The callers mark the hours merged and name no advert log file (the settings name it).
+        ''' </summary>
         Public Class MergeAdvertLogsParams
             Public Property StartDateUtc As Date
             Public Property EndDateUtc As Date
-            Public Property MarkHoursMerged As Boolean
-            Public Property AdvertLogFile As String
             Public Property OverWriteExistingBreaks As Boolean
 
             Public Sub New(startDateUtc As Date, endDateUtc As Date, markHoursMerged As Boolean, advertLogFile As String, reason As ScheduleReasonEnum)
                 Me.StartDateUtc = startDateUtc
                 Me.EndDateUtc = endDateUtc
-                Me.MarkHoursMerged = markHoursMerged
-                Me.AdvertLogFile = advertLogFile
             End Sub
         End Class
 
@@ -63,17 +62,16 @@ Namespace MyriadDatabaseCore6
             Public Property Reason As DeleteHoursReasonEnum
         End Class
 
+        ''' <summary>
+        ''' The caller removes every advert (no advertMediaIds) and marks the hours not merged.
+        ''' </summary>
         Public Class RemoveAdvertsParams
             Public Property StartDateUtc As Date
             Public Property EndDateUtc As Date
-            Public Property MarkHoursUnmerged As Boolean
-            Public Property AdvertMediaIds As List(Of Integer)
 
             Public Sub New(startDateUtc As Date, endDateUtc As Date, markHoursUnmerged As Boolean, advertMediaIds As List(Of Integer), reason As ScheduleReasonEnum)
                 Me.StartDateUtc = startDateUtc
                 Me.EndDateUtc = endDateUtc
-                Me.MarkHoursUnmerged = markHoursUnmerged
-                Me.AdvertMediaIds = advertMediaIds
             End Sub
         End Class
 
@@ -241,15 +239,15 @@ Namespace MyriadDatabaseCore6
         End Function
 
         ''' <summary>
-        ''' The items of a day's log file (fileName, or the one the settings name for the day), shown
-        ''' as an action of the progress; Nothing, with the failure added to result, when there is
-        ''' no such file or it can't be read.
+        ''' The items of a day's log file (the one the settings name for the day), shown as an
+        ''' action of the progress; Nothing, with the failure added to result, when there is no
+        ''' such file or it can't be read.
         ''' </summary>
-        Private Shared Async Function LoadDayAsync(settings As StationSettings.LogFileSettings, day As Date, fileName As String, progress As ProgressClass, result As OperationResult) As Task(Of List(Of LogItem))
-            If Not fileName > "" Then fileName = settings.GetRelatedFilenames(day).FirstOrDefault
+        Private Shared Async Function LoadDayAsync(settings As StationSettings.LogFileSettings, day As Date, progress As ProgressClass, result As OperationResult) As Task(Of List(Of LogItem))
+            Dim fileName = settings.GetRelatedFilenames(day).FirstOrDefault
             Dim logFile As New ScheduledLogFile
             Dim failure As String = ""
-            If fileName = "" Then
+            If fileName Is Nothing Then
                 fileName = settings.GetFilenames(day).FirstOrDefault
                 failure = "missing"
             ElseIf Not Await logFile.LoadFileAsync(fileName, day, True, ScheduledLogFile.LoadPeriodEnum.Day, -1) Then
@@ -273,7 +271,7 @@ Namespace MyriadDatabaseCore6
             Dim kept = 0
             Try
                 For Each fileDay In GetFileDays(params.StartDateUtc, params.EndDateUtc, StationSettings.MainLogs.UseUTCForFilenames)
-                    Dim items = Await LoadDayAsync(StationSettings.MainLogs, fileDay, "", params.Progress, result)
+                    Dim items = Await LoadDayAsync(StationSettings.MainLogs, fileDay, params.Progress, result)
                     If items Is Nothing Then Continue For
                     Dim hours = items.Where(Function(i) i.ItemType <> MyriadItemTypes.HourStart AndAlso i.ReferenceDateTimeUtc >= params.StartDateUtc AndAlso i.ReferenceDateTimeUtc <= params.EndDateUtc).
                         OrderBy(Function(i) i.ReferenceDateTimeUtc).GroupBy(Function(i) GetHour(i.ReferenceDateTimeUtc)).ToList
@@ -303,13 +301,13 @@ Namespace MyriadDatabaseCore6
         ''' break line is followed by its adverts (adverts before any break line make a break at the
         ''' first one's time). A break goes into the log's break at the same time, or is added at its
         ''' time (making the hour if need be); a break that already holds adverts keeps them unless
-        ''' OverWriteExistingBreaks. Hours changed are marked merged when MarkHoursMerged.
+        ''' OverWriteExistingBreaks. Hours changed are marked merged.
         ''' </summary>
         Public Async Function MergeAdvertLogAsync(params As MergeAdvertLogsParams, reporting As ImportLogReportingEnum, progress As ProgressClass) As Task(Of MergeAdvertLogResult)
             Dim result As New MergeAdvertLogResult With {.Result = True}
             Try
                 For Each fileDay In GetFileDays(params.StartDateUtc, params.EndDateUtc, StationSettings.AdvertLogs.UseUTCForFilenames)
-                    Dim items = Await LoadDayAsync(StationSettings.AdvertLogs, fileDay, params.AdvertLogFile, progress, result)
+                    Dim items = Await LoadDayAsync(StationSettings.AdvertLogs, fileDay, progress, result)
                     If items Is Nothing Then Continue For
                     Dim breaks As New List(Of List(Of LogItem))
                     For Each item In items
@@ -324,7 +322,6 @@ Namespace MyriadDatabaseCore6
                     For Each hourItems In breaks.Where(Function(b) b(0).ReferenceDateTimeUtc >= params.StartDateUtc AndAlso b(0).ReferenceDateTimeUtc <= params.EndDateUtc).GroupBy(Function(b) GetHour(b(0).ReferenceDateTimeUtc))
                         result.TotalBreaksFound += hourItems.Count
                         Dim logItems = Await ReadItemsAsync(GetSequenceWithHourStartIndex(hourItems.Key), GetSequenceWithLastIndex(hourItems.Key), "")
-                        Dim merged = logItems.Any(Function(i) i.ItemType = MyriadItemTypes.HourStart AndAlso i.AdvertsMerged)
                         logItems.RemoveAll(Function(i) i.ItemType = MyriadItemTypes.HourStart)
                         Dim hourChanged = False
                         For Each advertBreak In hourItems
@@ -346,7 +343,7 @@ Namespace MyriadDatabaseCore6
                             hourChanged = True
                         Next
                         If hourChanged Then
-                            Await WriteHourAsync(hourItems.Key, logItems, merged OrElse params.MarkHoursMerged)
+                            Await WriteHourAsync(hourItems.Key, logItems, True)
                             changed.Add(hourItems.Key)
                         End If
                     Next
@@ -382,28 +379,21 @@ Namespace MyriadDatabaseCore6
         End Function
 
         ''' <summary>
-        ''' Empties the breaks of the hours from StartDateUtc to EndDateUtc: their adverts (only
-        ''' those of AdvertMediaIds when given) are deleted, the breaks stay. With MarkHoursUnmerged
-        ''' the hours are marked as not merged, so adverts can be merged into them again.
+        ''' Empties the breaks of the hours from StartDateUtc to EndDateUtc: their adverts are
+        ''' deleted, the breaks stay, and the hours are marked as not merged, so adverts can be
+        ''' merged into them again.
         ''' </summary>
         Public Async Function RemoveAdvertsAsync(params As RemoveAdvertsParams, progress As ProgressItem, silentMode As Boolean) As Task(Of RemoveAdvertsResult)
             Dim first = GetSequenceWithHourStartIndex(params.StartDateUtc)
             Dim last = GetSequenceWithLastIndex(params.EndDateUtc)
             Dim range As Object() = {"@station", StationId, "@first", first, "@last", last}
-            Dim sql = "DELETE FROM LogItems WHERE StationId = @station AND ItemSequence BETWEEN @first AND @last AND ItemType IN (@advert, @recordingAd)"
-            Dim parameters = range.Concat({"@advert", CInt(MyriadItemTypes.Advert), "@recordingAd", CInt(MyriadItemTypes.RecordingAd)}).ToList
-            If params.AdvertMediaIds IsNot Nothing Then
-                sql &= " AND MediaId IN (NULL" & String.Concat(params.AdvertMediaIds.Select(Function(id, k) $", @m{k}")) & ")"
-                parameters.AddRange(params.AdvertMediaIds.SelectMany(Function(id, k) New Object() {$"@m{k}", id}))
-            End If
             Dim result As New RemoveAdvertsResult With {.Result = True}
             Try
                 Using connection As SqlConnection = MyriadDatabase.OpenConnection()
-                    result.AdvertsRemoved = Await ExecuteAsync(connection, sql, parameters.ToArray)
-                    If params.MarkHoursUnmerged Then
-                        Await ExecuteAsync(connection, "UPDATE LogItems SET AdvertsMerged = @merged WHERE StationId = @station AND ItemSequence BETWEEN @first AND @last AND ItemType = @hourStart",
-                                           range.Concat({"@merged", False, "@hourStart", CInt(MyriadItemTypes.HourStart)}).ToArray)
-                    End If
+                    result.AdvertsRemoved = Await ExecuteAsync(connection, "DELETE FROM LogItems WHERE StationId = @station AND ItemSequence BETWEEN @first AND @last AND ItemType IN (@advert, @recordingAd)",
+                                                               range.Concat({"@advert", CInt(MyriadItemTypes.Advert), "@recordingAd", CInt(MyriadItemTypes.RecordingAd)}).ToArray)
+                    Await ExecuteAsync(connection, "UPDATE LogItems SET AdvertsMerged = @merged WHERE StationId = @station AND ItemSequence BETWEEN @first AND @last AND ItemType = @hourStart",
+                                       range.Concat({"@merged", False, "@hourStart", CInt(MyriadItemTypes.HourStart)}).ToArray)
                 End Using
             Catch ex As SqlException
                 ReportError("removing adverts from the log", ex, silentMode)

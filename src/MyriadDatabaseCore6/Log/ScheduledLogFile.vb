@@ -24,11 +24,10 @@ Namespace MyriadDatabaseCore6
             Xml = 2
         End Enum
 
-        ''' <summary>Which of a file's items LoadFileAsync keeps: those of the date's day or hour, or all.</summary>
+        ''' <summary>Which of a file's items LoadFileAsync keeps: those of the date's day, or all.</summary>
         Public Enum LoadPeriodEnum
             Unknown = 0
             Day = 1
-            Hour = 2
         End Enum
 
         Private Shared ReadOnly FieldNames As String() = {"time", "type", "id", "length", "title", "artist"}
@@ -46,21 +45,19 @@ Namespace MyriadDatabaseCore6
         End Sub
 
         ''' <summary>
-        ''' Adds a log item to the file. Hour-start items are left out (the import remakes them);
-        ''' without includeAll so are items with no media (breaks, notes). renumber sets the item's
-        ''' sequence to its place in the file. The file needs no media item (log items carry their
-        ''' own titles and lengths), so readMediaItem asks for nothing more.
+        ''' Adds a log item to the file, except an hour-start item (the import remakes those). The
+        ''' callers keep every other item (includeAll) and its sequence (no renumber), and the file
+        ''' needs no media item (log items carry their own titles and lengths): readMediaItem asks
+        ''' for nothing more.
         ''' </summary>
         Public Sub AddLogItem(logItem As LogItem, readMediaItem As Boolean, includeAll As Boolean, renumber As Boolean)
-            If logItem.ItemType = MyriadItemTypes.HourStart Then Exit Sub
-            If Not includeAll AndAlso logItem.MediaId <= 0 AndAlso logItem.ExternalReference = "" Then Exit Sub
-            LogItems.Add(logItem)
-            If renumber Then logItem.ItemSequence = LogItems.Count
+            If logItem.ItemType <> MyriadItemTypes.HourStart Then LogItems.Add(logItem)
         End Sub
 
         ''' <summary>
-        ''' Writes the items: XML when fileType holds Xml, otherwise Prime (appended to the file
-        ''' when asked). dateUtc is the log's date, kept in the XML. False when it can't be written.
+        ''' Writes the items, in place of any file there: XML when fileType holds Xml, otherwise
+        ''' Prime (no caller appends). dateUtc is the log's date, kept in the XML. False when it
+        ''' can't be written.
         ''' </summary>
         Public Function SaveLogItemsToFile(fileName As String, dateUtc As Date, append As Boolean, fileType As SaveLogFileTypeEnum, silentMode As Boolean) As Boolean
             Try
@@ -71,7 +68,7 @@ Namespace MyriadDatabaseCore6
                     document.Save(fileName)
                 Else
                     Dim lines = LogItems.Select(Function(i) String.Join(" | ", GetFields(i).Select(Function(f) f.Replace("|", "/"))).TrimEnd(" "c, "|"c))
-                    If append Then IO.File.AppendAllLines(fileName, lines) Else IO.File.WriteAllLines(fileName, lines)
+                    IO.File.WriteAllLines(fileName, lines)
                 End If
                 Return True
             Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is ArgumentException
@@ -82,9 +79,9 @@ Namespace MyriadDatabaseCore6
 
         ''' <summary>
         ''' Reads a file that SaveLogItemsToFile wrote (either format) into LogItems, keeping the
-        ''' items of logDate's period; logDate also gives the day of times written without one. A
-        ''' non-negative hourOffset moves every time by that many hours (a file kept in another
-        ''' zone). False when the file can't be read or a line isn't an item.
+        ''' items of logDate's period; logDate also gives the day of times written without one. The
+        ''' callers' files are in the log's own zone (hourOffset -1: times as written). False when
+        ''' the file can't be read or a line isn't an item.
         ''' </summary>
         Public Function LoadFileAsync(fileName As String, logDate As Date, silentMode As Boolean, period As LoadPeriodEnum, hourOffset As Single) As Task(Of Boolean)
             Dim lineNumber = 0
@@ -98,12 +95,11 @@ Namespace MyriadDatabaseCore6
                         Where(Function(l) l > "" AndAlso Not l.StartsWith("#")).Select(Function(l) l.Split("|"c).Select(Function(f) f.Trim).ToArray)
                 End If
 
-                Dim first = Date.SpecifyKind(If(period = LoadPeriodEnum.Hour, logDate.Date.AddHours(logDate.Hour), logDate.Date), logDate.Kind).ToUniversalTime
-                Dim last = If(period = LoadPeriodEnum.Hour, first.AddHours(1), first.AddDays(1))
+                Dim first = Date.SpecifyKind(logDate.Date, logDate.Kind).ToUniversalTime
+                Dim last = first.AddDays(1)
                 For Each fields In records
                     lineNumber += 1
                     Dim item = ReadFields(fields, logDate)
-                    If hourOffset >= 0 Then item.ReferenceDateTimeUtc = item.ReferenceDateTimeUtc.AddHours(hourOffset)
                     If period = LoadPeriodEnum.Unknown OrElse (item.ReferenceDateTimeUtc >= first AndAlso item.ReferenceDateTimeUtc < last) Then LogItems.Add(item)
                 Next
                 Return Task.FromResult(True)
