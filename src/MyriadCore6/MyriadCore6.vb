@@ -25,7 +25,6 @@ Namespace MyriadCore6
 
     Public Enum ClientApplicationTypeEnum
         Unknown = 0
-        MyriadPlayout = 1
         MyriadCommandLine = 2
     End Enum
 

@@ -16,7 +16,6 @@ Namespace MyriadDatabaseCore6
     Public Class LocationInfo
         Public Enum SoftwareTypeEnum
             Unknown = 0
-            MyriadPlayout = 1
             MyriadCommandLine = 2
         End Enum
     End Class

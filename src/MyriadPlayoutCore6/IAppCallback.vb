@@ -14,7 +14,6 @@ Namespace MyriadPlayoutCore6
 
         Enum RequestProgressBarStyleEnum
             Normal = 0
-            Marquee = 1
         End Enum
 
         Delegate Sub OpenReportItemMethod(sender As Object, reportItem As Object)

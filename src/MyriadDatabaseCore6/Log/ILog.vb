@@ -7,7 +7,6 @@ Namespace MyriadDatabaseCore6
         Unknown = 0
         Import = 1
         TimeChange = 2
-        Manual = 3
     End Enum
 
     ''' <summary>
@@ -27,7 +26,6 @@ Namespace MyriadDatabaseCore6
 
         Public Enum ItemChangeTypeEnum
             Unknown = 0
-            Changed = 1
             AiVoiceLinkChanged = 2
         End Enum
 

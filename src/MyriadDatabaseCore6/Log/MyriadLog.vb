@@ -12,7 +12,6 @@ Namespace MyriadDatabaseCore6
         Public Enum ImportLogReportingEnum
             None = 0
             [Partial] = 1
-            Full = 2
         End Enum
 
         Public Class ImportLogParams
@@ -53,8 +52,6 @@ Namespace MyriadDatabaseCore6
             Public Enum DeleteHoursReasonEnum
                 Unknown = 0
                 Remove = 1
-                Housekeeping = 2
-                Overwrite = 3
             End Enum
 
             Public Property FirstHourUtc As Date
