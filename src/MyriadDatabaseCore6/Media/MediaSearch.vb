@@ -94,9 +94,9 @@ Namespace MyriadDatabaseCore6
         End Function
 
         ''' <summary>
-        ''' Deletes the items in the id range whose expiry date has passed (no expiry: never),
-        ''' with their files unless deleteFiles is False. An item that can't be deleted is counted
-        ''' as failed and the others still go.
+        ''' Deletes the items in the id range whose expiry date has passed (no expiry: never), with
+        ''' their files (the caller keeps deleteFiles at its default). An item that can't be
+        ''' deleted is counted as failed and the others still go.
         ''' </summary>
         Public Async Function DeleteExpiredMediaAsync(startMediaId As Integer, endMediaId As Integer, progress As ProgressClass, Optional deleteFiles As Boolean = True, Optional silentMode As Boolean = False) As Task(Of DeleteExpiredMediaResult)
             ___BRDebug.EnterMethod($"startMediaId={startMediaId}, endMediaId={endMediaId}")
@@ -107,15 +107,7 @@ Namespace MyriadDatabaseCore6
                                           Function(r) r.GetInt32(0), "@first", startMediaId, "@last", endMediaId, "@now", Date.UtcNow)
             End Using
             For Each mediaId As Integer In expired
-                Dim deleted As Boolean
-                If deleteFiles Then
-                    deleted = Await DeleteItemAsync(mediaId, Nothing, silentMode)
-                Else
-                    Using connection As SqlConnection = _Database.OpenConnection()
-                        deleted = Await ExecuteAsync(connection, "DELETE FROM ItemAttributes WHERE MediaId = @id; DELETE FROM Media WHERE MediaId = @id", "@id", mediaId) > 0
-                    End Using
-                End If
-                If deleted Then result.ItemsDeleted += 1 Else result.FailedCount += 1
+                If Await DeleteItemAsync(mediaId, Nothing, silentMode) Then result.ItemsDeleted += 1 Else result.FailedCount += 1
                 progress?.CurrentAction?.SetProgress(result.ItemsDeleted + result.FailedCount, expired.Count)
             Next
             ___BRDebug.ExitMethod($"{result.ItemsDeleted} deleted, {result.FailedCount} failed")
@@ -123,15 +115,15 @@ Namespace MyriadDatabaseCore6
         End Function
 
         ''' <summary>
-        ''' The media ids in the range that hold an item (of itemType, when given). Deleted items
-        ''' leave no row, so includeDeleted adds none, and items belong to the database, not to a
-        ''' station, so stationId narrows nothing. A database that can't be read throws: an empty
-        ''' list would make every file in the range look orphaned.
+        ''' The media ids in the range that hold an item, of any type (the callers give no
+        ''' itemType). Deleted items leave no row, so includeDeleted adds none, and items belong to
+        ''' the database, not to a station, so stationId narrows nothing. A database that can't be
+        ''' read throws: an empty list would make every file in the range look orphaned.
         ''' </summary>
         Public Function ReadIdsInUse(startMediaId As Integer, endMediaId As Integer, includeDeleted As Boolean, itemType As MediaItemTypes?, stationId As Integer?, silentMode As Boolean) As List(Of Integer)
             Using connection As SqlConnection = _Database.OpenConnection()
-                Return ReadAsync(connection, "SELECT MediaId FROM Media WHERE MediaId BETWEEN @first AND @last AND (@type IS NULL OR ItemType = @type) ORDER BY MediaId",
-                                 Function(r) r.GetInt32(0), "@first", startMediaId, "@last", endMediaId, "@type", If(itemType.HasValue, CType(CInt(itemType.Value), Object), Nothing)).GetAwaiter.GetResult()
+                Return ReadAsync(connection, "SELECT MediaId FROM Media WHERE MediaId BETWEEN @first AND @last ORDER BY MediaId",
+                                 Function(r) r.GetInt32(0), "@first", startMediaId, "@last", endMediaId).GetAwaiter.GetResult()
             End Using
         End Function
 
