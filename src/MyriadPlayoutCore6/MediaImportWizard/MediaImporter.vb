@@ -12,10 +12,12 @@ Namespace MyriadPlayoutCore6.MediaImportWizard
         UseListOfMediaIds = 1
     End Enum
 
+    ''' <summary>
+    ''' Each file is kept in its own format (in the media folder, named from its media id); the
+    ''' program asks for no other.
+    ''' </summary>
     Public Enum ConvertAudioTypeEnum
-        ''' <summary>Each file is kept in its own format (in the media folder, named from its media id).</summary>
         DoNotConvert = 0
-        ConvertToPrimaryFormat = 1
     End Enum
 
     ''' <summary>
@@ -87,7 +89,7 @@ Namespace MyriadPlayoutCore6.MediaImportWizard
         Public Property ReadSourceFilesProgress As ProgressClass
         Public Property CreateSummaryProgress As ProgressClass
         Public Property ItemProgress As ProgressClass
-        ''' <summary>Each item's progress goes to ItemProgress's current action rather than a new one of its own.</summary>
+        ''' <summary>The program sets it: items add no progress actions of their own.</summary>
         Public Property UseExistingItemProgress As Boolean
         Public Property TotalImportProgress As ProgressClass
         ''' <summary>The list file gives each file its media id; there is no other way here.</summary>
@@ -180,18 +182,13 @@ Namespace MyriadPlayoutCore6.MediaImportWizard
         ''' Decides each pending item whose media id already holds an item: it is replaced only with
         ''' updateExistingItems and an OverwriteMode that lets it be (by date: the file last written
         ''' after the item was last edited); otherwise it is Skipped and the item stays as it is.
-        ''' Without autoSelect no one picks the items here, so none is imported.
+        ''' The program always asks for the progress and has the items selected automatically.
         ''' </summary>
         Public Async Function CreateSummaryAsync(Progress As Boolean, AutoSelect As Boolean, CMDLineSilent As Boolean) As Task
             Dim items As List(Of MediaImportItem) = ImportItems.Where(Function(i) i.Status = MediaImportItem.StatusEnum.Pending).ToList
-            Dim action As ProgressItem = If(Progress, CreateSummaryProgress?.AddAction("Checking the media ids"), Nothing)
+            Dim action As ProgressItem = CreateSummaryProgress?.AddAction("Checking the media ids")
             For n As Integer = 0 To items.Count - 1
                 Dim item As MediaImportItem = items(n)
-                If Not AutoSelect Then
-                    item.Status = MediaImportItem.StatusEnum.Skipped
-                    item.Message = "not selected"
-                    Continue For
-                End If
                 Dim existing As MediaItem = Await Task.Run(Function() _Database.Media.ReadItem(item.DestSettings.MediaId, CMDLineSilent))
                 If existing IsNot Nothing Then
                     If _UpdateExistingItems AndAlso (OverwriteMode = OverwriteModeEnum.AlwaysOverwrite OrElse
@@ -217,8 +214,6 @@ Namespace MyriadPlayoutCore6.MediaImportWizard
             Dim total As ProgressItem = TotalImportProgress?.AddAction($"Importing {pending.Count} media files")
             Dim done As Integer = 0
             For Each item As MediaImportItem In pending
-                Dim action As ProgressItem = If(UseExistingItemProgress, ItemProgress?.CurrentAction,
-                    ItemProgress?.AddAction(String.Format(GeneralResources.ImportingFileValueIntoValueText, item.ResolvedMediaFile, item.DestSettings.MediaId)))
                 Try
                     Await ImportItemAsync(item, silentMode)
                 Catch ex As Exception
@@ -226,7 +221,6 @@ Namespace MyriadPlayoutCore6.MediaImportWizard
                     item.Message = ReportError($"importing {item.ResolvedMediaFile} into media id {item.DestSettings.MediaId}", ex, silentMode)
                 End Try
                 If item.Status <> MediaImportItem.StatusEnum.Failed Then done += 1
-                If Not UseExistingItemProgress Then action?.SetProgress(1, 1)
                 total?.SetProgress(pending.IndexOf(item) + 1, pending.Count)
             Next
             Return New IntegerResult(done)
@@ -247,7 +241,7 @@ Namespace MyriadPlayoutCore6.MediaImportWizard
             ' takes it from there; a format the library doesn't know is converted after all.
             Dim fileName As String = item.ResolvedMediaFile
             Dim formatType As AudioFormat.FormatTypeEnum = GetAudioFormatTypeFromFileExtension(fileName)
-            Dim keepFormat As Boolean = ConvertAudioType = ConvertAudioTypeEnum.DoNotConvert AndAlso formatType <> AudioFormat.FormatTypeEnum.Unknown
+            Dim keepFormat As Boolean = formatType <> AudioFormat.FormatTypeEnum.Unknown
             If keepFormat Then
                 fileName = media.GetItemFilename(mediaId, formatType)
                 Directory.CreateDirectory(media.MediaFolder)
