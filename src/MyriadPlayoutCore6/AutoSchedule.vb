@@ -152,7 +152,7 @@ Namespace MyriadPlayoutCore6
                 result.Exception = ex
                 Return Fail(params, result, ex.Message)
             Finally
-                PlayoutLog.RaiseHoursScheduled(written)
+                PlayoutLog.RaiseHoursChanged(written, ILog.HoursChangeTypeEnum.Scheduled)
             End Try
             params.Progress?.AddAction($"{written.Count} hours scheduled, {kept} kept")
             result.Result = True

@@ -82,7 +82,13 @@ Namespace MyriadDatabaseCore6.Adverts
                 Dim placed = PlaceBookings(Await ReadBookingsAsync(), breaks, fixedAdverts)
 
                 Dim written = openHours.ToDictionary(Function(h) h.Key, Function(h) h.Value.SelectMany(Function(i) WithAdverts(i, placed)).ToList)
-                Await log.WriteAdvertHoursAsync(written, SingleProgress)
+                Dim done = 0
+                For Each logHour In written
+                    Await log.WriteHourAsync(logHour.Key, logHour.Value, True)
+                    done += 1
+                    SingleProgress?.SetProgress(done, written.Count)
+                Next
+                log.RaiseHoursChanged(written.Keys.ToList, ILog.HoursChangeTypeEnum.AdvertsChanged)
                 If CurrentProgress IsNot Nothing Then CurrentProgress.Caption = $"{placed.Values.Sum(Function(b) b.Count)} adverts in {breaks.Count} breaks, {written.Count} hours"
                 Return New BooleanResult(True)
             Catch ex As SqlException

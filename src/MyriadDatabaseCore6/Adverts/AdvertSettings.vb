@@ -18,21 +18,4 @@ Namespace MyriadDatabaseCore6
 
     End Class
 
-    Partial Public Class MyriadLog
-
-        ''' <summary>
-        ''' Replaces each of the hours with its items, marked merged, and tells of the change once.
-        ''' </summary>
-        Public Async Function WriteAdvertHoursAsync(hours As Dictionary(Of Date, List(Of LogItem)), progress As ProgressItem) As Task
-            Dim done = 0
-            For Each logHour In hours
-                Await WriteHourAsync(logHour.Key, logHour.Value, True)
-                done += 1
-                progress?.SetProgress(done, hours.Count)
-            Next
-            RaiseHoursChanged(hours.Keys.ToList, HoursChangeTypeEnum.AdvertsChanged)
-        End Function
-
-    End Class
-
 End Namespace

@@ -104,7 +104,11 @@ Namespace MyriadDatabaseCore6
                         Progress.AddAction($"Link {sequence}: media item {items(index).MediaId}")
                     Next
                     count += generated
-                    If generated > 0 Then Await _Log.WriteAiVoiceLinkHourAsync(MyriadLog.GetHourFromSequence(hourStart), items)
+                    If generated > 0 Then
+                        Dim hour = MyriadLog.GetHourFromSequence(hourStart)
+                        Await _Log.WriteHourAsync(hour, items, items.Any(Function(i) i.ItemType = MyriadItemTypes.HourStart AndAlso i.AdvertsMerged))
+                        _Log.RaiseHoursChanged(New List(Of Date) From {hour}, ILog.HoursChangeTypeEnum.AiVoiceLinkChanged)
+                    End If
                     If result.FailMessage > "" Then Exit For
                 Next
                 Progress.AddAction($"{count} AI voice links generated")
@@ -175,18 +179,6 @@ Namespace MyriadDatabaseCore6
                 If Not used.Contains(id) Then Return id
             Next
             Throw New InvalidOperationException("The media library has no free media id")
-        End Function
-
-    End Class
-
-    Partial Public Class MyriadLog
-
-        ''' <summary>
-        ''' Writes an hour whose AI voice links were generated and tells of it.
-        ''' </summary>
-        Friend Async Function WriteAiVoiceLinkHourAsync(hourUtc As Date, items As List(Of LogItem)) As Task
-            Await WriteHourAsync(hourUtc, items, items.Any(Function(i) i.ItemType = MyriadItemTypes.HourStart AndAlso i.AdvertsMerged))
-            RaiseHoursChanged(New List(Of Date) From {hourUtc}, HoursChangeTypeEnum.AiVoiceLinkChanged)
         End Function
 
     End Class

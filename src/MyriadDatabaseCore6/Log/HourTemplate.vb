@@ -10,13 +10,4 @@ Namespace MyriadDatabaseCore6
         End Class
     End Class
 
-    Partial Public Class MyriadLog
-        ''' <summary>
-        ''' Tells of the hours the scheduler wrote through WriteHourAsync, as one change.
-        ''' </summary>
-        Friend Sub RaiseHoursScheduled(hoursUtc As List(Of Date))
-            RaiseHoursChanged(hoursUtc, HoursChangeTypeEnum.Scheduled)
-        End Sub
-    End Class
-
 End Namespace

@@ -215,7 +215,11 @@ Namespace MyriadDatabaseCore6
             End Using
         End Function
 
-        Private Sub RaiseHoursChanged(hoursUtc As List(Of Date), changeType As HoursChangeTypeEnum)
+        ''' <summary>
+        ''' Tells of a change to the hours as one event, from the first hour to the last; the
+        ''' scheduler, advert scheduler and AI voice links call it once they have written theirs.
+        ''' </summary>
+        Friend Sub RaiseHoursChanged(hoursUtc As List(Of Date), changeType As HoursChangeTypeEnum)
             If hoursUtc.Count > 0 Then RaiseEvent HoursChangedEvent(Me, New LogHoursChangedEventArgs(hoursUtc.Min, hoursUtc.Max, changeType))
         End Sub
 
