@@ -47,6 +47,13 @@ Namespace Common6
             End Get
         End Property
 
+        ''' <summary>IsSuccess, under the name that the callers of the log and media results read.</summary>
+        Public ReadOnly Property Success As Boolean
+            Get
+                Return IsSuccess
+            End Get
+        End Property
+
         Public Overrides Function ToString() As String
             Return If(IsSuccess, "Success", DescribeResult(Result))
         End Function

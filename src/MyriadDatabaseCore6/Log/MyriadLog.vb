@@ -40,12 +40,6 @@ Namespace MyriadDatabaseCore6
         Public Class MergeAdvertLogResult : Inherits BooleanResult
             Public Property TotalBreaksFound As Integer
             Public Property TotalAdvertsMerged As Integer
-
-            Public ReadOnly Property Success As Boolean
-                Get
-                    Return IsSuccess
-                End Get
-            End Property
         End Class
 
         Public Class DeleteHoursParams
@@ -74,12 +68,6 @@ Namespace MyriadDatabaseCore6
 
         Public Class RemoveAdvertsResult : Inherits BooleanResult
             Public Property AdvertsRemoved As Integer
-
-            Public ReadOnly Property Success As Boolean
-                Get
-                    Return IsSuccess
-                End Get
-            End Property
         End Class
 
         Public Class AiVoiceLinkResult : Inherits BooleanResult

@@ -32,12 +32,6 @@ Namespace MyriadDatabaseCore6
         Public Class ImportMediaFileResult : Inherits BooleanResult
             Public Property MediaItem As MediaItem
 
-            Public ReadOnly Property Success As Boolean
-                Get
-                    Return IsSuccess
-                End Get
-            End Property
-
             Public Overrides Function ToString() As String
                 Return If(IsSuccess, $"{MyBase.ToString()}: {MediaItem}", MyBase.ToString())
             End Function
