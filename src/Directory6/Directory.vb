@@ -2,12 +2,7 @@ Imports GaldeLio.MyriadDatabaseCore6
 
 Namespace Directory6
 
-    Public NotInheritable Class DirectoryShared
-        Public Shared Property DebugConfig As DebugConfig
-
-        Public Shared Sub SetDebugMode(config As DebugConfig)
-            DebugConfig = config
-        End Sub
+    Public NotInheritable Class DirectoryShared : Inherits LibraryShared
     End Class
 
     ''' <summary>

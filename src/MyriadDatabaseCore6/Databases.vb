@@ -96,12 +96,7 @@ Namespace MyriadDatabaseCore6
 
     End Class
 
-    Public NotInheritable Class DbCoreShared
-        Public Shared Property DebugConfig As DebugConfig
-
-        Public Shared Sub SetDebugMode(config As DebugConfig)
-            DebugConfig = config
-        End Sub
+    Public NotInheritable Class DbCoreShared : Inherits LibraryShared
 
         ''' <summary>
         ''' Writes the settings groups (media, remote) into the database's settings table.

@@ -1,11 +1,6 @@
 Namespace MyriadMediaEngineCore6
 
-    Public NotInheritable Class MediaEngCoreShared
-        Public Shared Property DebugConfig As DebugConfig
-
-        Public Shared Sub SetDebugMode(config As DebugConfig)
-            DebugConfig = config
-        End Sub
+    Public NotInheritable Class MediaEngCoreShared : Inherits LibraryShared
     End Class
 
     ''' <summary>

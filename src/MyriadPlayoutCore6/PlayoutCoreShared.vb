@@ -5,12 +5,7 @@ Imports GaldeLio.MyriadPlayoutCore6.Replication
 
 Namespace MyriadPlayoutCore6
 
-    Public NotInheritable Class PlayoutCoreShared
-        Public Shared Property DebugConfig As DebugConfig
-
-        Public Shared Sub SetDebugMode(config As DebugConfig)
-            DebugConfig = config
-        End Sub
+    Public NotInheritable Class PlayoutCoreShared : Inherits LibraryShared
 
         ''' <summary>
         ''' Opens the remote system's databases through the profile that the connection names and

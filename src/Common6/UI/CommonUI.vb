@@ -3,7 +3,11 @@ Imports System.Threading
 
 Namespace Common6
 
-    Public NotInheritable Class CommonShared
+    ''' <summary>
+    ''' The debug settings that the program hands each library's shared class (CommonShared,
+    ''' DirectoryShared and the like), one copy for all of them.
+    ''' </summary>
+    Public MustInherit Class LibraryShared
         Public Shared Property DebugConfig As DebugConfig
 
         Public Shared Sub SetDebugMode(config As DebugConfig)
@@ -11,16 +15,14 @@ Namespace Common6
         End Sub
     End Class
 
+    Public NotInheritable Class CommonShared : Inherits LibraryShared
+    End Class
+
 End Namespace
 
 Namespace Common6.UI
 
-    Public NotInheritable Class CommonUIShared
-        Public Shared Property DebugConfig As DebugConfig
-
-        Public Shared Sub SetDebugMode(config As DebugConfig)
-            DebugConfig = config
-        End Sub
+    Public NotInheritable Class CommonUIShared : Inherits LibraryShared
     End Class
 
     Public NotInheritable Class HelperWpf
