@@ -168,13 +168,10 @@ Namespace MyriadDatabaseCore6
         End Function
 
         ''' <summary>
-        ''' The station whose attributes (categories and the like) the station uses: its own id
-        ''' unless it shares another's; -1 for a station that isn't there.
+        ''' The station's StationInfo.AttributesId; -1 for a station that isn't there.
         ''' </summary>
         Public Function GetStationAttributesId(stationId As Integer) As Integer
-            Dim station As StationInfo = GetStationInfo(stationId)
-            If station Is Nothing Then Return -1
-            Return If(station.AttributesStationId > 0, station.AttributesStationId, station.StationId)
+            Return If(GetStationInfo(stationId)?.AttributesId, -1)
         End Function
 
         ''' <summary>
@@ -212,6 +209,16 @@ Namespace MyriadDatabaseCore6
         Public ReadOnly Property HasParentStation As Boolean
             Get
                 Return ParentStationId > 0
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The station whose attributes (categories and the like) this one uses: its own id unless
+        ''' it shares another's.
+        ''' </summary>
+        Public ReadOnly Property AttributesId As Integer
+            Get
+                Return If(AttributesStationId > 0, AttributesStationId, StationId)
             End Get
         End Property
     End Class

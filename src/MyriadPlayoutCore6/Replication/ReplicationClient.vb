@@ -135,10 +135,6 @@ Namespace MyriadPlayoutCore6.Replication
             Log($"Users: {sent} sent, {received} received")
         End Function
 
-        Private Shared Function GetAttributesId(station As StationInfo) As Integer
-            Return If(station.AttributesStationId > 0, station.AttributesStationId, station.StationId)
-        End Function
-
         ''' <summary>
         ''' Media items (AllMedia, or ChangedMedia: only those edited on either side since the
         ''' group's last replication) travel as transport files, keeping their edit time; with
@@ -148,7 +144,7 @@ Namespace MyriadPlayoutCore6.Replication
         Private Async Function ReplicateMediaAsync(startedUtc As Date, ct As CancellationToken) As Task
             Progress?.AddAction("Media")
             Dim media As Boolean = (ReplicationActions And (ReplicationActionsFlags.AllMedia Or ReplicationActionsFlags.ChangedMedia)) <> 0
-            Dim remoteAttributesId As Integer = GetAttributesId(RemoteReplication.Station)
+            Dim remoteAttributesId As Integer = RemoteReplication.Station.AttributesId
             Dim localItems = Await LocalReplication.ReadMediaAsync(MediaRangeStartId, MediaRangeEndId, AttrStationId)
             Dim remoteItems = Await RemoteReplication.ReadMediaAsync(MediaRangeStartId, MediaRangeEndId, remoteAttributesId)
             If Not Check(localItems, "Reading the local media") OrElse Not Check(remoteItems, "Reading the remote media") Then Return
