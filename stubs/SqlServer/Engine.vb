@@ -35,7 +35,7 @@ Public Class SqlError
     End Sub
 End Class
 
-''' <summary>One client's state: its current database (an open SQLite connection) and whether a transaction is open.</summary>
+''' <summary>One client's state: its database (an open SQLite connection).</summary>
 Public Class Session
     Implements IDisposable
 
@@ -43,10 +43,8 @@ Public Class Session
     Public Const DateFormat As String = "yyyy-MM-dd HH:mm:ss.fff"
     Private Const Opt As RegexOptions = RegexOptions.IgnoreCase
     Private ReadOnly Folder As String
-    Public ReadOnly LoginDatabase As String
-    Public Database As String
-    Public InTransaction As Boolean
-    Private Conn As SqliteConnection
+    Public ReadOnly Database As String
+    Private ReadOnly Conn As SqliteConnection
 
     ' The ordered rewrites from T-SQL to SQLite; they see the statement with its literals masked.
     ' Index maintenance: ALTER INDEX ... REBUILD/REORGANIZE is REINDEX; the catalogue views come from sqlite_schema
@@ -56,11 +54,8 @@ Public Class Session
     Private Shared ReadOnly Rewrites As String(,) = {
         {"\[?\b(BIG)?INT\]?\s+IDENTITY\s*\(\s*\d+\s*,\s*\d+\s*\)(\s+NOT\s+NULL)?\s+PRIMARY\s+KEY", "INTEGER PRIMARY KEY AUTOINCREMENT"},
         {"\b(N?VARCHAR|VARBINARY)\s*\(\s*MAX\s*\)", "$1"},
-        {"\b(GETUTCDATE|SYSUTCDATETIME)\s*\(\s*\)", "(strftime('%Y-%m-%d %H:%M:%f','now'))"},
-        {"\bGETDATE\s*\(\s*\)", "(strftime('%Y-%m-%d %H:%M:%f','now','localtime'))"},
-        {"\bSCOPE_IDENTITY\s*\(\s*\)|@@IDENTITY\b", "last_insert_rowid()"},
+        {"\bSCOPE_IDENTITY\s*\(\s*\)", "last_insert_rowid()"},
         {"\bISNULL\s*\(", "IFNULL("},
-        {"\bLEN\s*\(", "LENGTH("},
         {"\b(master\.)?sys\.databases\b", "temp.sys_databases"},
         {"^ALTER\s+INDEX\s+(\S+)\s+ON\s+\S+\s+(REBUILD|REORGANIZE)\b[\s\S]*", "REINDEX $1"},
         {"^CREATE\s+MASTER\s+KEY\b[\s\S]*", "CREATE TABLE sys_master_key (CreatedUtc DATETIME)"},
@@ -72,14 +67,23 @@ Public Class Session
          "FROM (SELECT name, pageno, LAG(pageno) OVER (PARTITION BY name ORDER BY path) AS prev FROM dbstat WHERE pagetype = 'leaf') d " &
          "JOIN sqlite_schema x ON x.name = d.name JOIN sqlite_schema t ON t.name = x.tbl_name AND t.type = 'table' GROUP BY d.name)"}}
 
+    ''' <summary>Opens the database; master has no file and no tables of its own.</summary>
     Public Sub New(folder As String, database As String, create As Boolean)
         Me.Folder = folder
-        Use(If(String.IsNullOrEmpty(database), "master", database), create)
-        LoginDatabase = Database
+        Dim source = ":memory:"
+        If Not IsMaster(database) Then
+            source = PathOf(database)
+            If Not create AndAlso Not File.Exists(source) Then
+                Throw New SqlError(911, $"Database '{database}' does not exist. Make sure that the name is entered correctly.")
+            End If
+        End If
+        Conn = New SqliteConnection("Data Source=" & source & ";Version=3;")
+        Conn.Open()
+        Me.Database = If(IsMaster(database), "master", database)
     End Sub
 
     Private Shared Function IsMaster(name As String) As Boolean
-        Return String.Equals(name, "master", StringComparison.OrdinalIgnoreCase)
+        Return String.IsNullOrEmpty(name) OrElse String.Equals(name, "master", StringComparison.OrdinalIgnoreCase)
     End Function
 
     Private Function PathOf(name As String) As String
@@ -88,39 +92,6 @@ Public Class Session
         End If
         Return Path.Combine(Folder, name & ".sqlite")
     End Function
-
-    ''' <summary>Switches to a database; master has no file and no tables of its own.</summary>
-    Public Sub Use(name As String, Optional create As Boolean = False)
-        Dim source = ":memory:"
-        If Not IsMaster(name) Then
-            source = PathOf(name)
-            If Not create AndAlso Not File.Exists(source) Then
-                Throw New SqlError(911, $"Database '{name}' does not exist. Make sure that the name is entered correctly.")
-            End If
-        End If
-        Dim c As New SqliteConnection("Data Source=" & source & ";Version=3;")
-        c.Open()
-        Conn?.Dispose()
-        Conn = c
-        Database = If(IsMaster(name), "master", name)
-        InTransaction = False
-    End Sub
-
-    ''' <summary>BEGIN, COMMIT or ROLLBACK, for the client's transaction requests.</summary>
-    Public Sub Transaction(sql As String)
-        ' A failed statement inside may already have ended SQLite's transaction; ending it again is not an error.
-        If sql <> "BEGIN" AndAlso Not InTransaction Then Return
-        Using cmd As New SqliteCommand(sql, Conn)
-            cmd.ExecuteNonQuery()
-        End Using
-        InTransaction = (sql = "BEGIN")
-    End Sub
-
-    ''' <summary>A pooled connection handed to a new user: its transaction is rolled back and it is back in the login's database.</summary>
-    Public Sub Reset()
-        Transaction("ROLLBACK")
-        If Database <> LoginDatabase Then Use(LoginDatabase)
-    End Sub
 
     ''' <summary>Runs a batch statement by statement. On an error, results holds what ran before it.</summary>
     Public Sub Execute(sql As String, params As Dictionary(Of String, Object), results As List(Of ResultSet))
@@ -174,34 +145,19 @@ Public Class Session
     End Function
 
     Private Function Run(code As String, literals As List(Of String), params As Dictionary(Of String, Object)) As ResultSet
-        Dim m = Regex.Match(code, "^(CREATE|DROP)\s+DATABASE\s+\[?([^\]\s]+)\]?", Opt)
+        Dim m = Regex.Match(code, "^CREATE\s+DATABASE\s+\[?([^\]\s]+)\]?", Opt)
         If m.Success Then
-            Dim name = m.Groups(2).Value
+            Dim name = m.Groups(1).Value
             Dim file = PathOf(name)
-            If m.Groups(1).Value.ToUpperInvariant() = "CREATE" Then
-                If IsMaster(name) OrElse IO.File.Exists(file) Then Throw New SqlError(1801, $"Database '{name}' already exists. Choose a different database name.")
-                ' An empty file is an empty SQLite database.
-                IO.File.WriteAllBytes(file, New Byte() {})
-            Else
-                If Not IO.File.Exists(file) Then Throw New SqlError(3701, $"Cannot drop the database '{name}', because it does not exist or you do not have permission.")
-                If String.Equals(name, Database, StringComparison.OrdinalIgnoreCase) Then Throw New SqlError(3702, $"Cannot drop database ""{name}"" because it is currently in use.")
-                IO.File.Delete(file)
-            End If
-            Return New ResultSet()
-        End If
-        m = Regex.Match(code, "^USE\s+\[?([^\]\s]+)\]?$", Opt)
-        If m.Success Then
-            Use(m.Groups(1).Value)
+            If IsMaster(name) OrElse IO.File.Exists(file) Then Throw New SqlError(1801, $"Database '{name}' already exists. Choose a different database name.")
+            ' An empty file is an empty SQLite database.
+            IO.File.WriteAllBytes(file, New Byte() {})
             Return New ResultSet()
         End If
 
-        ' TOP n / TOP (n) / TOP (@n) becomes LIMIT at the end of the SELECT.
-        m = Regex.Match(code, "^(SELECT\s+(DISTINCT\s+)?)TOP\s*(\(\s*([^()]+?)\s*\)|(@?\w+))\s*", Opt)
-        If m.Success Then code = m.Groups(1).Value & code.Substring(m.Length) & " LIMIT " & m.Groups(4).Value & m.Groups(5).Value
         For k = 0 To Rewrites.GetLength(0) - 1
             code = Regex.Replace(code, Rewrites(k, 0), Rewrites(k, 1), Opt)
         Next
-        code = Regex.Replace(code, "\bDB_NAME\s*\(\s*\)", "'" & Database.Replace("'", "''") & "'", Opt)
         If code.Contains("temp.sys_databases") Then RefreshDatabases()
 
         Dim result As New ResultSet()

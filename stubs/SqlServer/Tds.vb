@@ -162,7 +162,6 @@ Public Class TdsConnection
     Private ReadOnly Net As Stream
     Private ReadOnly Folder As String
     Private Session As Session
-    Private TransactionId As Long
 
     Public Sub New(client As TcpClient, folder As String)
         Me.Client = client
@@ -172,14 +171,12 @@ Public Class TdsConnection
 
     Public Sub Run()
         Try
-            Dim type, status As Integer
+            Dim type As Integer
             Dim payload As Byte() = Nothing
-            While ReadMessage(type, status, payload)
+            While ReadMessage(type, payload)
                 Dim r As New BinaryReader(New MemoryStream(payload), Encoding.Unicode)
                 Dim t As New Tokens()
                 Try
-                    ' Header status 8 asks for the pooled connection to be reset before this request.
-                    If (status And 8) <> 0 AndAlso Session IsNot Nothing Then Session.Reset()
                     Select Case type
                         Case 18 ' PRELOGIN: VERSION, ENCRYPTION, INSTOPT, MARS options, then their data.
                             ' ENCRYPTION 2 (not supported) keeps the login and all else in clear text.
@@ -196,9 +193,6 @@ Public Class TdsConnection
                         Case 3 ' RPC
                             SkipHeaders(r)
                             Rpc(r, t)
-                        Case 14 ' transaction manager request
-                            SkipHeaders(r)
-                            TransactionRequest(r.ReadUInt16(), t)
                         Case 6 ' attention: the reply has always been sent already, so only acknowledge it
                             t.Done(&HFD, &H20)
                         Case Else
@@ -220,16 +214,13 @@ Public Class TdsConnection
     End Sub
 
     ' A message is one or more packets; the last has status bit 1.
-    Private Function ReadMessage(ByRef type As Integer, ByRef status As Integer, ByRef payload As Byte()) As Boolean
+    Private Function ReadMessage(ByRef type As Integer, ByRef payload As Byte()) As Boolean
         Dim ms As New MemoryStream()
         Dim header As Byte()
         Do
             header = ReadExact(8)
             If header Is Nothing Then Return False
-            If ms.Length = 0 Then
-                type = header(0)
-                status = header(1)
-            End If
+            If ms.Length = 0 Then type = header(0)
             Dim body = ReadExact(header(2) * 256 + header(3) - 8)
             If body Is Nothing Then Return False
             ms.Write(body, 0, body.Length)
@@ -276,14 +267,12 @@ Public Class TdsConnection
     ' an RPC sends DONEINPROC for each statement, then its return status and DONEPROC.
     Private Sub Respond(t As Tokens, sql As String, params As Dictionary(Of String, Object), isRpc As Boolean)
         Dim results As New List(Of ResultSet)
-        Dim database = Session.Database
         Dim failure As Exception = Nothing
         Try
             Session.Execute(sql, params, results)
         Catch ex As Exception
             failure = ex
         End Try
-        If Session.Database <> database Then t.Add(&HE3, New Tokens().U8(1).BVar(Session.Database).BVar(database))
         For i = 0 To results.Count - 1
             t.Result(results(i), If(isRpc, &HFF, &HFD), isRpc OrElse failure IsNot Nothing OrElse i < results.Count - 1)
         Next
@@ -314,7 +303,7 @@ Public Class TdsConnection
             Case "#10", "sp_executesql"
                 Respond(t, CStr(values(0)), params, True)
             Case "sp_reset_connection"
-                Session.Reset()
+                ' A session holds nothing to reset: no transactions, and no USE to change its database.
                 t.U8(&H79).I32(0).Done(&HFE, 0)
             Case Else
                 t.SqlError(New SqlError(2812, $"Could not find stored procedure '{name}'.")).Done(&HFE, 2)
@@ -372,23 +361,4 @@ Public Class TdsConnection
             ms.Write(r.ReadBytes(n), 0, n)
         Loop
     End Function
-
-    ' BeginTransaction, Commit and Rollback of SqlConnection/SqlTransaction; the client follows the
-    ' transaction through ENVCHANGE 8 (begun), 9 (committed) and 10 (rolled back) with an 8-byte descriptor.
-    Private Sub TransactionRequest(request As Integer, t As Tokens)
-        Try
-            Select Case request
-                Case 5
-                    Session.Transaction("BEGIN")
-                    TransactionId += 1
-                    t.Add(&HE3, New Tokens().U8(8).U8(8).I64(TransactionId).U8(0))
-                Case 7, 8
-                    Session.Transaction(If(request = 7, "COMMIT", "ROLLBACK"))
-                    t.Add(&HE3, New Tokens().U8(If(request = 7, 9, 10)).U8(0).U8(8).I64(TransactionId))
-            End Select
-            t.Done(&HFD, 0)
-        Catch ex As Exception
-            t.SqlError(ex).Done(&HFD, 2)
-        End Try
-    End Sub
 End Class
