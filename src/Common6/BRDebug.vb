@@ -24,7 +24,6 @@ Namespace Common6
     ''' </summary>
     Public Class DebugConfig
         Public Property ApplicationName As String
-        Public Property TaskTitle As String
         Public Property ForceDebugMode As DebugMode?
         Public Property AsynchronousWriteMode As Boolean
         Public Property DebugFilesPath As String = Path.Combine(Path.GetTempPath(), "GaldeLio Debug")
@@ -34,7 +33,6 @@ Namespace Common6
 
         Public Sub New(applicationName As String, commandLineArgs As List(Of String), debugFilesPath As String, forceDebugMode As DebugMode?, taskTitle As String, keepFiles As Boolean)
             Me.ApplicationName = If(applicationName > "", applicationName, Path.GetFileNameWithoutExtension(Environment.GetCommandLineArgs()(0)))
-            Me.TaskTitle = taskTitle
             Me.ForceDebugMode = forceDebugMode
             If debugFilesPath > "" Then Me.DebugFilesPath = debugFilesPath
             If Not keepFiles Then KeepFilesDays = 0

@@ -5,12 +5,11 @@ Namespace Common6
 
     Public Class InitMetricsParams
         Public Property ConnectionString As String
-        Public Property ErrorReportingApiKey As String
         Public Property IsDeveloperMode As Boolean
 
+        ''' <summary>No error-reporting client is served (see Metrics): its key goes unused.</summary>
         Public Sub New(connectionString As String, errorReportingApiKey As String, isDeveloperMode As Boolean)
             Me.ConnectionString = connectionString
-            Me.ErrorReportingApiKey = errorReportingApiKey
             Me.IsDeveloperMode = isDeveloperMode
         End Sub
     End Class
