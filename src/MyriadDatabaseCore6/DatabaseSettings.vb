@@ -27,15 +27,11 @@ Namespace MyriadDatabaseCore6
             End Get
             Set(value As String)
                 Using connection As SqlConnection = _Database.OpenConnection()
-                    WriteSettingAsync(connection, 0, name, value).GetAwaiter.GetResult()
+                    ExecuteAsync(connection, "DELETE FROM Settings WHERE StationId = 0 AND Name = @name; INSERT INTO Settings (StationId, Name, Value) VALUES (0, @name, @value)",
+                                 "@name", name, "@value", value).GetAwaiter.GetResult()
                 End Using
             End Set
         End Property
-
-        Friend Shared Function WriteSettingAsync(connection As SqlConnection, stationId As Integer, name As String, value As String) As Task(Of Integer)
-            Return ExecuteAsync(connection, "DELETE FROM Settings WHERE StationId = @station AND Name = @name; INSERT INTO Settings (StationId, Name, Value) VALUES (@station, @name, @value)",
-                                "@station", stationId, "@name", name, "@value", value)
-        End Function
 
         Friend Sub ReadGroups()
             Dim media As String = Item(NameOf(Me.Media), "")
@@ -44,12 +40,10 @@ Namespace MyriadDatabaseCore6
             If remote > "" Then JsonConvert.PopulateObject(remote, Me.Remote)
         End Sub
 
-        Friend Async Function WriteGroupsAsync() As Task
-            Using connection As SqlConnection = _Database.OpenConnection()
-                Await WriteSettingAsync(connection, 0, NameOf(Media), JsonConvert.SerializeObject(Media))
-                Await WriteSettingAsync(connection, 0, NameOf(Remote), JsonConvert.SerializeObject(Remote))
-            End Using
-        End Function
+        Friend Sub WriteGroups()
+            Item(NameOf(Media), "") = JsonConvert.SerializeObject(Media)
+            Item(NameOf(Remote), "") = JsonConvert.SerializeObject(Remote)
+        End Sub
 
         Public Class MediaSettings
             Public Property MaxMediaId As Integer = 99999

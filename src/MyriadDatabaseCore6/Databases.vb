@@ -101,8 +101,9 @@ Namespace MyriadDatabaseCore6
         ''' <summary>
         ''' Writes the settings groups (media, remote) into the database's settings table.
         ''' </summary>
-        Public Shared Async Function WriteDatabaseSettingsAsync(database As MyriadDatabase, settings As DatabaseSettings) As Task
-            Await settings.WriteGroupsAsync()
+        Public Shared Function WriteDatabaseSettingsAsync(database As MyriadDatabase, settings As DatabaseSettings) As Task
+            settings.WriteGroups()
+            Return Task.CompletedTask
         End Function
 
     End Class
