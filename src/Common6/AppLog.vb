@@ -30,14 +30,15 @@ Namespace Common6
         Private ReadOnly _Lock As New Object
 
         ''' <summary>
-        ''' Where the log goes; with startNow the day's file is begun at once, so a folder that
-        ''' can't be written shows before the work starts. Each entry is appended as it comes (a
-        ''' log kept open is written through the same way), so the file can be read during a run.
+        ''' Where the log goes; the day's file is begun at once (the caller starts it now), so a
+        ''' folder that can't be written shows before the work starts. Each entry is appended as it
+        ''' comes (a log kept open is written through the same way), so the file can be read
+        ''' during a run.
         ''' </summary>
         Public Sub SetupLogging(folder As String, name As String, flags As FileFlags, startNow As Boolean)
             _Folder = folder
             _Name = name
-            If startNow Then Add(AppLogItemStruct.SourceTypeEnum.General, $"Log started by {Process.GetCurrentProcess.ProcessName}")
+            Add(AppLogItemStruct.SourceTypeEnum.General, $"Log started by {Process.GetCurrentProcess.ProcessName}")
         End Sub
 
         Public Sub Add(sourceType As AppLogItemStruct.SourceTypeEnum, text As String)

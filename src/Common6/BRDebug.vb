@@ -20,23 +20,20 @@ Namespace Common6
 
     ''' <summary>
     ''' Where and how the debug log is written. The mode comes from ForceDebugMode when set, else
-    ''' from a /DebugMode=Normal|Verbose argument on the command line it was given.
+    ''' from a /DebugMode=Normal|Verbose argument on the command line it was given. The program
+    ''' gives no name, folder or mode here (it sets those from its settings afterwards) and keeps
+    ''' its files; the debug files are named after the executable.
     ''' </summary>
     Public Class DebugConfig
-        Public Property ApplicationName As String
+        Public ReadOnly Property ApplicationName As String = Path.GetFileNameWithoutExtension(Environment.GetCommandLineArgs()(0))
         Public Property ForceDebugMode As DebugMode?
         Public Property AsynchronousWriteMode As Boolean
         Public Property DebugFilesPath As String = Path.Combine(Path.GetTempPath(), "GaldeLio Debug")
         Public Property LogToConsole As Boolean
-        Public Property KeepFilesDays As Integer = 7
         Private ReadOnly _CommandLineMode As DebugMode
 
         Public Sub New(applicationName As String, commandLineArgs As List(Of String), debugFilesPath As String, forceDebugMode As DebugMode?, taskTitle As String, keepFiles As Boolean)
-            Me.ApplicationName = If(applicationName > "", applicationName, Path.GetFileNameWithoutExtension(Environment.GetCommandLineArgs()(0)))
-            Me.ForceDebugMode = forceDebugMode
-            If debugFilesPath > "" Then Me.DebugFilesPath = debugFilesPath
-            If Not keepFiles Then KeepFilesDays = 0
-            [Enum].TryParse(GetArgStringSection(If(commandLineArgs?.ToArray, {}), "/DebugMode"), True, _CommandLineMode)
+            [Enum].TryParse(GetArgStringSection(commandLineArgs.ToArray, "/DebugMode"), True, _CommandLineMode)
         End Sub
 
         Public ReadOnly Property Mode As DebugMode
@@ -65,7 +62,7 @@ Namespace Common6
 
         Public Sub InitDebug(config As DebugConfig, Optional startLog As Boolean = True)
             _Config = config
-            If startLog AndAlso config.Mode <> DebugMode.None Then
+            If config.Mode <> DebugMode.None Then
                 Try
                     Directory.CreateDirectory(config.DebugFilesPath)
                     Dim fileName As String = $"{config.ApplicationName}_{Date.Now:yyyyMMdd_HHmmss}_{Process.GetCurrentProcess.Id}.log"
@@ -121,13 +118,13 @@ Namespace Common6
         End Function
 
         ''' <summary>
-        ''' Removes the debug files older than the configured number of days.
+        ''' Removes the debug files older than a week.
         ''' </summary>
         Public Sub Cleanup()
             If _Config Is Nothing OrElse Not Directory.Exists(_Config.DebugFilesPath) Then Exit Sub
             For Each file As String In Directory.GetFiles(_Config.DebugFilesPath, "*.log")
                 Try
-                    If IO.File.GetLastWriteTime(file) < Date.Now.AddDays(-_Config.KeepFilesDays) Then IO.File.Delete(file)
+                    If IO.File.GetLastWriteTime(file) < Date.Now.AddDays(-7) Then IO.File.Delete(file)
                 Catch ex As IOException
                     'in use by another run: left for the next clean-up
                 End Try

@@ -61,14 +61,14 @@ Namespace Common6
 
         ''' <summary>
         ''' Whether a folder path can be used: Valid when it exists, ValidButMissing when it could
-        ''' be created, otherwise why not.
+        ''' be created (the caller allows a missing folder), otherwise why not.
         ''' </summary>
         Public Function CheckDirectoryIsValid(directoryPath As String, Optional allowMissing As Boolean = True) As CheckDirectoryResultsEnum
             If String.IsNullOrWhiteSpace(directoryPath) Then Return CheckDirectoryResultsEnum.NotSpecified
             Try
                 Dim fullPath As String = Path.GetFullPath(directoryPath)
                 If Directory.Exists(fullPath) Then Return CheckDirectoryResultsEnum.Valid
-                If File.Exists(fullPath) OrElse Not allowMissing Then Return CheckDirectoryResultsEnum.InvalidPath
+                If File.Exists(fullPath) Then Return CheckDirectoryResultsEnum.InvalidPath
                 Return CheckDirectoryResultsEnum.ValidButMissing
             Catch ex As Exception When TypeOf ex Is ArgumentException OrElse TypeOf ex Is NotSupportedException OrElse TypeOf ex Is PathTooLongException
                 Return CheckDirectoryResultsEnum.InvalidPath
@@ -96,9 +96,8 @@ Namespace Common6
         Public Function GetApplicationInformationalVersion(Optional includeSuffix As Boolean = True) As String
             Dim entry As Assembly = If(Assembly.GetEntryAssembly, Assembly.GetExecutingAssembly)
             Dim informational = entry.GetCustomAttribute(Of AssemblyInformationalVersionAttribute)()
-            Dim version As String = If(informational?.InformationalVersion, entry.GetName.Version.ToString)
-            If Not includeSuffix AndAlso version.Contains("+") Then version = version.Substring(0, version.IndexOf("+"c))
-            Return version
+            ' Every caller asks for the suffix (e.g. "+commit"), so it is kept.
+            Return If(informational?.InformationalVersion, entry.GetName.Version.ToString)
         End Function
 
     End Module

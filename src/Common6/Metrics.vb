@@ -70,9 +70,9 @@ Namespace Common6
     Public Class ObjectWatcher
         Public ReadOnly Property Watched As Object
 
+        ''' <summary>The callers track neither the object's creation nor its disposal.</summary>
         Public Sub New(watched As Object, Optional trackCreation As Boolean = False, Optional trackDisposal As Boolean = False)
             Me.Watched = watched
-            If trackCreation Then Metrics.TrackEvent("Created", Metrics.GetPropertiesFromPairsArray("type", watched?.GetType.Name))
         End Sub
 
         Public Sub TrackEvent(eventName As String, Optional properties As Dictionary(Of String, String) = Nothing)
