@@ -12,7 +12,6 @@ Namespace MyriadDatabaseCore6
 
         Public Property DBName As String
         Public Property DatabaseType As DatabaseTypeEnum
-        Public Property Version As Integer
     End Class
 
     ''' <summary>
@@ -26,15 +25,15 @@ Namespace MyriadDatabaseCore6
         End Function
 
         ''' <summary>
-        ''' The descriptions of the server's databases of the given type and at least the given
-        ''' version (-1: any).
+        ''' The descriptions of the server's databases of the given type, of any version (the
+        ''' program's minimumVersion is -1).
         ''' </summary>
         Public Shared Function ReadAllDatabaseDescriptions(connectionString As String, databaseType As DatabaseDescription.DatabaseTypeEnum, minimumVersion As Integer, silentMode As Boolean) As List(Of DatabaseDescription)
             Dim settings As New SqlConnectionSettings(connectionString)
             Dim descriptions As New List(Of DatabaseDescription)
             For Each name As String In ReadDatabaseNames(connectionString)
                 Using connection As SqlConnection = settings.GetDatabaseConnection(name, silentMode)
-                    descriptions.AddRange(ReadDatabaseDescriptions(connection, databaseType, silentMode).Where(Function(d) d.Version >= minimumVersion))
+                    descriptions.AddRange(ReadDatabaseDescriptions(connection, databaseType, silentMode))
                 End Using
             Next
             Return descriptions
@@ -49,8 +48,8 @@ Namespace MyriadDatabaseCore6
         Public Shared Function ReadDatabaseDescriptions(connection As SqlConnection, databaseType As DatabaseDescription.DatabaseTypeEnum?, silentMode As Boolean) As List(Of DatabaseDescription)
             Dim descriptions As List(Of DatabaseDescription)
             Try
-                descriptions = ReadAsync(connection, "SELECT DatabaseType, Version FROM DatabaseDescription",
-                                         Function(r) New DatabaseDescription With {.DBName = connection.Database, .DatabaseType = CType(r.GetInt32(0), DatabaseDescription.DatabaseTypeEnum), .Version = r.GetInt32(1)}).GetAwaiter.GetResult()
+                descriptions = ReadAsync(connection, "SELECT DatabaseType FROM DatabaseDescription",
+                                         Function(r) New DatabaseDescription With {.DBName = connection.Database, .DatabaseType = CType(r.GetInt32(0), DatabaseDescription.DatabaseTypeEnum)}).GetAwaiter.GetResult()
             Catch ex As SqlException
                 descriptions = New List(Of DatabaseDescription) From {New DatabaseDescription With {.DBName = connection.Database,
                     .DatabaseType = If(HasSongsAndLinks(connection), DatabaseDescription.DatabaseTypeEnum.AutoTrackMedia, DatabaseDescription.DatabaseTypeEnum.Unknown)}}

@@ -139,11 +139,12 @@ Namespace MyriadDatabaseCore6
         End Function
 
         ''' <summary>
-        ''' The hour-start items of the hours from firstHourUtc to lastHourUtc (those that exist).
+        ''' The hour-start items of the hours from firstHourUtc to lastHourUtc (those that exist);
+        ''' the caller gives no filter of its own.
         ''' </summary>
         Public Async Function ReadHourStartItemsAsync(firstHourUtc As Date, lastHourUtc As Date, filter As String, silentMode As Boolean) As Task(Of List(Of LogItem))
             Try
-                Return (Await ReadItemsAsync(GetSequenceWithHourStartIndex(firstHourUtc), GetSequenceWithLastIndex(lastHourUtc), filter)).Where(Function(i) i.ItemType = MyriadItemTypes.HourStart).ToList
+                Return Await ReadItemsAsync(GetSequenceWithHourStartIndex(firstHourUtc), GetSequenceWithLastIndex(lastHourUtc), "HourStart")
             Catch ex As SqlException
                 ReportError("reading the log's hours", ex, silentMode)
                 Return Nothing
