@@ -1,5 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
 Imports GaldeLio.MyriadDatabaseCore6
 
 ''' <summary>
@@ -10,21 +8,14 @@ Public Class AiVoiceStandIn : Implements IDisposable
     Private ReadOnly _Server As Process
 
     Public Sub New(system As TestSystem)
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
+        Dim port As Integer = TestSystem.FreePort()
         Address = $"http://127.0.0.1:{port}/"
         system.Execute("Playout1", "INSERT INTO Settings (StationId, Name, Value) VALUES (1, 'StationSettings', @value)", "@value", $"{{""AiVoice"":{{""ServiceAddress"":""{Address}""}}}}")
-        Dim exe As String = Path.Combine(TestSystem.RepositoryFolder, "stubs", "AiVoice", "bin", "Debug", "net48", "AiVoice.exe")
-        _Server = Process.Start(New ProcessStartInfo("mono", $"""{exe}"" --port {port}") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        Assert.StartsWith("listening", _Server.StandardOutput.ReadLine())
+        _Server = TestSystem.StartStandIn("AiVoice", $"--port {port}")
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If Not _Server.HasExited Then _Server.Kill()
-        _Server.WaitForExit()
-        _Server.Dispose()
+        TestSystem.StopStandIn(_Server)
     End Sub
 End Class
 

@@ -16,9 +16,7 @@ Public Class AzureStandIn : Implements IDisposable
         WriteSecret("Station1", New With {.CultureCode = "en-GB", .ServiceBusEndPoint = "http://127.0.0.1:14340/",
                     .SharedSettings = New With {.FileLocations = New With {.SqlConnectionSettings = New With {system.ConnectionString}}},
                     .DatabasesLocationSettings = New With {.databaseName = "Playout1"}, .RESSettings = JsonConvert.SerializeObject(resSettings)})
-        Dim exe As String = Path.Combine(TestSystem.RepositoryFolder, "stubs", "Azure", "bin", "Debug", "net48", "Azure.exe")
-        _Server = Process.Start(New ProcessStartInfo("mono", $"""{exe}"" --port 14340 --data ""{Data}""") With {.UseShellExecute = False, .RedirectStandardOutput = True})
-        Assert.StartsWith("listening", _Server.StandardOutput.ReadLine())
+        _Server = TestSystem.StartStandIn("Azure", $"--port 14340 --data ""{Data}""")
     End Sub
 
     ''' <summary>
@@ -33,8 +31,7 @@ Public Class AzureStandIn : Implements IDisposable
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If Not _Server.HasExited Then _Server.Kill()
-        _Server.Dispose()
+        TestSystem.StopStandIn(_Server)
     End Sub
 End Class
 

@@ -1,5 +1,3 @@
-Imports System.Net
-Imports System.Net.Sockets
 Imports GaldeLio.Directory6
 
 ''' <summary>
@@ -27,16 +25,8 @@ Public Class ReplicationTests
 
     ''' <summary>Starts the remote's REST service and returns it with its port.</summary>
     Private Shared Function StartServer(system As TestSystem, ByRef port As Integer) As Process
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        port = CType(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
-        Dim info As New ProcessStartInfo("mono", $"""{Path.Combine(TestSystem.RepositoryFolder, "stubs", "ResServer", "bin", "Debug", "net48", "ResServer.exe")}"" --port {port} --profile Profile2 --database Playout2") With {
-            .UseShellExecute = False, .RedirectStandardOutput = True}
-        info.EnvironmentVariables("HOME") = system.Home
-        Dim server As Process = Process.Start(info)
-        Assert.StartsWith("listening", server.StandardOutput.ReadLine())
-        Return server
+        port = TestSystem.FreePort()
+        Return TestSystem.StartStandIn("ResServer", $"--port {port} --profile Profile2 --database Playout2", system.Home)
     End Function
 
     ''' <summary>An item (a real tone, as transport files are read with ffprobe) in category 'category' of station 1.</summary>

@@ -15,16 +15,10 @@ Public Class TestSystem : Implements IDisposable
     Private ReadOnly _Server As Process
 
     Public Sub New(ParamArray playoutDatabases As String())
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Dim port As Integer = CType(listener.LocalEndpoint, IPEndPoint).Port
-        listener.Stop()
+        Dim port As Integer = FreePort()
         Dim data As String = Path.Combine(Home, "sqldata")
         Directory.CreateDirectory(data)
-        Dim info As New ProcessStartInfo("mono", $"""{Path.Combine(RepositoryFolder, "stubs", "SqlServer", "bin", "Debug", "net48", "SqlServer.exe")}"" serve --port {port} --data ""{data}""") With {
-            .UseShellExecute = False, .RedirectStandardOutput = True}
-        _Server = Process.Start(info)
-        _Server.StandardOutput.ReadLine()
+        _Server = StartStandIn("SqlServer", $"serve --port {port} --data ""{data}""")
         ConnectionString = $"Data Source=127.0.0.1,{port};User ID=sa;Password=test;"
 
         WriteProfile("Profile1", New With {.FileLocations = New With {.SqlConnectionSettings = New With {.ConnectionString = ConnectionString}}})
@@ -32,6 +26,32 @@ Public Class TestSystem : Implements IDisposable
         For Each name As String In If(playoutDatabases.Length = 0, {"Playout1"}, playoutDatabases)
             CreateDatabase(name, "PlayoutDatabase.sql")
         Next
+    End Sub
+
+    Public Shared Function FreePort() As Integer
+        Dim listener As New TcpListener(IPAddress.Loopback, 0)
+        listener.Start()
+        FreePort = CType(listener.LocalEndpoint, IPEndPoint).Port
+        listener.Stop()
+    End Function
+
+    ''' <summary>
+    ''' Starts the stand-in stubs/name with the arguments (and HOME, when given) and returns it
+    ''' once it listens.
+    ''' </summary>
+    Public Shared Function StartStandIn(name As String, arguments As String, Optional home As String = Nothing) As Process
+        Dim info As New ProcessStartInfo("mono", $"""{Path.Combine(RepositoryFolder, "stubs", name, "bin", "Debug", "net48", name & ".exe")}"" {arguments}") With {
+            .UseShellExecute = False, .RedirectStandardOutput = True}
+        If home IsNot Nothing Then info.EnvironmentVariables("HOME") = home
+        Dim server As Process = Process.Start(info)
+        Assert.StartsWith("listening", server.StandardOutput.ReadLine())
+        Return server
+    End Function
+
+    Public Shared Sub StopStandIn(server As Process)
+        If Not server.HasExited Then server.Kill()
+        server.WaitForExit()
+        server.Dispose()
     End Sub
 
     Private Shared Function FindRepositoryFolder() As String
@@ -102,9 +122,7 @@ Public Class TestSystem : Implements IDisposable
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        If Not _Server.HasExited Then _Server.Kill()
-        _Server.WaitForExit()
-        _Server.Dispose()
+        StopStandIn(_Server)
         Directory.Delete(Home, True)
     End Sub
 
