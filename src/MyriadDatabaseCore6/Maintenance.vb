@@ -42,7 +42,7 @@ Namespace MyriadDatabaseCore6
                     Dim keep As StationSettings.HousekeepingSettings = log.StationSettings.Housekeeping
                     If keep.LogDaysToKeep > 0 Then
                         Dim cutoff As Date = Date.UtcNow.AddDays(-keep.LogDaysToKeep)
-                        Dim lastHour As Date = New Date(cutoff.Year, cutoff.Month, cutoff.Day, cutoff.Hour, 0, 0, DateTimeKind.Utc).AddHours(-1)
+                        Dim lastHour As Date = MyriadLog.GetHour(cutoff).AddHours(-1)
                         Dim oldest As Object
                         Using connection As SqlConnection = OpenConnection()
                             oldest = Await ScalarAsync(connection, "SELECT MIN(ItemSequence) FROM LogItems WHERE StationId = @station", "@station", station.StationId)

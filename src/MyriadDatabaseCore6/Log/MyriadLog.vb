@@ -116,7 +116,7 @@ Namespace MyriadDatabaseCore6
             Return Date.ParseExact(CStr(sequence \ ItemsPerHour), "yyyyMMddHH", CultureInfo.InvariantCulture, DateTimeStyles.AssumeUniversal Or DateTimeStyles.AdjustToUniversal)
         End Function
 
-        Private Shared Function GetHour(timeUtc As Date) As Date
+        Friend Shared Function GetHour(timeUtc As Date) As Date
             Return New Date(timeUtc.Year, timeUtc.Month, timeUtc.Day, timeUtc.Hour, 0, 0, DateTimeKind.Utc)
         End Function
 
