@@ -315,13 +315,7 @@ Namespace MyriadDatabaseCore6
                         logItems.RemoveAll(Function(i) i.ItemType = MyriadItemTypes.HourStart)
                         Dim hourChanged = False
                         For Each advertBreak In hourItems
-                            Dim breakTime = advertBreak(0).ReferenceDateTimeUtc
-                            Dim index = logItems.FindIndex(Function(i) i.ItemType = MyriadItemTypes.AdvertBreak AndAlso i.ReferenceDateTimeUtc = breakTime)
-                            If index < 0 Then
-                                index = logItems.FindIndex(Function(i) i.ReferenceDateTimeUtc > breakTime)
-                                If index < 0 Then index = logItems.Count
-                                logItems.Insert(index, advertBreak(0))
-                            End If
+                            Dim index = FindOrInsertBreak(logItems, advertBreak(0))
                             Dim count = 0
                             Do While index + 1 + count < logItems.Count AndAlso logItems(index + 1 + count).IsAdvert
                                 count += 1
@@ -345,6 +339,19 @@ Namespace MyriadDatabaseCore6
             End Try
             progress?.AddAction($"{result.TotalAdvertsMerged} adverts merged into {result.TotalBreaksFound} breaks")
             Return result
+        End Function
+
+        ''' <summary>
+        ''' The index of the items' break at the time of advertBreak; when they have none there,
+        ''' advertBreak is put in before the first later item and its index returned.
+        ''' </summary>
+        Friend Shared Function FindOrInsertBreak(items As List(Of LogItem), advertBreak As LogItem) As Integer
+            Dim index = items.FindIndex(Function(i) i.ItemType = MyriadItemTypes.AdvertBreak AndAlso i.ReferenceDateTimeUtc = advertBreak.ReferenceDateTimeUtc)
+            If index >= 0 Then Return index
+            index = items.FindIndex(Function(i) i.ReferenceDateTimeUtc > advertBreak.ReferenceDateTimeUtc)
+            If index < 0 Then index = items.Count
+            items.Insert(index, advertBreak)
+            Return index
         End Function
 
         ''' <summary>

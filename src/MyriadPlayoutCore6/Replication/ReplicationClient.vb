@@ -243,12 +243,7 @@ Namespace MyriadPlayoutCore6.Replication
             Dim index As Integer = -1
             For Each item In source
                 If item.ItemType = MyriadItemTypes.AdvertBreak Then
-                    index = items.FindIndex(Function(i) i.ItemType = MyriadItemTypes.AdvertBreak AndAlso i.ReferenceDateTimeUtc = item.ReferenceDateTimeUtc)
-                    If index < 0 Then
-                        index = items.FindIndex(Function(i) i.ReferenceDateTimeUtc > item.ReferenceDateTimeUtc)
-                        If index < 0 Then index = items.Count
-                        items.Insert(index, item)
-                    End If
+                    index = MyriadLog.FindOrInsertBreak(items, item)
                 ElseIf item.IsAdvert AndAlso index >= 0 Then
                     index += 1
                     items.Insert(index, item)
