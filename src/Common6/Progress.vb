@@ -73,7 +73,6 @@ Namespace Common6
 
         Public ReadOnly Property Actions As New ObservableCollection(Of ProgressItem)
         Public Property MultiLine As Boolean
-        Public Property Title As String
 
         Public ReadOnly Property CurrentAction As ProgressItem
             Get
@@ -111,7 +110,6 @@ Namespace Common6
     ''' </summary>
     Public Class ProgressClassTracker : Inherits ProgressClass
         Public Sub New(Optional title As String = "", Optional addTitleAction As Boolean = True)
-            Me.Title = title
             If addTitleAction AndAlso title > "" Then AddAction(title)
         End Sub
     End Class
