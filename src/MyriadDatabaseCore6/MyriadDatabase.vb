@@ -64,7 +64,6 @@ Namespace MyriadDatabaseCore6
         Public Event LogActionEvent(sender As MyriadDatabase, eventItem As EventItem)
 
         Public ReadOnly Property FileLocations As FileLocationsClass
-        Public ReadOnly Property DirectoryDatabase As DirectoryDatabase
         Public Property DatabaseName As String
         Public Property LocationId As Integer
         Public ReadOnly Property Stations As New Dictionary(Of Integer, StationInfo)
@@ -72,9 +71,9 @@ Namespace MyriadDatabaseCore6
         Public ReadOnly Property Media As MyriadMedia
         Private _ConnectionSettings As SqlConnectionSettings
 
+        ''' <summary>The security database is the caller's to use; the playout database needs none of it.</summary>
         Public Sub New(owner As Object, fileLocations As FileLocationsClass, directoryDatabase As DirectoryDatabase)
             Me.FileLocations = fileLocations
-            Me.DirectoryDatabase = directoryDatabase
             Media = New MyriadMedia(Me)
             DatabaseSettings = New DatabaseSettings(Me)
         End Sub
