@@ -104,9 +104,9 @@ Namespace MyriadPlayoutCore6
                 Dim songs As List(Of (Category As Integer, Song As LogItem))
                 Dim lastScheduled As Dictionary(Of Integer, Long)
                 Using connection As SqlConnection = PlayoutLog.MyriadDatabase.OpenConnection()
-                    songs = Await ReadAsync(connection, "SELECT a.Value, m.MediaId, m.ItemType, m.Title, m.Artist, m.ExternalReference, m.LengthMs FROM ItemAttributes a JOIN Media m ON m.MediaId = a.MediaId WHERE a.AttributesStationId = @attributes AND a.AttributeType = 1 AND m.ItemType = @song",
-                                            Function(r) (r.GetInt32(0), New LogItem With {.MediaId = r.GetInt32(1), .ItemType = MyriadItemTypes.Song, .Title = r.GetString(3),
-                                                .Artist = SafeItem(r, "Artist", ""), .ExternalReference = SafeItem(r, "ExternalReference", ""), .ReferenceLength = TimeSpan.FromMilliseconds(r.GetInt32(6))}),
+                    songs = Await ReadAsync(connection, "SELECT a.Value, m.MediaId, m.Title, m.Artist, m.ExternalReference, m.LengthMs FROM ItemAttributes a JOIN Media m ON m.MediaId = a.MediaId WHERE a.AttributesStationId = @attributes AND a.AttributeType = 1 AND m.ItemType = @song",
+                                            Function(r) (r.GetInt32(0), New LogItem With {.MediaId = r.GetInt32(1), .ItemType = MyriadItemTypes.Song, .Title = r.GetString(2),
+                                                .Artist = SafeItem(r, "Artist", ""), .ExternalReference = SafeItem(r, "ExternalReference", ""), .ReferenceLength = TimeSpan.FromMilliseconds(r.GetInt32(5))}),
                                             "@attributes", PlayoutLog.MyriadDatabase.GetStationAttributesId(PlayoutLog.StationId), "@song", CInt(MediaItemTypes.Song))
                     ' Hours of the range are left out: those replaced don't count, those kept are counted below.
                     lastScheduled = (Await ReadAsync(connection, "SELECT MediaId, MAX(ItemSequence) FROM LogItems WHERE StationId = @station AND MediaId > 0 AND ItemSequence NOT BETWEEN @first AND @last GROUP BY MediaId",
