@@ -6,7 +6,7 @@ Imports System.Text.RegularExpressions
 Imports System.Threading
 
 Module Program
-    Private Const Usage As String = "usage: SqlServer.exe serve --port 14330 --data <folder> [--host 127.0.0.1]" & vbLf &
+    Private Const Usage As String = "usage: SqlServer.exe serve --port 14330 --data <folder>" & vbLf &
                                     "       SqlServer.exe run --data <folder> --database <name> --file <script.sql>"
 
     Function Main(args As String()) As Integer
@@ -20,7 +20,7 @@ Module Program
         End If
         Directory.CreateDirectory(options("data"))
         If args(0) = "serve" AndAlso options.ContainsKey("port") Then
-            Return Serve(If(options.ContainsKey("host"), options("host"), "127.0.0.1"), CInt(options("port")), options("data"))
+            Return Serve(CInt(options("port")), options("data"))
         ElseIf args(0) = "run" AndAlso options.ContainsKey("database") AndAlso options.ContainsKey("file") Then
             Return RunScript(options("data"), options("database"), options("file"))
         End If
@@ -28,11 +28,11 @@ Module Program
         Return 2
     End Function
 
-    ' Serves until killed, each connection on its own thread. Port 0 takes a free port; the line says which.
-    Private Function Serve(host As String, port As Integer, data As String) As Integer
-        Dim listener As New TcpListener(IPAddress.Parse(host), port)
+    ' Serves on 127.0.0.1 until killed, each connection on its own thread. Port 0 takes a free port; the line says which.
+    Private Function Serve(port As Integer, data As String) As Integer
+        Dim listener As New TcpListener(IPAddress.Loopback, port)
         listener.Start()
-        Console.WriteLine($"listening on {host}:{CType(listener.LocalEndpoint, IPEndPoint).Port}")
+        Console.WriteLine($"listening on 127.0.0.1:{CType(listener.LocalEndpoint, IPEndPoint).Port}")
         Do
             Dim connection As New TdsConnection(listener.AcceptTcpClient(), data)
             Dim thread As New Thread(AddressOf connection.Run) With {.IsBackground = True}
