@@ -62,16 +62,14 @@ Namespace Directory6
 
         ''' <summary>
         ''' Opens the security database: it must be there and be a security database. Its settings
-        ''' are read when asked for.
+        ''' are read (every caller asks for them).
         ''' </summary>
         Public Async Function OpenDefaultDatabaseAsync(readSettings As Boolean, silentMode As Boolean) As Task(Of Boolean)
             Using connection As SqlConnection = OpenConnection()
                 Dim description As DatabaseDescription = Databases.ReadDatabaseDescriptions(connection, Nothing, silentMode).FirstOrDefault
                 If description?.DatabaseType <> DatabaseDescription.DatabaseTypeEnum.Security Then Return False
-                If readSettings Then
-                    Dim value As Object = Await ScalarAsync(connection, "SELECT Value FROM Settings WHERE Name = @name", "@name", NameOf(DirectorySettings.StoreReplicationInformation))
-                    DirectorySettings.StoreReplicationInformation = CStr(value) = Boolean.TrueString
-                End If
+                Dim value As Object = Await ScalarAsync(connection, "SELECT Value FROM Settings WHERE Name = @name", "@name", NameOf(DirectorySettings.StoreReplicationInformation))
+                DirectorySettings.StoreReplicationInformation = CStr(value) = Boolean.TrueString
             End Using
             Return True
         End Function

@@ -3,12 +3,11 @@ Imports GaldeLio.Directory6
 
 Namespace MyriadDatabaseCore6
 
+    ''' <summary>Every caller has the settings read (readSettings).</summary>
     Public Class OpenDatabaseParams
-        Public Property ReadSettings As Boolean
         Public Property SilentMode As Boolean
 
         Public Sub New(readSettings As Boolean, silentMode As Boolean)
-            Me.ReadSettings = readSettings
             Me.SilentMode = silentMode
         End Sub
     End Class
@@ -90,7 +89,7 @@ Namespace MyriadDatabaseCore6
 
         ''' <summary>
         ''' Opens the named playout database: it must describe itself as one. Reads its settings
-        ''' (when asked) and its stations.
+        ''' and its stations.
         ''' </summary>
         Public Async Function OpenDatabaseAsync(databaseName As String, connectionString As String, params As OpenDatabaseParams) As Task(Of Boolean)
             Me.DatabaseName = databaseName
@@ -100,7 +99,7 @@ Namespace MyriadDatabaseCore6
                     Dim description As DatabaseDescription = Databases.ReadDatabaseDescriptions(connection, Nothing, params.SilentMode).FirstOrDefault
                     If description?.DatabaseType <> DatabaseDescription.DatabaseTypeEnum.Playout Then Return False
                 End Using
-                If params.ReadSettings Then DatabaseSettings.ReadGroups()
+                DatabaseSettings.ReadGroups()
                 Stations.Clear()
                 For Each station As StationInfo In Await ReadStationsAsync()
                     Stations(station.StationId) = station

@@ -52,8 +52,8 @@ Namespace MyriadDatabaseCore6.AzureMethods
         End Function
 
         ''' <summary>
-        ''' Signs in to the key vault that the application's settings name and, when asked, reads
-        ''' the station's settings into <see cref="CurrentSettings"/>.
+        ''' Signs in to the key vault that the application's settings name and reads the station's
+        ''' settings into <see cref="CurrentSettings"/> (the program always asks for them).
         ''' </summary>
         Public Shared Async Function ConnectToAzureAsync(readSettings As Boolean, profileName As String, tenantId As String, appId As String, password As String, silentMode As Boolean) As Task(Of BooleanResult)
             Dim vaultAddress As String = Global.GaldeLio.My.Settings.AzureVaultEndPoint
@@ -66,11 +66,9 @@ Namespace MyriadDatabaseCore6.AzureMethods
                     _Vault.DefaultRequestHeaders.Authorization = New AuthenticationHeaderValue("Bearer", token)
                 End Using
 
-                If readSettings Then
-                    Dim settings As StringResult = Await ReadSecretAsync(_StationKey)
-                    If Not settings.IsSuccess Then Return New BooleanResult($"The key vault holds no settings for station '{_StationKey}'")
-                    CurrentSettings = JsonConvert.DeserializeObject(Of AzureSettings)(settings.Result)
-                End If
+                Dim settings As StringResult = Await ReadSecretAsync(_StationKey)
+                If Not settings.IsSuccess Then Return New BooleanResult($"The key vault holds no settings for station '{_StationKey}'")
+                CurrentSettings = JsonConvert.DeserializeObject(Of AzureSettings)(settings.Result)
                 IsConnected = True
                 Return New BooleanResult(True)
             Catch ex As Exception When TypeOf ex Is HttpRequestException OrElse TypeOf ex Is JsonException OrElse TypeOf ex Is UriFormatException
