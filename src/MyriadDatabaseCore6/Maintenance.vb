@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports System.Globalization
 
 Namespace MyriadDatabaseCore6
 
@@ -18,18 +17,14 @@ Namespace MyriadDatabaseCore6
 
     Partial Public Class MyriadDatabase
 
-        Private Const LastHousekeepingSetting As String = "LastHousekeepingUtc"
         Private Const MasterKeyName As String = "##MS_DatabaseMasterKey##"
 
         ''' <summary>
         ''' Deletes the stations' log hours and history older than their settings keep, and the
-        ''' database's own history. Unless forced it runs at most once a day. Returns whether it
+        ''' database's own history, every time (the program always forces it). Returns whether it
         ''' ran for every station without a failure.
         ''' </summary>
         Public Async Function CheckAndRunHousekeepingAsync(force As Boolean, stations As List(Of StationInfo)) As Task(Of Boolean)
-            Dim lastRun As Date
-            If Not force AndAlso Date.TryParse(DatabaseSettings(LastHousekeepingSetting, ""), CultureInfo.InvariantCulture, DateTimeStyles.RoundtripKind, lastRun) AndAlso
-                lastRun > Date.UtcNow.AddDays(-1) Then Return False
             Dim ran As Boolean = True
             Try
                 For Each station As StationInfo In stations
@@ -56,7 +51,6 @@ Namespace MyriadDatabaseCore6
                     Await DeleteHistoryAsync(station.StationId, keep.HistoryDaysToKeep)
                 Next
                 Await DeleteHistoryAsync(-1, StationSettings.Read(Me, 0).Housekeeping.HistoryDaysToKeep)
-                DatabaseSettings(LastHousekeepingSetting, "") = Date.UtcNow.ToString("o", CultureInfo.InvariantCulture)
             Catch ex As Exception When TypeOf ex Is SqlException OrElse TypeOf ex Is Newtonsoft.Json.JsonException
                 ReportError("housekeeping the playout database", ex, True)
                 Return False
