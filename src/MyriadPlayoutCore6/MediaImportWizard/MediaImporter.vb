@@ -95,7 +95,7 @@ Namespace MyriadPlayoutCore6.MediaImportWizard
         ''' <summary>The list file gives each file its media id; there is no other way here.</summary>
         Public Property MediaAllocationType As MediaIdAllocationEnum = MediaIdAllocationEnum.UseListOfMediaIds
         Public Property ConvertAudioType As ConvertAudioTypeEnum
-        ''' <summary>Chevrons (&lt; &gt;) in the items' titles and artists become round brackets.</summary>
+        ''' <summary>Chevrons (&lt; &gt;) in the items' titles and artists become round brackets (the program always asks).</summary>
         Public Property SanitiseTitleArtistChevrons As Boolean
         Public Property NormalisationMode As NormalisationModeEnum
         Public Property OverwriteMode As OverwriteModeEnum
@@ -255,7 +255,7 @@ Namespace MyriadPlayoutCore6.MediaImportWizard
                 Exit Function
             End If
 
-            If SanitiseTitleArtistChevrons AndAlso (newItem.Title & newItem.Artist).IndexOfAny({"<"c, ">"c}) >= 0 Then
+            If (newItem.Title & newItem.Artist).IndexOfAny({"<"c, ">"c}) >= 0 Then
                 newItem.Title = newItem.Title.Replace("<", "(").Replace(">", ")")
                 newItem.Artist = newItem.Artist.Replace("<", "(").Replace(">", ")")
                 Await media.WriteItemAsync(newItem)
