@@ -5,12 +5,11 @@ Namespace Common6
 
     Public Class InitMetricsParams
         Public Property ConnectionString As String
-        Public Property ErrorReportingApiKey As String
         Public Property IsDeveloperMode As Boolean
 
+        ''' <summary>No error-reporting client is served (see Metrics): its key goes unused.</summary>
         Public Sub New(connectionString As String, errorReportingApiKey As String, isDeveloperMode As Boolean)
             Me.ConnectionString = connectionString
-            Me.ErrorReportingApiKey = errorReportingApiKey
             Me.IsDeveloperMode = isDeveloperMode
         End Sub
     End Class
@@ -71,9 +70,9 @@ Namespace Common6
     Public Class ObjectWatcher
         Public ReadOnly Property Watched As Object
 
+        ''' <summary>The callers track neither the object's creation nor its disposal.</summary>
         Public Sub New(watched As Object, Optional trackCreation As Boolean = False, Optional trackDisposal As Boolean = False)
             Me.Watched = watched
-            If trackCreation Then Metrics.TrackEvent("Created", Metrics.GetPropertiesFromPairsArray("type", watched?.GetType.Name))
         End Sub
 
         Public Sub TrackEvent(eventName As String, Optional properties As Dictionary(Of String, String) = Nothing)

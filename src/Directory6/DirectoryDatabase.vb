@@ -21,7 +21,6 @@ Namespace Directory6
         Public Property DatabaseName As String = DefaultDatabaseName
         Public Property DirectorySettings As New DirectorySettings
         Public Property CurrentUser As MyriadUser
-        Public Property IsOpen As Boolean
         Private _ProfileName As String
 
         Public Sub New(productInfo As ProductInfo)
@@ -63,18 +62,15 @@ Namespace Directory6
 
         ''' <summary>
         ''' Opens the security database: it must be there and be a security database. Its settings
-        ''' are read when asked for.
+        ''' are read (every caller asks for them).
         ''' </summary>
         Public Async Function OpenDefaultDatabaseAsync(readSettings As Boolean, silentMode As Boolean) As Task(Of Boolean)
             Using connection As SqlConnection = OpenConnection()
                 Dim description As DatabaseDescription = Databases.ReadDatabaseDescriptions(connection, Nothing, silentMode).FirstOrDefault
                 If description?.DatabaseType <> DatabaseDescription.DatabaseTypeEnum.Security Then Return False
-                If readSettings Then
-                    Dim value As Object = Await ScalarAsync(connection, "SELECT Value FROM Settings WHERE Name = @name", "@name", NameOf(DirectorySettings.StoreReplicationInformation))
-                    DirectorySettings.StoreReplicationInformation = CStr(value) = Boolean.TrueString
-                End If
+                Dim value As Object = Await ScalarAsync(connection, "SELECT Value FROM Settings WHERE Name = @name", "@name", NameOf(DirectorySettings.StoreReplicationInformation))
+                DirectorySettings.StoreReplicationInformation = CStr(value) = Boolean.TrueString
             End Using
-            IsOpen = True
             Return True
         End Function
 
@@ -99,8 +95,10 @@ Namespace Directory6
             DirectorySettings = settings
         End Sub
 
+        ''' <summary>
+        ''' Each operation opens and closes its own connection, so only the user is let go.
+        ''' </summary>
         Public Function CloseDatabaseAsync(silentMode As Boolean) As Task
-            IsOpen = False
             CurrentUser = Nothing
             Return Task.CompletedTask
         End Function

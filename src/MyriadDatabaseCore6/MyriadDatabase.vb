@@ -3,12 +3,11 @@ Imports GaldeLio.Directory6
 
 Namespace MyriadDatabaseCore6
 
+    ''' <summary>Every caller has the settings read (readSettings).</summary>
     Public Class OpenDatabaseParams
-        Public Property ReadSettings As Boolean
         Public Property SilentMode As Boolean
 
         Public Sub New(readSettings As Boolean, silentMode As Boolean)
-            Me.ReadSettings = readSettings
             Me.SilentMode = silentMode
         End Sub
     End Class
@@ -16,7 +15,6 @@ Namespace MyriadDatabaseCore6
     Public Class LocationInfo
         Public Enum SoftwareTypeEnum
             Unknown = 0
-            MyriadPlayout = 1
             MyriadCommandLine = 2
         End Enum
     End Class
@@ -65,7 +63,6 @@ Namespace MyriadDatabaseCore6
         Public Event LogActionEvent(sender As MyriadDatabase, eventItem As EventItem)
 
         Public ReadOnly Property FileLocations As FileLocationsClass
-        Public ReadOnly Property DirectoryDatabase As DirectoryDatabase
         Public Property DatabaseName As String
         Public Property LocationId As Integer
         Public ReadOnly Property Stations As New Dictionary(Of Integer, StationInfo)
@@ -73,9 +70,9 @@ Namespace MyriadDatabaseCore6
         Public ReadOnly Property Media As MyriadMedia
         Private _ConnectionSettings As SqlConnectionSettings
 
+        ''' <summary>The security database is the caller's to use; the playout database needs none of it.</summary>
         Public Sub New(owner As Object, fileLocations As FileLocationsClass, directoryDatabase As DirectoryDatabase)
             Me.FileLocations = fileLocations
-            Me.DirectoryDatabase = directoryDatabase
             Media = New MyriadMedia(Me)
             DatabaseSettings = New DatabaseSettings(Me)
         End Sub
@@ -92,7 +89,7 @@ Namespace MyriadDatabaseCore6
 
         ''' <summary>
         ''' Opens the named playout database: it must describe itself as one. Reads its settings
-        ''' (when asked) and its stations.
+        ''' and its stations.
         ''' </summary>
         Public Async Function OpenDatabaseAsync(databaseName As String, connectionString As String, params As OpenDatabaseParams) As Task(Of Boolean)
             Me.DatabaseName = databaseName
@@ -102,7 +99,7 @@ Namespace MyriadDatabaseCore6
                     Dim description As DatabaseDescription = Databases.ReadDatabaseDescriptions(connection, Nothing, params.SilentMode).FirstOrDefault
                     If description?.DatabaseType <> DatabaseDescription.DatabaseTypeEnum.Playout Then Return False
                 End Using
-                If params.ReadSettings Then DatabaseSettings.ReadGroups()
+                DatabaseSettings.ReadGroups()
                 Stations.Clear()
                 For Each station As StationInfo In Await ReadStationsAsync()
                     Stations(station.StationId) = station
@@ -169,13 +166,10 @@ Namespace MyriadDatabaseCore6
         End Function
 
         ''' <summary>
-        ''' The station whose attributes (categories and the like) the station uses: its own id
-        ''' unless it shares another's; -1 for a station that isn't there.
+        ''' The station's StationInfo.AttributesId; -1 for a station that isn't there.
         ''' </summary>
         Public Function GetStationAttributesId(stationId As Integer) As Integer
-            Dim station As StationInfo = GetStationInfo(stationId)
-            If station Is Nothing Then Return -1
-            Return If(station.AttributesStationId > 0, station.AttributesStationId, station.StationId)
+            Return If(GetStationInfo(stationId)?.AttributesId, -1)
         End Function
 
         ''' <summary>
@@ -213,6 +207,16 @@ Namespace MyriadDatabaseCore6
         Public ReadOnly Property HasParentStation As Boolean
             Get
                 Return ParentStationId > 0
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The station whose attributes (categories and the like) this one uses: its own id unless
+        ''' it shares another's.
+        ''' </summary>
+        Public ReadOnly Property AttributesId As Integer
+            Get
+                Return If(AttributesStationId > 0, AttributesStationId, StationId)
             End Get
         End Property
     End Class

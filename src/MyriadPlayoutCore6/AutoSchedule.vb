@@ -15,7 +15,6 @@ Namespace MyriadPlayoutCore6
         Public Class AutoScheduleParams
             Public Property StartDateUtc As Date
             Public Property EndDateUtc As Date
-            Public Property Reason As ScheduleReasonEnum
             Public Property AppCallback As IAppCallback
             Public Property SilentMode As Boolean
             Public Property Progress As ProgressClass
@@ -28,7 +27,6 @@ Namespace MyriadPlayoutCore6
             Public Sub New(owner As Object, startDateUtc As Date, endDateUtc As Date, reason As ScheduleReasonEnum, hourTemplate As Object, preset As Object)
                 Me.StartDateUtc = startDateUtc
                 Me.EndDateUtc = endDateUtc
-                Me.Reason = reason
             End Sub
         End Class
 
@@ -106,9 +104,9 @@ Namespace MyriadPlayoutCore6
                 Dim songs As List(Of (Category As Integer, Song As LogItem))
                 Dim lastScheduled As Dictionary(Of Integer, Long)
                 Using connection As SqlConnection = PlayoutLog.MyriadDatabase.OpenConnection()
-                    songs = Await ReadAsync(connection, "SELECT a.Value, m.MediaId, m.ItemType, m.Title, m.Artist, m.ExternalReference, m.LengthMs FROM ItemAttributes a JOIN Media m ON m.MediaId = a.MediaId WHERE a.AttributesStationId = @attributes AND a.AttributeType = 1 AND m.ItemType = @song",
-                                            Function(r) (r.GetInt32(0), New LogItem With {.MediaId = r.GetInt32(1), .ItemType = MyriadItemTypes.Song, .Title = r.GetString(3),
-                                                .Artist = SafeItem(r, "Artist", ""), .ExternalReference = SafeItem(r, "ExternalReference", ""), .ReferenceLength = TimeSpan.FromMilliseconds(r.GetInt32(6))}),
+                    songs = Await ReadAsync(connection, "SELECT a.Value, m.MediaId, m.Title, m.Artist, m.ExternalReference, m.LengthMs FROM ItemAttributes a JOIN Media m ON m.MediaId = a.MediaId WHERE a.AttributesStationId = @attributes AND a.AttributeType = 1 AND m.ItemType = @song",
+                                            Function(r) (r.GetInt32(0), New LogItem With {.MediaId = r.GetInt32(1), .ItemType = MyriadItemTypes.Song, .Title = r.GetString(2),
+                                                .Artist = SafeItem(r, "Artist", ""), .ExternalReference = SafeItem(r, "ExternalReference", ""), .ReferenceLength = TimeSpan.FromMilliseconds(r.GetInt32(5))}),
                                             "@attributes", PlayoutLog.MyriadDatabase.GetStationAttributesId(PlayoutLog.StationId), "@song", CInt(MediaItemTypes.Song))
                     ' Hours of the range are left out: those replaced don't count, those kept are counted below.
                     lastScheduled = (Await ReadAsync(connection, "SELECT MediaId, MAX(ItemSequence) FROM LogItems WHERE StationId = @station AND MediaId > 0 AND ItemSequence NOT BETWEEN @first AND @last GROUP BY MediaId",
@@ -154,7 +152,7 @@ Namespace MyriadPlayoutCore6
                 result.Exception = ex
                 Return Fail(params, result, ex.Message)
             Finally
-                PlayoutLog.RaiseHoursScheduled(written)
+                PlayoutLog.RaiseHoursChanged(written, ILog.HoursChangeTypeEnum.Scheduled)
             End Try
             params.Progress?.AddAction($"{written.Count} hours scheduled, {kept} kept")
             result.Result = True

@@ -12,7 +12,6 @@ Namespace MyriadDatabaseCore6
         Public Enum ImportLogReportingEnum
             None = 0
             [Partial] = 1
-            Full = 2
         End Enum
 
         Public Class ImportLogParams
@@ -24,40 +23,29 @@ Namespace MyriadDatabaseCore6
             Public Property Reason As ScheduleReasonEnum
         End Class
 
+        ''' <summary>
+        ''' The callers mark the hours merged and name no advert log file (the settings name it).
+        ''' </summary>
         Public Class MergeAdvertLogsParams
             Public Property StartDateUtc As Date
             Public Property EndDateUtc As Date
-            Public Property MarkHoursMerged As Boolean
-            Public Property AdvertLogFile As String
-            Public Property Reason As ScheduleReasonEnum
             Public Property OverWriteExistingBreaks As Boolean
 
             Public Sub New(startDateUtc As Date, endDateUtc As Date, markHoursMerged As Boolean, advertLogFile As String, reason As ScheduleReasonEnum)
                 Me.StartDateUtc = startDateUtc
                 Me.EndDateUtc = endDateUtc
-                Me.MarkHoursMerged = markHoursMerged
-                Me.AdvertLogFile = advertLogFile
-                Me.Reason = reason
             End Sub
         End Class
 
         Public Class MergeAdvertLogResult : Inherits BooleanResult
             Public Property TotalBreaksFound As Integer
             Public Property TotalAdvertsMerged As Integer
-
-            Public ReadOnly Property Success As Boolean
-                Get
-                    Return IsSuccess
-                End Get
-            End Property
         End Class
 
         Public Class DeleteHoursParams
             Public Enum DeleteHoursReasonEnum
                 Unknown = 0
                 Remove = 1
-                Housekeeping = 2
-                Overwrite = 3
             End Enum
 
             Public Property FirstHourUtc As Date
@@ -65,30 +53,21 @@ Namespace MyriadDatabaseCore6
             Public Property Reason As DeleteHoursReasonEnum
         End Class
 
+        ''' <summary>
+        ''' The caller removes every advert (no advertMediaIds) and marks the hours not merged.
+        ''' </summary>
         Public Class RemoveAdvertsParams
             Public Property StartDateUtc As Date
             Public Property EndDateUtc As Date
-            Public Property MarkHoursUnmerged As Boolean
-            Public Property AdvertMediaIds As List(Of Integer)
-            Public Property Reason As ScheduleReasonEnum
 
             Public Sub New(startDateUtc As Date, endDateUtc As Date, markHoursUnmerged As Boolean, advertMediaIds As List(Of Integer), reason As ScheduleReasonEnum)
                 Me.StartDateUtc = startDateUtc
                 Me.EndDateUtc = endDateUtc
-                Me.MarkHoursUnmerged = markHoursUnmerged
-                Me.AdvertMediaIds = advertMediaIds
-                Me.Reason = reason
             End Sub
         End Class
 
         Public Class RemoveAdvertsResult : Inherits BooleanResult
             Public Property AdvertsRemoved As Integer
-
-            Public ReadOnly Property Success As Boolean
-                Get
-                    Return IsSuccess
-                End Get
-            End Property
         End Class
 
         Public Class AiVoiceLinkResult : Inherits BooleanResult
@@ -137,7 +116,7 @@ Namespace MyriadDatabaseCore6
             Return Date.ParseExact(CStr(sequence \ ItemsPerHour), "yyyyMMddHH", CultureInfo.InvariantCulture, DateTimeStyles.AssumeUniversal Or DateTimeStyles.AdjustToUniversal)
         End Function
 
-        Private Shared Function GetHour(timeUtc As Date) As Date
+        Friend Shared Function GetHour(timeUtc As Date) As Date
             Return New Date(timeUtc.Year, timeUtc.Month, timeUtc.Day, timeUtc.Hour, 0, 0, DateTimeKind.Utc)
         End Function
 
@@ -160,11 +139,12 @@ Namespace MyriadDatabaseCore6
         End Function
 
         ''' <summary>
-        ''' The hour-start items of the hours from firstHourUtc to lastHourUtc (those that exist).
+        ''' The hour-start items of the hours from firstHourUtc to lastHourUtc (those that exist);
+        ''' the caller gives no filter of its own.
         ''' </summary>
         Public Async Function ReadHourStartItemsAsync(firstHourUtc As Date, lastHourUtc As Date, filter As String, silentMode As Boolean) As Task(Of List(Of LogItem))
             Try
-                Return (Await ReadItemsAsync(GetSequenceWithHourStartIndex(firstHourUtc), GetSequenceWithLastIndex(lastHourUtc), filter)).Where(Function(i) i.ItemType = MyriadItemTypes.HourStart).ToList
+                Return Await ReadItemsAsync(GetSequenceWithHourStartIndex(firstHourUtc), GetSequenceWithLastIndex(lastHourUtc), "HourStart")
             Catch ex As SqlException
                 ReportError("reading the log's hours", ex, silentMode)
                 Return Nothing
@@ -192,7 +172,6 @@ Namespace MyriadDatabaseCore6
             If Not r.IsDBNull(7) Then item.ReferenceLength = TimeSpan.FromSeconds(r.GetDouble(7))
             If Not r.IsDBNull(9) Then item.EditedDateUtc = r.GetDateTime(9)
             item.HourStartDateTimeUtc = GetHourFromSequence(item.ItemSequence)
-            item.EstimatedStartDateTimeUtc = item.ReferenceDateTimeUtc
             Return item
         End Function
 
@@ -225,7 +204,11 @@ Namespace MyriadDatabaseCore6
             End Using
         End Function
 
-        Private Sub RaiseHoursChanged(hoursUtc As List(Of Date), changeType As HoursChangeTypeEnum)
+        ''' <summary>
+        ''' Tells of a change to the hours as one event, from the first hour to the last; the
+        ''' scheduler, advert scheduler and AI voice links call it once they have written theirs.
+        ''' </summary>
+        Friend Sub RaiseHoursChanged(hoursUtc As List(Of Date), changeType As HoursChangeTypeEnum)
             If hoursUtc.Count > 0 Then RaiseEvent HoursChangedEvent(Me, New LogHoursChangedEventArgs(hoursUtc.Min, hoursUtc.Max, changeType))
         End Sub
 
@@ -246,15 +229,15 @@ Namespace MyriadDatabaseCore6
         End Function
 
         ''' <summary>
-        ''' The items of a day's log file (fileName, or the one the settings name for the day), shown
-        ''' as an action of the progress; Nothing, with the failure added to result, when there is
-        ''' no such file or it can't be read.
+        ''' The items of a day's log file (the one the settings name for the day), shown as an
+        ''' action of the progress; Nothing, with the failure added to result, when there is no
+        ''' such file or it can't be read.
         ''' </summary>
-        Private Shared Async Function LoadDayAsync(settings As StationSettings.LogFileSettings, day As Date, fileName As String, progress As ProgressClass, result As OperationResult) As Task(Of List(Of LogItem))
-            If Not fileName > "" Then fileName = settings.GetRelatedFilenames(day).FirstOrDefault
+        Private Shared Async Function LoadDayAsync(settings As StationSettings.LogFileSettings, day As Date, progress As ProgressClass, result As OperationResult) As Task(Of List(Of LogItem))
+            Dim fileName = settings.GetRelatedFilenames(day).FirstOrDefault
             Dim logFile As New ScheduledLogFile
             Dim failure As String = ""
-            If fileName = "" Then
+            If fileName Is Nothing Then
                 fileName = settings.GetFilenames(day).FirstOrDefault
                 failure = "missing"
             ElseIf Not Await logFile.LoadFileAsync(fileName, day, True, ScheduledLogFile.LoadPeriodEnum.Day, -1) Then
@@ -278,7 +261,7 @@ Namespace MyriadDatabaseCore6
             Dim kept = 0
             Try
                 For Each fileDay In GetFileDays(params.StartDateUtc, params.EndDateUtc, StationSettings.MainLogs.UseUTCForFilenames)
-                    Dim items = Await LoadDayAsync(StationSettings.MainLogs, fileDay, "", params.Progress, result)
+                    Dim items = Await LoadDayAsync(StationSettings.MainLogs, fileDay, params.Progress, result)
                     If items Is Nothing Then Continue For
                     Dim hours = items.Where(Function(i) i.ItemType <> MyriadItemTypes.HourStart AndAlso i.ReferenceDateTimeUtc >= params.StartDateUtc AndAlso i.ReferenceDateTimeUtc <= params.EndDateUtc).
                         OrderBy(Function(i) i.ReferenceDateTimeUtc).GroupBy(Function(i) GetHour(i.ReferenceDateTimeUtc)).ToList
@@ -308,13 +291,13 @@ Namespace MyriadDatabaseCore6
         ''' break line is followed by its adverts (adverts before any break line make a break at the
         ''' first one's time). A break goes into the log's break at the same time, or is added at its
         ''' time (making the hour if need be); a break that already holds adverts keeps them unless
-        ''' OverWriteExistingBreaks. Hours changed are marked merged when MarkHoursMerged.
+        ''' OverWriteExistingBreaks. Hours changed are marked merged.
         ''' </summary>
         Public Async Function MergeAdvertLogAsync(params As MergeAdvertLogsParams, reporting As ImportLogReportingEnum, progress As ProgressClass) As Task(Of MergeAdvertLogResult)
             Dim result As New MergeAdvertLogResult With {.Result = True}
             Try
                 For Each fileDay In GetFileDays(params.StartDateUtc, params.EndDateUtc, StationSettings.AdvertLogs.UseUTCForFilenames)
-                    Dim items = Await LoadDayAsync(StationSettings.AdvertLogs, fileDay, params.AdvertLogFile, progress, result)
+                    Dim items = Await LoadDayAsync(StationSettings.AdvertLogs, fileDay, progress, result)
                     If items Is Nothing Then Continue For
                     Dim breaks As New List(Of List(Of LogItem))
                     For Each item In items
@@ -329,17 +312,10 @@ Namespace MyriadDatabaseCore6
                     For Each hourItems In breaks.Where(Function(b) b(0).ReferenceDateTimeUtc >= params.StartDateUtc AndAlso b(0).ReferenceDateTimeUtc <= params.EndDateUtc).GroupBy(Function(b) GetHour(b(0).ReferenceDateTimeUtc))
                         result.TotalBreaksFound += hourItems.Count
                         Dim logItems = Await ReadItemsAsync(GetSequenceWithHourStartIndex(hourItems.Key), GetSequenceWithLastIndex(hourItems.Key), "")
-                        Dim merged = logItems.Any(Function(i) i.ItemType = MyriadItemTypes.HourStart AndAlso i.AdvertsMerged)
                         logItems.RemoveAll(Function(i) i.ItemType = MyriadItemTypes.HourStart)
                         Dim hourChanged = False
                         For Each advertBreak In hourItems
-                            Dim breakTime = advertBreak(0).ReferenceDateTimeUtc
-                            Dim index = logItems.FindIndex(Function(i) i.ItemType = MyriadItemTypes.AdvertBreak AndAlso i.ReferenceDateTimeUtc = breakTime)
-                            If index < 0 Then
-                                index = logItems.FindIndex(Function(i) i.ReferenceDateTimeUtc > breakTime)
-                                If index < 0 Then index = logItems.Count
-                                logItems.Insert(index, advertBreak(0))
-                            End If
+                            Dim index = FindOrInsertBreak(logItems, advertBreak(0))
                             Dim count = 0
                             Do While index + 1 + count < logItems.Count AndAlso logItems(index + 1 + count).IsAdvert
                                 count += 1
@@ -351,7 +327,7 @@ Namespace MyriadDatabaseCore6
                             hourChanged = True
                         Next
                         If hourChanged Then
-                            Await WriteHourAsync(hourItems.Key, logItems, merged OrElse params.MarkHoursMerged)
+                            Await WriteHourAsync(hourItems.Key, logItems, True)
                             changed.Add(hourItems.Key)
                         End If
                     Next
@@ -363,6 +339,19 @@ Namespace MyriadDatabaseCore6
             End Try
             progress?.AddAction($"{result.TotalAdvertsMerged} adverts merged into {result.TotalBreaksFound} breaks")
             Return result
+        End Function
+
+        ''' <summary>
+        ''' The index of the items' break at the time of advertBreak; when they have none there,
+        ''' advertBreak is put in before the first later item and its index returned.
+        ''' </summary>
+        Friend Shared Function FindOrInsertBreak(items As List(Of LogItem), advertBreak As LogItem) As Integer
+            Dim index = items.FindIndex(Function(i) i.ItemType = MyriadItemTypes.AdvertBreak AndAlso i.ReferenceDateTimeUtc = advertBreak.ReferenceDateTimeUtc)
+            If index >= 0 Then Return index
+            index = items.FindIndex(Function(i) i.ReferenceDateTimeUtc > advertBreak.ReferenceDateTimeUtc)
+            If index < 0 Then index = items.Count
+            items.Insert(index, advertBreak)
+            Return index
         End Function
 
         ''' <summary>
@@ -387,28 +376,21 @@ Namespace MyriadDatabaseCore6
         End Function
 
         ''' <summary>
-        ''' Empties the breaks of the hours from StartDateUtc to EndDateUtc: their adverts (only
-        ''' those of AdvertMediaIds when given) are deleted, the breaks stay. With MarkHoursUnmerged
-        ''' the hours are marked as not merged, so adverts can be merged into them again.
+        ''' Empties the breaks of the hours from StartDateUtc to EndDateUtc: their adverts are
+        ''' deleted, the breaks stay, and the hours are marked as not merged, so adverts can be
+        ''' merged into them again.
         ''' </summary>
         Public Async Function RemoveAdvertsAsync(params As RemoveAdvertsParams, progress As ProgressItem, silentMode As Boolean) As Task(Of RemoveAdvertsResult)
             Dim first = GetSequenceWithHourStartIndex(params.StartDateUtc)
             Dim last = GetSequenceWithLastIndex(params.EndDateUtc)
             Dim range As Object() = {"@station", StationId, "@first", first, "@last", last}
-            Dim sql = "DELETE FROM LogItems WHERE StationId = @station AND ItemSequence BETWEEN @first AND @last AND ItemType IN (@advert, @recordingAd)"
-            Dim parameters = range.Concat({"@advert", CInt(MyriadItemTypes.Advert), "@recordingAd", CInt(MyriadItemTypes.RecordingAd)}).ToList
-            If params.AdvertMediaIds IsNot Nothing Then
-                sql &= " AND MediaId IN (NULL" & String.Concat(params.AdvertMediaIds.Select(Function(id, k) $", @m{k}")) & ")"
-                parameters.AddRange(params.AdvertMediaIds.SelectMany(Function(id, k) New Object() {$"@m{k}", id}))
-            End If
             Dim result As New RemoveAdvertsResult With {.Result = True}
             Try
                 Using connection As SqlConnection = MyriadDatabase.OpenConnection()
-                    result.AdvertsRemoved = Await ExecuteAsync(connection, sql, parameters.ToArray)
-                    If params.MarkHoursUnmerged Then
-                        Await ExecuteAsync(connection, "UPDATE LogItems SET AdvertsMerged = @merged WHERE StationId = @station AND ItemSequence BETWEEN @first AND @last AND ItemType = @hourStart",
-                                           range.Concat({"@merged", False, "@hourStart", CInt(MyriadItemTypes.HourStart)}).ToArray)
-                    End If
+                    result.AdvertsRemoved = Await ExecuteAsync(connection, "DELETE FROM LogItems WHERE StationId = @station AND ItemSequence BETWEEN @first AND @last AND ItemType IN (@advert, @recordingAd)",
+                                                               range.Concat({"@advert", CInt(MyriadItemTypes.Advert), "@recordingAd", CInt(MyriadItemTypes.RecordingAd)}).ToArray)
+                    Await ExecuteAsync(connection, "UPDATE LogItems SET AdvertsMerged = @merged WHERE StationId = @station AND ItemSequence BETWEEN @first AND @last AND ItemType = @hourStart",
+                                       range.Concat({"@merged", False, "@hourStart", CInt(MyriadItemTypes.HourStart)}).ToArray)
                 End Using
             Catch ex As SqlException
                 ReportError("removing adverts from the log", ex, silentMode)
