@@ -64,14 +64,18 @@ Public Class MediaImportTests
             Dim image As String = Path.Combine(MediaItemTests.MediaFolder(system), "00005.jpg")
             File.WriteAllText(image, "old image")
             system.Execute("Playout1", "UPDATE Media SET ItemType = 5, ImageFile = @image", "@image", image)
-            File.SetLastWriteTimeUtc(MediaItemTests.MakeAudio(system, "new.wav", 1, "New", ""), New Date(2000, 1, 1))
+            File.SetLastWriteTimeUtc(MediaItemTests.MakeAudio(system, "new.wav", 1, "", ""), New Date(2000, 1, 1))
+            Dim previews = Function() system.Run("/action=CreateMediaItemPreviewFiles", "/startMediaId=1", "/endMediaId=9", "/silent").Output
+            Assert.Contains("Previews created: 1", previews())
 
             For Each options In {({"/Overwrite"}, "Skipped"), ({"/UpdateExistingMediaItems"}, "Skipped"),
                                  ({"/UpdateExistingMediaItems", "/OverwriteIfNewer"}, "Skipped"), ({"/UpdateExistingMediaItems", "/Overwrite"}, "Replaced")}
                 Assert.Contains($"into 5: {options.Item2}", ImportList(system, "new.wav,5", options.Item1).Output)
             Next
-            Assert.Equal({5, 5, "New", "", ""}, Items(system).Single)
+            ' Untagged: titled by its own name, not the copy's. The copy is stored now, newer than the preview.
+            Assert.Equal({5, 5, "new", "", ""}, Items(system).Single)
             Assert.False(File.Exists(image))
+            Assert.Contains("Previews up to date: 0" & vbLf & "Previews created: 1", previews())
         End Using
     End Sub
 

@@ -52,9 +52,10 @@ Public Class MediaItemTests
             ' Already in the primary format: copied as it is.
             Assert.Equal(File.ReadAllBytes(wav), File.ReadAllBytes(stored))
 
-            result = system.Run("/action=ImportMediaFile", $"/filename={MakeAudio(system, "song.mp3", 3, "Other Song", "Mp3 Artist")}", "/mediaId=1000", "/silent")
+            ' Ogg keeps its tags on the stream, not the container.
+            result = system.Run("/action=ImportMediaFile", $"/filename={MakeAudio(system, "song.ogg", 3, "Other Song", "Ogg Artist")}", "/mediaId=1000", "/silent")
             Assert.Contains("Deleting existing media item Test Tone in media id 1000", result.Output)
-            Assert.Equal({"Other Song", "Mp3 Artist", 3000, stored}, Item(system, 1000).Take(4))
+            Assert.Equal({"Other Song", "Ogg Artist", 3000, stored}, Item(system, 1000).Take(4))
             ' Another format: converted.
             Assert.Contains("format_name=wav", Probe(stored))
             Assert.Single(Directory.GetFiles(MediaFolder(system)))

@@ -62,14 +62,15 @@ Namespace Multimedia6
         ''' Reads the file's length and tags; throws when ffprobe can't read it as audio.
         ''' </summary>
         Public Function ReadAudioFileInfo(fileName As String) As AudioFileInfo
-            Dim json As JObject = JObject.Parse(RunTool("ffprobe", $"-v error -show_entries format=duration:format_tags -of json ""{fileName}"""))
+            Dim json As JObject = JObject.Parse(RunTool("ffprobe", $"-v error -show_entries format=duration:format_tags:stream_tags -of json ""{fileName}"""))
             Dim format As JObject = json.Value(Of JObject)("format")
             Dim duration As Double
             If format Is Nothing OrElse Not Double.TryParse(format.Value(Of String)("duration"), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, duration) Then
                 Throw New InvalidDataException($"{Path.GetFileName(fileName)} is not an audio file")
             End If
-            ' Tag names differ in case between formats (title in ID3 and WAV, TITLE in Vorbis).
-            Dim tags As JObject = format.Value(Of JObject)("tags")
+            ' Tag names differ in case between formats (title in ID3 and WAV, TITLE in Vorbis); Ogg
+            ' keeps its tags on the audio stream rather than the container.
+            Dim tags As JObject = If(format.Value(Of JObject)("tags"), CType(json.SelectToken("streams[0].tags"), JObject))
             Return New AudioFileInfo With {.Length = TimeSpan.FromSeconds(duration),
                 .Title = If(tags?.GetValue("title", StringComparison.OrdinalIgnoreCase)?.ToString, ""),
                 .Artist = If(tags?.GetValue("artist", StringComparison.OrdinalIgnoreCase)?.ToString, "")}

@@ -246,6 +246,9 @@ Namespace MyriadPlayoutCore6.MediaImportWizard
                 fileName = media.GetItemFilename(mediaId, formatType)
                 Directory.CreateDirectory(media.MediaFolder)
                 File.Copy(item.ResolvedMediaFile, fileName, True)
+                ' The copy tells when it was stored, as the library's own store does, so that
+                ' previews older than it are made again.
+                File.SetLastWriteTimeUtc(fileName, Date.UtcNow)
             End If
             Dim result As MyriadMedia.ImportMediaFileResult = Await media.StoreMediaFileAsync(newItem, fileName, item.SourceSettings.ForceImage, keepFormat, silentMode)
             If Not result.Success Then
@@ -253,6 +256,11 @@ Namespace MyriadPlayoutCore6.MediaImportWizard
                 item.Status = MediaImportItem.StatusEnum.Failed
                 item.Message = result.FailOrExceptionMessage
                 Exit Function
+            End If
+            ' The copy is named from the media id: an untagged file's title is its own name.
+            If keepFormat AndAlso newItem.Title = Path.GetFileNameWithoutExtension(fileName) Then
+                newItem.Title = Path.GetFileNameWithoutExtension(item.ResolvedMediaFile)
+                Await media.WriteItemAsync(newItem)
             End If
 
             If (newItem.Title & newItem.Artist).IndexOfAny({"<"c, ">"c}) >= 0 Then
