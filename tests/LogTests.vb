@@ -9,7 +9,7 @@ Public Class LogTests
 
     Private Shared ReadOnly Main1 As String() = {"2024-03-01 10:00:00 | Song | 1001 | 0:03:30 | First Song | Band A", "2024-03-01 10:07:30 | AdvertBreak", "2024-03-01 10:09:30 | Link | 1003 | 0:00:20 | Ident"}
     Private Shared ReadOnly Main2 As String() = {"2024-03-02 09:00:00 | Song | 1005 | 0:03:10 | Fourth Song | Band D", "2024-03-02 09:03:10 | AdvertBreak"}
-    Private Shared ReadOnly Adverts1 As String() = {"2024-03-01 10:07:30 | AdvertBreak", "2024-03-01 10:07:30 | Advert | SPOT-77 | 0:00:30 | Summer Sale | Shop", "2024-03-01 10:08:00 | RecordingAd | 2002 | 0:00:30 | Live Read | Garage"}
+    Private Shared ReadOnly Adverts1 As String() = {"2024-03-01 10:07:30 | AdvertBreak", "2024-03-01 10:07:30 | Advert | SPOT-77 | 0:00:30 | Summer Sale | Shop", "2024-03-01 10:09:40 | RecordingAd | 2002 | 0:00:30 | Live Read | Garage"}
     ' No break line and no date: the advert makes a break at its time on the file's date.
     Private Shared ReadOnly Adverts2 As String() = {"09:03:10 | Advert | 2003 | 0:00:30 | Winter Sale | Shop"}
     Private Const AllTypes As String = "HourStart Song AdvertBreak Advert RecordingAd Link HourStart Song AdvertBreak Advert"
@@ -32,6 +32,22 @@ Public Class LogTests
         Return system.Run(args.Concat({"/startdate=2024-03-01", "/enddate=2024-03-02T23:59:59", "/StationId=1", "/silent"}).ToArray)
     End Function
 
+    ''' <summary>Run, in a zone one hour from UTC (TZ=Europe/Berlin).</summary>
+    Private Shared Function RunInBerlin(system As TestSystem, ParamArray args As String()) As ProgramRunner.RunResult
+        Dim zone = Environment.GetEnvironmentVariable("TZ")
+        Environment.SetEnvironmentVariable("TZ", "Europe/Berlin")
+        Try
+            Return Run(system, args)
+        Finally
+            Environment.SetEnvironmentVariable("TZ", zone)
+        End Try
+    End Function
+
+    Private Shared Sub AddMedia(system As TestSystem, mediaId As Integer, externalReference As String)
+        system.Execute("Playout1", "INSERT INTO Media (MediaId, ItemType, Title, ExternalReference, LengthMs, AddedDateUtc, EditedDateUtc, ContentExists) VALUES (@id, 1, 'M', @reference, 0, '2024-01-01', '2024-01-01', 1)",
+                       "@id", mediaId, "@reference", externalReference)
+    End Sub
+
     ''' <summary>The log's item types in sequence order, separated by spaces.</summary>
     Private Shared Function Types(system As TestSystem) As String
         Return String.Join(" ", system.Query("Playout1", "SELECT ItemType FROM LogItems ORDER BY ItemSequence").Select(Function(r) CType(CInt(r(0)), MyriadItemTypes).ToString))
@@ -50,6 +66,7 @@ Public Class LogTests
     Public Sub ImportLogFillsTheHoursAndPutsTheAdvertsInTheirBreaks()
         Using system As New TestSystem()
             SetUpStation(system)
+            AddMedia(system, 2077, "SPOT-77")
             Dim result = Run(system, "/action=ImportLog")
             Assert.Equal(0, result.ExitCode)
             Assert.Contains("2 hours imported, 0 kept", result.Output)
@@ -59,7 +76,7 @@ Public Class LogTests
             Dim rows = system.Query("Playout1", "SELECT ItemSequence, MediaId, ExternalReference, Title, ReferenceLength, AdvertsMerged FROM LogItems ORDER BY ItemSequence")
             Assert.Equal({Sequence(1, 10, 0), Sequence(1, 10, 1), Sequence(1, 10, 2), Sequence(1, 10, 3)}, rows.Take(4).Select(Function(r) CLng(r(0))))
             Assert.True(CBool(rows(0)(5)))
-            Assert.Equal({1001, 0, 0, 2002, 1003}, rows.Skip(1).Take(5).Select(Function(r) CInt(r(1))))
+            Assert.Equal({1001, 0, 2077, 2002, 1003}, rows.Skip(1).Take(5).Select(Function(r) CInt(r(1))))
             Assert.Equal("SPOT-77", rows(3)(2))
             Assert.Equal(210.0, CDbl(rows(1)(4)))
             Assert.Equal({Sequence(2, 9, 0), 2003}, {CLng(rows(6)(0)), CLng(rows(9)(1))})
@@ -104,6 +121,20 @@ Public Class LogTests
             Assert.Equal(0, Run(system, "/action=ExportLog", $"/exportPath={folder}").ExitCode)
             Assert.Equal(Main1, IO.File.ReadAllLines(Path.Combine(folder, "2024-03-01.txt")))
             Assert.Equal(Main2, IO.File.ReadAllLines(Path.Combine(folder, "2024-03-02.txt")))
+
+            ' Media 1001 known by its reference, a recording ad running past the link's time: station 1's
+            ' days exported with references come back into station 2 as the same items in the same order.
+            AddMedia(system, 1001, "SONG-01")
+            Run(system, "/action=ImportLog", "/mode=Adverts")
+            Assert.Equal(0, RunInBerlin(system, "/action=ExportLog", $"/exportPath={folder}", "/UseExternalReference").ExitCode)
+            Dim day1 = IO.File.ReadAllText(Path.Combine(folder, "2024-03-01.txt"))
+            Assert.Contains("| Song | SONG-01 |", day1)
+            Assert.Contains("| Link | 1003 |", day1)
+            system.Execute("Playout1", "INSERT INTO Stations (StationId, StationName) VALUES (2, 'Station 2')")
+            system.Execute("Playout1", "INSERT INTO Settings (StationId, Name, Value) VALUES (2, 'StationSettings', @value)", "@value", $"{{""MainLogs"":{{""IsImportEnabled"":true,""FilePath"":""{folder}/{{yyyy-MM-dd}}.txt""}}}}")
+            Assert.Equal(0, RunInBerlin(system, "/action=ImportLog", "/mode=Main", "/StationId=2").ExitCode)
+            Dim items = Function(station As Integer) system.Query("Playout1", "SELECT ItemType, MediaId, ReferenceDateTimeUtc FROM LogItems WHERE StationId = @s ORDER BY ItemSequence", "@s", station).Select(Function(r) String.Join(" ", r))
+            Assert.Equal(items(1), items(2))
         End Using
     End Sub
 
@@ -136,10 +167,12 @@ Public Class LogTests
     Public Sub ExportAdvertRecAsXmlWritesEachDaysRecordingAdverts()
         Using system As New TestSystem()
             Dim logs = SetUpStation(system)
-            Assert.Equal(0, Run(system, "/action=ExportAdvertRecAsXml").ExitCode)
+            IO.File.AppendAllLines(Path.Combine(logs, "ads240302.log"), {"00:30:00 | RecordingAd | 2004 | 0:00:20 | Night Read"})
+            Assert.Equal(0, RunInBerlin(system, "/action=ExportAdvertRecAsXml").ExitCode)
             Dim items = XDocument.Load(Path.Combine(logs, "ads240301.log.xml")).Root.Elements("Item").ToList
-            Assert.Equal({"RecordingAd 2002 0:00:30 Live Read"}, items.Select(Function(i) $"{i.@type} {i.@id} {i.@length} {i.@title}"))
-            Assert.Empty(XDocument.Load(Path.Combine(logs, "ads240302.log.xml")).Root.Elements)
+            Assert.Equal({"2024-03-01 10:09:40 RecordingAd 2002 0:00:30 Live Read"}, items.Select(Function(i) $"{i.@time} {i.@type} {i.@id} {i.@length} {i.@title}"))
+            ' The advert log's own day and time, in any zone.
+            Assert.Equal("2024-03-02 00:30:00", XDocument.Load(Path.Combine(logs, "ads240302.log.xml")).Root.Elements.Single.@time)
         End Using
     End Sub
 
@@ -182,7 +215,7 @@ Public Class LogTests
         written.AddLogItem(item, False, True, False)
         Assert.True(written.SaveLogItemsToFile(file, item.ReferenceDateTimeUtc, False, ScheduledLogFile.SaveLogFileTypeEnum.Xml, True))
         Dim read As New ScheduledLogFile
-        Assert.True(read.LoadFileAsync(file, item.ReferenceDateTimeUtc, True, ScheduledLogFile.LoadPeriodEnum.Day, -1).Result)
+        Assert.True(read.LoadFileAsync(file, item.ReferenceDateTimeUtc, True, ScheduledLogFile.LoadPeriodEnum.Day, 0).Result)
         Dim back = read.LogItems.Single
         Assert.Equal("Advert 0 SPOT-77 Sale 2024-03-01 10:07:30 00:00:30.5000000", $"{back.ItemType} {back.MediaId} {back.ExternalReference} {back.Title} {back.ReferenceDateTimeUtc:yyyy-MM-dd HH:mm:ss} {back.ReferenceLength}")
     End Sub

@@ -127,11 +127,18 @@ Namespace MyriadDatabaseCore6
         ''' <summary>
         ''' The items from firstSequence to lastSequence in order; filter, when given, names the item
         ''' types to keep, separated by commas (e.g. "AdvertBreak,Advert"). Items carry their own
-        ''' titles and lengths, so additionalInfo asks for nothing more. Nothing on a database error.
+        ''' titles and lengths; with additionalInfo MediaItem an item named by media id also gets its
+        ''' media's external reference. Nothing on a database error.
         ''' </summary>
         Public Function ReadItems(firstSequence As Long, lastSequence As Long, additionalInfo As LogItemAdditionalInfoEnum, filter As String, silentMode As Boolean) As List(Of LogItem)
             Try
-                Return ReadItemsAsync(firstSequence, lastSequence, filter).GetAwaiter.GetResult()
+                Dim items = ReadItemsAsync(firstSequence, lastSequence, filter).GetAwaiter.GetResult()
+                If additionalInfo.HasFlag(LogItemAdditionalInfoEnum.MediaItem) Then
+                    For Each item In items.Where(Function(i) i.MediaId > 0 AndAlso i.ExternalReference = "")
+                        item.ExternalReference = If(MyriadDatabase.Media.ReadItem(item.MediaId, silentMode)?.ExternalReference, "")
+                    Next
+                End If
+                Return items
             Catch ex As SqlException
                 ReportError("reading the log", ex, silentMode)
                 Return Nothing
@@ -230,19 +237,23 @@ Namespace MyriadDatabaseCore6
 
         ''' <summary>
         ''' The items of a day's log file (the one the settings name for the day), shown as an
-        ''' action of the progress; Nothing, with the failure added to result, when there is no
+        ''' action of the progress; an item named by an external reference gets the media id of the
+        ''' media item that has it. Nothing, with the failure added to result, when there is no
         ''' such file or it can't be read.
         ''' </summary>
-        Private Shared Async Function LoadDayAsync(settings As StationSettings.LogFileSettings, day As Date, progress As ProgressClass, result As OperationResult) As Task(Of List(Of LogItem))
+        Private Async Function LoadDayAsync(settings As StationSettings.LogFileSettings, day As Date, progress As ProgressClass, result As OperationResult) As Task(Of List(Of LogItem))
             Dim fileName = settings.GetRelatedFilenames(day).FirstOrDefault
             Dim logFile As New ScheduledLogFile
             Dim failure As String = ""
             If fileName Is Nothing Then
                 fileName = settings.GetFilenames(day).FirstOrDefault
                 failure = "missing"
-            ElseIf Not Await logFile.LoadFileAsync(fileName, day, True, ScheduledLogFile.LoadPeriodEnum.Day, -1) Then
+            ElseIf Not Await logFile.LoadFileAsync(fileName, day, True, ScheduledLogFile.LoadPeriodEnum.Day, 0) Then
                 failure = "unreadable"
             End If
+            For Each item In logFile.LogItems.Where(Function(i) i.MediaId = 0 AndAlso i.ExternalReference > "")
+                item.MediaId = Await MyriadDatabase.Media.FindMediaIdByExternalReferenceAsync(item.ExternalReference, True)
+            Next
             ' The console shows 50 characters of a caption, so it names the file alone.
             progress?.AddAction($"{day:yyyy-MM-dd}: {IO.Path.GetFileName(fileName)} {failure}")
             If failure = "" Then Return logFile.LogItems
@@ -253,7 +264,7 @@ Namespace MyriadDatabaseCore6
         ''' <summary>
         ''' Reads each day's main log file into the log's hours between the dates: an hour that
         ''' exists is kept unless OverwriteExisting, otherwise replaced by the file's items of that
-        ''' hour. Fails (after doing the other days) when a day's file is missing or unreadable.
+        ''' hour, in the file's order (a break's adverts may run past the next item's time). Fails (after doing the other days) when a day's file is missing or unreadable.
         ''' </summary>
         Public Async Function ImportLogAsync(params As ImportLogParams) As Task(Of BooleanResult)
             Dim result As New BooleanResult(True)
@@ -264,7 +275,7 @@ Namespace MyriadDatabaseCore6
                     Dim items = Await LoadDayAsync(StationSettings.MainLogs, fileDay, params.Progress, result)
                     If items Is Nothing Then Continue For
                     Dim hours = items.Where(Function(i) i.ItemType <> MyriadItemTypes.HourStart AndAlso i.ReferenceDateTimeUtc >= params.StartDateUtc AndAlso i.ReferenceDateTimeUtc <= params.EndDateUtc).
-                        OrderBy(Function(i) i.ReferenceDateTimeUtc).GroupBy(Function(i) GetHour(i.ReferenceDateTimeUtc)).ToList
+                        GroupBy(Function(i) GetHour(i.ReferenceDateTimeUtc)).OrderBy(Function(h) h.Key).ToList
                     If hours.Count = 0 Then Continue For
                     Dim existing = (Await ReadItemsAsync(GetSequenceWithHourStartIndex(hours.First.Key), GetSequenceWithLastIndex(hours.Last.Key), "HourStart")).Select(Function(i) i.HourStartDateTimeUtc).ToList
                     Dim dayWritten As New List(Of Date)

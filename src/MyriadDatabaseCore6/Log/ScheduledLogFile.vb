@@ -80,8 +80,8 @@ Namespace MyriadDatabaseCore6
         ''' <summary>
         ''' Reads a file that SaveLogItemsToFile wrote (either format) into LogItems, keeping the
         ''' items of logDate's period; logDate also gives the day of times written without one. The
-        ''' callers' files are in the log's own zone (hourOffset -1: times as written). False when
-        ''' the file can't be read or a line isn't an item.
+        ''' files are in the log's own zone: hourOffset -1 keeps the items' times as written (local),
+        ''' any other gives them in UTC. False when the file can't be read or a line isn't an item.
         ''' </summary>
         Public Function LoadFileAsync(fileName As String, logDate As Date, silentMode As Boolean, period As LoadPeriodEnum, hourOffset As Single) As Task(Of Boolean)
             Dim lineNumber = 0
@@ -102,6 +102,7 @@ Namespace MyriadDatabaseCore6
                     Dim item = ReadFields(fields, logDate)
                     If period = LoadPeriodEnum.Unknown OrElse (item.ReferenceDateTimeUtc >= first AndAlso item.ReferenceDateTimeUtc < last) Then LogItems.Add(item)
                 Next
+                If hourOffset = -1 Then LogItems.ForEach(Sub(i) i.ReferenceDateTimeUtc = i.ReferenceDateTimeUtc.ToLocalTime)
                 Return Task.FromResult(True)
             Catch ex As Exception When TypeOf ex Is IO.IOException OrElse TypeOf ex Is UnauthorizedAccessException OrElse TypeOf ex Is ArgumentException OrElse
                                        TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException OrElse TypeOf ex Is Xml.XmlException
@@ -111,7 +112,8 @@ Namespace MyriadDatabaseCore6
         End Function
 
         Private Function GetFields(item As LogItem) As String()
-            Dim time = Date.SpecifyKind(item.ReferenceDateTimeUtc, DateTimeKind.Utc).ToLocalTime
+            ' A time not marked UTC is already local (a loaded file's time as written).
+            Dim time = If(item.ReferenceDateTimeUtc.Kind = DateTimeKind.Utc, item.ReferenceDateTimeUtc.ToLocalTime, item.ReferenceDateTimeUtc)
             Dim length = If(item.ReferenceLength, If(item.ActualLength, item.PlayedLength))
             Dim id = If(UseExternalReference AndAlso item.ExternalReference > "", item.ExternalReference, If(item.MediaId > 0, CStr(item.MediaId), item.ExternalReference))
             Return {time.ToString(If(TimeZoneInfo.Local.IsAmbiguousTime(time), "yyyy-MM-dd HH:mm:sszzz", "yyyy-MM-dd HH:mm:ss"), CultureInfo.InvariantCulture),
