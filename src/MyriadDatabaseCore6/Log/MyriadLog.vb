@@ -134,8 +134,12 @@ Namespace MyriadDatabaseCore6
             Try
                 Dim items = ReadItemsAsync(firstSequence, lastSequence, filter).GetAwaiter.GetResult()
                 If additionalInfo.HasFlag(LogItemAdditionalInfoEnum.MediaItem) Then
-                    For Each item In items.Where(Function(i) i.MediaId > 0 AndAlso i.ExternalReference = "")
-                        item.ExternalReference = If(MyriadDatabase.Media.ReadItem(item.MediaId, silentMode)?.ExternalReference, "")
+                    ' Read once a media item, however often the log plays it.
+                    For Each played In items.Where(Function(i) i.MediaId > 0 AndAlso i.ExternalReference = "").GroupBy(Function(i) i.MediaId)
+                        Dim reference = If(MyriadDatabase.Media.ReadItem(played.Key, silentMode)?.ExternalReference, "")
+                        For Each item In played
+                            item.ExternalReference = reference
+                        Next
                     Next
                 End If
                 Return items
@@ -251,8 +255,11 @@ Namespace MyriadDatabaseCore6
             ElseIf Not Await logFile.LoadFileAsync(fileName, day, True, ScheduledLogFile.LoadPeriodEnum.Day, 0) Then
                 failure = "unreadable"
             End If
-            For Each item In logFile.LogItems.Where(Function(i) i.MediaId = 0 AndAlso i.ExternalReference > "")
-                item.MediaId = Await MyriadDatabase.Media.FindMediaIdByExternalReferenceAsync(item.ExternalReference, True)
+            For Each reference In logFile.LogItems.Where(Function(i) i.MediaId = 0 AndAlso i.ExternalReference > "").GroupBy(Function(i) i.ExternalReference)
+                Dim mediaId = Await MyriadDatabase.Media.FindMediaIdByExternalReferenceAsync(reference.Key, True)
+                For Each item In reference
+                    item.MediaId = mediaId
+                Next
             Next
             ' The console shows 50 characters of a caption, so it names the file alone.
             progress?.AddAction($"{day:yyyy-MM-dd}: {IO.Path.GetFileName(fileName)} {failure}")
@@ -264,7 +271,8 @@ Namespace MyriadDatabaseCore6
         ''' <summary>
         ''' Reads each day's main log file into the log's hours between the dates: an hour that
         ''' exists is kept unless OverwriteExisting, otherwise replaced by the file's items of that
-        ''' hour, in the file's order (a break's adverts may run past the next item's time). Fails (after doing the other days) when a day's file is missing or unreadable.
+        ''' hour, in the file's order (a break's adverts may run past the next item's time). Fails
+        ''' (after doing the other days) when a day's file is missing or unreadable.
         ''' </summary>
         Public Async Function ImportLogAsync(params As ImportLogParams) As Task(Of BooleanResult)
             Dim result As New BooleanResult(True)
