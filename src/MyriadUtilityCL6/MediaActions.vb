@@ -117,7 +117,7 @@ Public Module MediaActions
             Console.ResetColor()
             ' As in the import, the metric value is -1 for True and 0 for False.
             Dim metricValues As New Dictionary(Of String, Double) From {{"result", CDbl(result)}}
-            Program.AppMetrics.TrackEvent("MediaFileImported", Nothing, metricValues)
+            Program.AppMetrics.TrackEvent("MediaFileDeleted", Nothing, metricValues)
         End With
 
         Return result
@@ -456,7 +456,7 @@ Public Module MediaActions
 
                 Dim properties As New Dictionary(Of String, String) From {{"startMediaId", ToInvariantString(startMediaId)},
                     {"endMediaId", ToInvariantString(endMediaId)},
-                    {"numberItems", ToInvariantString(filteredMediaItems.Items.Count)}}
+                    {"numberItems", ToInvariantString(If(filteredMediaItems?.Items?.Count, 0))}}
 
                 If exportAsTransportFiles = True Then
                     Program.AppMetrics.TrackEvent("ExportTransportFiles", properties, Nothing)
@@ -489,7 +489,7 @@ Public Module MediaActions
             ' These are the ids in the range that already have rows. Those ids are skipped in the
             ' loop below.
             Dim mediaFileList As List(Of Integer) = Program._MyriadDatabase.Media.ReadIdsInUse(startMediaId, endMediaId, False, Nothing, Nothing, _CMDLineSilent)
-            ' An empty list only prints a message. The loop still runs over the whole range.
+            ' An empty list (or none) only prints a message. The loop still runs over the whole range.
             If mediaFileList Is Nothing OrElse mediaFileList.Count = 0 Then
                 Console.ResetColor()
                 Console.WriteLine(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.NoMediawallFoundText)
@@ -499,7 +499,7 @@ Public Module MediaActions
             ' The range is inclusive at both ends. If startMediaId is greater than endMediaId, no
             ' ids are checked.
             For mediaId As Integer = startMediaId To endMediaId
-                If mediaFileList.Contains(mediaId) Then
+                If mediaFileList IsNot Nothing AndAlso mediaFileList.Contains(mediaId) Then
                     Continue For
                 End If
                 ' Only the primary audio format's file name is checked, so an orphaned file stored
@@ -815,6 +815,7 @@ Public Module MediaActions
                     If startMediaId > 0 AndAlso endMediaId >= startMediaId Then
                         itemsToImportFrom.RemoveAll(Function(i) IsInRange(i, startMediaId, endMediaId) = False)
                     End If
+                    numberItemsToCheck = itemsToImportFrom.Count
 
                     If itemsToImportFrom.Count = 0 Then
                         Console.ResetColor()
