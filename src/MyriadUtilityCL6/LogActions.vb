@@ -449,7 +449,7 @@ Public Module LogActions
         SetPlayoutLog(myriadDatabase.GetSharedPlayoutLog(stationId, _CMDLineSilent))
         Progress = New ProgressClassTracker
 
-        If AzureStorage.CurrentSettings IsNot Nothing Then
+        If AzureStorage.CurrentSettings IsNot Nothing AndAlso AzureMessagingProvider IsNot Nothing Then
             Dim requiredTopic As New TopicStructure(TopicStructure.TopicEnum.StationId, ToInvariantString(stationId))
             AzureMessagingProvider.AddTopicAsync(Nothing, New List(Of TopicStructure) From {requiredTopic}).GetAwaiter.GetResult()
         End If
@@ -642,6 +642,7 @@ Public Module LogActions
                     If Not Await scheduledLogFile.LoadFileAsync(relatedFilename, currentDateTime, _CMDLineSilent, ScheduledLogFile.LoadPeriodEnum.Unknown, -1.0F) Then
                         Console.ForegroundColor = ConsoleColor.Red
                         Console.WriteLine(PlayoutStringResources.FailedToReadRecLogItemsFromValueEllipsisText, relatedFilename)
+                        Console.ResetColor()
                     Else
                         'NB: Amend any metadata
                         Dim logItems As List(Of MyriadDatabaseCore6.LogItem) = (From i In scheduledLogFile.LogItems Where i.ItemType = MyriadCore6.MyriadItemTypes.RecordingAd Select i).ToList
@@ -900,6 +901,7 @@ Public Module LogActions
                     AppMetrics.TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "noMainLogImportFilename"), Nothing)
                     ' This exit path closes the database before returning.
                     myriadDatabase.CloseDatabase()
+                    _PlayoutLog = Nothing
 
                     BRDebug.ExitMethod("no import filename")
                     WaitForAnyKey()
@@ -943,6 +945,7 @@ Public Module LogActions
                     Console.ResetColor()
                     AppMetrics.TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "noAdLogImportFilename"), Nothing)
                     myriadDatabase.CloseDatabase()
+                    _PlayoutLog = Nothing
 
                     BRDebug.ExitMethod("no import filename")
                     WaitForAnyKey()
