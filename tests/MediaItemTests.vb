@@ -71,6 +71,10 @@ Public Class MediaItemTests
             Assert.Equal(0, result.ExitCode)
             Assert.Contains("Result: Success", result.Output)
             Assert.Matches("format_name=mp3\|bit_rate=3[12]\d{4}", Probe(mp3))
+            ' An id that holds no item exports nothing, and the run fails.
+            Dim none As String = Path.Combine(system.Home, "none.wav")
+            Assert.Equal(-1, system.Run("/action=ExportMediaFile", $"/filename={none}", "/mediaId=8", "/silent").ExitCode)
+            Assert.False(File.Exists(none))
 
             system.Execute("Playout1", "UPDATE Media SET ExternalReference = @reference", "@reference", "ABC123")
             Dim folder As String = Path.Combine(system.Home, "out")

@@ -1019,11 +1019,11 @@ Partial Module Program
 
                             Dim MediaItem As MediaItem = _MyriadDatabase.Media.ReadItem(mediaId, _CMDLineSilent)
 
-                            ' Returns 0 without exporting anything when the item can't be read.
+                            ' Fails without exporting anything when the item can't be read.
                             ' The message goes only to the debug log.
                             If MediaItem Is Nothing Then
                                 ___BRDebug.Append(String.Format(PlayoutStringResources.MediaItemValueCouldNotBeReadText, mediaId))
-                                Return 0
+                                Return -1
                             End If
 
                             Dim Res As Integer = MediaActions.ExportMediaFileAsync(filename, MediaItem).GetAwaiter().GetResult
