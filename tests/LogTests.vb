@@ -156,7 +156,8 @@ Public Class LogTests
         Using system As New TestSystem()
             SetUpStation(system)
             Run(system, "/action=ImportLog")
-            Dim result = system.Run("/action=RemoveLog", "/startdate=2024-03-01", "/enddate=2024-03-01T23:59:59", "/StationId=1", "/silent")
+            ' An end date alone takes in the whole day.
+            Dim result = system.Run("/action=RemoveLog", "/startdate=2024-03-01", "/enddate=2024-03-01", "/StationId=1", "/silent")
             Assert.Equal(0, result.ExitCode)
             Assert.Contains("1 hours removed", result.Output)
             Assert.Equal("HourStart Song AdvertBreak Advert", Types(system))

@@ -1191,7 +1191,9 @@ Partial Module Program
                             ' Start is floored to its hour and end is pushed to the last second of
                             ' its hour, e.g. 10:25 becomes 10:00:00 and 14:05 becomes 14:59:59. An
                             ' end of 23:30 becomes 23:59:59 on the same day. A start and end in
-                            ' the same hour therefore still pass the check below.
+                            ' the same hour therefore still pass the check below. A date alone
+                            ' ends with its last hour.
+                            If Not EndDateString.ToUpperInvariant.Contains("T") Then SelectedEndDate = SelectedEndDate.AddHours(23)
                             SelectedEndDate = SelectedEndDate.Date.AddHours(SelectedEndDate.Hour + 1).AddSeconds(-1) 'Round to nearest hour up
 
                             If SelectedStartDate > SelectedEndDate Then
@@ -1462,7 +1464,9 @@ Partial Module Program
                                 'round the times to the nearest hour
                                 SelectedStartDate = SelectedStartDate.Date.AddHours(SelectedStartDate.Hour) 'Round to nearest hour down
                                 ' Same hour rounding as above, e.g. a start of 09:40 becomes
-                                ' 09:00:00 and an end of 09:10 becomes 09:59:59.
+                                ' 09:00:00 and an end of 09:10 becomes 09:59:59. A date alone ends
+                                ' with its last hour.
+                                If Not EndDateString.ToUpperInvariant.Contains("T") Then SelectedEndDate = SelectedEndDate.AddHours(23)
                                 SelectedEndDate = SelectedEndDate.Date.AddHours(SelectedEndDate.Hour + 1).AddSeconds(-1) 'Round to nearest hour up
 
                                 If SelectedStartDate > SelectedEndDate Then
@@ -2171,8 +2175,9 @@ _CMDLineSilent).GetAwaiter.GetResult
                             'round the times to the nearest hour
                             SelectedStartDate = SelectedStartDate.Date.AddHours(SelectedStartDate.Hour) 'Round to nearest hour down
                             ' Same hour rounding as above, e.g. a start of 2019-03-01 becomes
-                            ' 00:00:00 and an end of 2019-03-31 becomes 2019-03-31 00:59:59, not
-                            ' the end of that day.
+                            ' 00:00:00 and an end of 2019-03-31 (a date alone takes in its last
+                            ' hour) becomes 2019-03-31 23:59:59.
+                            If Not EndDateString.ToUpperInvariant.Contains("T") Then SelectedEndDate = SelectedEndDate.AddHours(23)
                             SelectedEndDate = SelectedEndDate.Date.AddHours(SelectedEndDate.Hour + 1).AddSeconds(-1) 'Round to nearest hour up
 
                             If SelectedStartDate > SelectedEndDate Then
