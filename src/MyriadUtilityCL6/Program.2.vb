@@ -1944,7 +1944,7 @@ _CMDLineSilent).GetAwaiter.GetResult
 
                             ' The success event is only written when replication returned 0.
                             If Res = 0 Then
-                                _DirectoryDatabase?.AddEventAsync(New EventItem(2001, 901, ReplicationActions.ToString, DirectoryEventStatusEnum.Success) With {.IsSystemEvent = True})
+                                _DirectoryDatabase?.AddEventAsync(New EventItem(2001, 901, ReplicationActions.ToString, DirectoryEventStatusEnum.Success) With {.IsSystemEvent = True}).GetAwaiter.GetResult()
                             End If
 
                             TrackMetric("ReplicateWithRemoteDuration", SWStart.ElapsedMilliseconds)
