@@ -50,7 +50,8 @@ Public Class MediaImportTests
                           $"Import {c} into 3: Skipped (kept the existing item 3: Old)"}, File.ReadAllLines(ReportFile(system)))
 
             ' Items 1 and 2 were edited after their files were written, item 3 before.
-            result = ImportList(system, lines, "/ItemType=Advert", "/UpdateExistingMediaItems", "/OverwriteIfNewer")
+            ' The type's name in any case, as the program's own example writes it.
+            result = ImportList(system, lines, "/ItemType=ADVERT", "/UpdateExistingMediaItems", "/OverwriteIfNewer")
             Assert.Contains($"Import {b} into 2: Skipped", result.Output)
             Assert.Contains($"Import {c} into 3: Replaced", result.Output)
             Assert.Equal({3, 3, "Holiday", "Travel", ""}, Items(system)(2))

@@ -693,10 +693,10 @@ Partial Module Program
 
                                         If ItemType > "" Then
                                             Dim ParsedType As MediaItemTypes
-                                            ' This overload matches case-sensitively. A name that
-                                            ' doesn't match a MediaItemTypes member leaves
-                                            ' SetItemType off and prints no message.
-                                            If [Enum].TryParse(Of MediaItemTypes)(ItemType, ParsedType) Then
+                                            ' Case is ignored, so ADVERT (as in the example above)
+                                            ' is Advert. A name that doesn't match a MediaItemTypes
+                                            ' member leaves SetItemType off and prints no message.
+                                            If [Enum].TryParse(Of MediaItemTypes)(ItemType, True, ParsedType) Then
                                                 .SetItemType = True
                                                 .ItemType = ParsedType
                                             End If
