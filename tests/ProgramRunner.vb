@@ -9,7 +9,7 @@ Public Class ProgramRunner
         Public Property Output As String
     End Class
 
-    Public Shared ReadOnly Property ProgramPath As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "GaldeLio.exe")
+    Public Shared ReadOnly Property ProgramPath As String = Path.Combine(Path.GetDirectoryName(GetType(ProgramRunner).Assembly.Location), "GaldeLio.exe")
 
     Public Shared Function Run(home As String, ParamArray args As String()) As RunResult
         Dim info As New ProcessStartInfo("mono", $"""{ProgramPath}"" " & String.Join(" ", args.Select(Function(a) $"""{a}""")))

@@ -55,7 +55,7 @@ Public Class TestSystem : Implements IDisposable
     End Sub
 
     Private Shared Function FindRepositoryFolder() As String
-        Dim folder As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim folder As String = Path.GetDirectoryName(GetType(TestSystem).Assembly.Location)
         While Not Directory.Exists(Path.Combine(folder, "stubs"))
             folder = Path.GetDirectoryName(folder.TrimEnd(Path.DirectorySeparatorChar))
         End While

@@ -13,7 +13,7 @@ packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //'
 runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 
 log=$(mktemp)
-timeout 3000 mono "$runner" tests/bin/Debug/net48/GaldeLio.Tests.dll -noshadow -parallel none 2>&1 | tee "$log"
+timeout 3000 mono "$runner" tests/bin/Debug/net48/GaldeLio.Tests.dll -noshadow -noappdomain -parallel none 2>&1 | tee "$log"
 status=${PIPESTATUS[0]}
 
 summary=$(grep -E "Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+" "$log" | tail -1)
