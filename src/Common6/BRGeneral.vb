@@ -32,9 +32,10 @@ Namespace Common6
         ''' <summary>
         ''' Reads a date as the command lines write it: an ISO date with an optional time after T
         ''' (2019-03-01T00:00:00), or the relative forms nowday[+/-days] and nowhour[+/-hours],
-        ''' e.g. nowday+1T11:59:59 and nowdayTnowhour+1. The result has no kind.
+        ''' e.g. nowday+1T11:59:59 and nowdayTnowhour+1. The result has no kind. A date alone is its
+        ''' midnight, or with endOfDay (the end of a range) its last second.
         ''' </summary>
-        Public Function ParseDate(text As String) As Date
+        Public Function ParseDate(text As String, Optional endOfDay As Boolean = False) As Date
             Dim parts As String() = text.Trim.Split({"T"c, "t"c}, 2)
             Dim datePart As String = parts(0)
             Dim day As Date
@@ -43,7 +44,7 @@ Namespace Common6
             Else
                 day = Date.Parse(datePart, CultureInfo.InvariantCulture).Date
             End If
-            If parts.Length = 1 OrElse parts(1) = "" Then Return Date.SpecifyKind(day, DateTimeKind.Unspecified)
+            If parts.Length = 1 OrElse parts(1) = "" Then Return Date.SpecifyKind(If(endOfDay, day.AddDays(1).AddSeconds(-1), day), DateTimeKind.Unspecified)
 
             Dim timePart As String = parts(1)
             Dim result As Date

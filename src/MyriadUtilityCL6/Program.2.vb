@@ -1180,7 +1180,7 @@ Partial Module Program
                                 SelectedStartDate = DateTime.SpecifyKind(SelectedStartDate, DateTimeKind.Local)
                             End If
 
-                            Dim SelectedEndDate As Date = ParseDate(EndDateString)
+                            Dim SelectedEndDate As Date = ParseDate(EndDateString, True)
 
                             If SelectedEndDate.Kind = DateTimeKind.Unspecified Then
                                 SelectedEndDate = DateTime.SpecifyKind(SelectedEndDate, DateTimeKind.Local)
@@ -1191,9 +1191,8 @@ Partial Module Program
                             ' Start is floored to its hour and end is pushed to the last second of
                             ' its hour, e.g. 10:25 becomes 10:00:00 and 14:05 becomes 14:59:59. An
                             ' end of 23:30 becomes 23:59:59 on the same day. A start and end in
-                            ' the same hour therefore still pass the check below. A date alone
-                            ' ends with its last hour.
-                            If Not EndDateString.ToUpperInvariant.Contains("T") Then SelectedEndDate = SelectedEndDate.AddHours(23)
+                            ' the same hour therefore still pass the check below. An end date
+                            ' alone is read as the end of its day.
                             SelectedEndDate = SelectedEndDate.Date.AddHours(SelectedEndDate.Hour + 1).AddSeconds(-1) 'Round to nearest hour up
 
                             If SelectedStartDate > SelectedEndDate Then
@@ -1455,7 +1454,7 @@ Partial Module Program
                                     SelectedStartDate = DateTime.SpecifyKind(SelectedStartDate, DateTimeKind.Local)
                                 End If
 
-                                Dim SelectedEndDate As Date = ParseDate(EndDateString)
+                                Dim SelectedEndDate As Date = ParseDate(EndDateString, True)
 
                                 If SelectedEndDate.Kind = DateTimeKind.Unspecified Then
                                     SelectedEndDate = DateTime.SpecifyKind(SelectedEndDate, DateTimeKind.Local)
@@ -1464,9 +1463,8 @@ Partial Module Program
                                 'round the times to the nearest hour
                                 SelectedStartDate = SelectedStartDate.Date.AddHours(SelectedStartDate.Hour) 'Round to nearest hour down
                                 ' Same hour rounding as above, e.g. a start of 09:40 becomes
-                                ' 09:00:00 and an end of 09:10 becomes 09:59:59. A date alone ends
-                                ' with its last hour.
-                                If Not EndDateString.ToUpperInvariant.Contains("T") Then SelectedEndDate = SelectedEndDate.AddHours(23)
+                                ' 09:00:00 and an end of 09:10 becomes 09:59:59. An end date alone
+                                ' is read as the end of its day.
                                 SelectedEndDate = SelectedEndDate.Date.AddHours(SelectedEndDate.Hour + 1).AddSeconds(-1) 'Round to nearest hour up
 
                                 If SelectedStartDate > SelectedEndDate Then
@@ -2166,7 +2164,7 @@ _CMDLineSilent).GetAwaiter.GetResult
                                 SelectedStartDate = DateTime.SpecifyKind(SelectedStartDate, DateTimeKind.Local)
                             End If
 
-                            Dim SelectedEndDate As Date = ParseDate(EndDateString)
+                            Dim SelectedEndDate As Date = ParseDate(EndDateString, True)
 
                             If SelectedEndDate.Kind = DateTimeKind.Unspecified Then
                                 SelectedEndDate = DateTime.SpecifyKind(SelectedEndDate, DateTimeKind.Local)
@@ -2175,9 +2173,8 @@ _CMDLineSilent).GetAwaiter.GetResult
                             'round the times to the nearest hour
                             SelectedStartDate = SelectedStartDate.Date.AddHours(SelectedStartDate.Hour) 'Round to nearest hour down
                             ' Same hour rounding as above, e.g. a start of 2019-03-01 becomes
-                            ' 00:00:00 and an end of 2019-03-31 (a date alone takes in its last
-                            ' hour) becomes 2019-03-31 23:59:59.
-                            If Not EndDateString.ToUpperInvariant.Contains("T") Then SelectedEndDate = SelectedEndDate.AddHours(23)
+                            ' 00:00:00 and an end of 2019-03-31 (read as the end of its day)
+                            ' becomes 2019-03-31 23:59:59.
                             SelectedEndDate = SelectedEndDate.Date.AddHours(SelectedEndDate.Hour + 1).AddSeconds(-1) 'Round to nearest hour up
 
                             If SelectedStartDate > SelectedEndDate Then
