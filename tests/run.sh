@@ -13,8 +13,9 @@ packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //'
 runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 
 log=$(mktemp)
+# The status comes from the runner's summary: Mono can abort its timer thread mid-sort while the
+# runner exits after the summary, and the runner then exits 1 although every test passed.
 timeout 3000 mono "$runner" tests/bin/Debug/net48/GaldeLio.Tests.dll -noshadow -noappdomain -parallel none 2>&1 | tee "$log"
-status=${PIPESTATUS[0]}
 
 summary=$(grep -E "Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+" "$log" | tail -1)
 total=$(sed -E 's/.*Total: ([0-9]+).*/\1/' <<<"$summary")
@@ -24,4 +25,4 @@ skipped=$(sed -E 's/.*Skipped: ([0-9]+).*/\1/' <<<"$summary")
 rm -f "$log"
 if [ -z "$summary" ]; then echo "0 passed, 1 failed"; exit 1; fi
 echo "$((total - failed - skipped)) passed, $((failed + errors)) failed"
-exit "$status"
+[ "$((failed + errors))" -eq 0 ]
