@@ -87,7 +87,7 @@ Public Class ReplicationTests
                 Assert.Contains("Log: 0 hours sent, 1 received", result.Output)
                 Assert.Equal("5,1Remote song,6", Log(system, "Playout1"))
             Finally
-                server.Kill()
+                TestSystem.StopStandIn(server)
             End Try
         End Using
     End Sub
@@ -127,7 +127,7 @@ Public Class ReplicationTests
                 Assert.Equal(-1, off.ExitCode)
                 Assert.Contains("local database is not configured to support synchronisation", off.Output)
             Finally
-                server.Kill()
+                TestSystem.StopStandIn(server)
             End Try
         End Using
     End Sub
@@ -155,7 +155,7 @@ Public Class ReplicationTests
                 Assert.Contains("Log: 0 hours sent, 1 received", Replicate(system, port, "Adverts", "/startdate=2024-03-01", "/enddate=2024-03-01T23:59:59").Output)
                 Assert.Equal("5,1Local song,6,3Advert", Log(system, "Playout1"))
             Finally
-                server.Kill()
+                TestSystem.StopStandIn(server)
             End Try
         End Using
     End Sub
