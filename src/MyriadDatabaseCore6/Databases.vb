@@ -86,7 +86,7 @@ Namespace MyriadDatabaseCore6
                 Try
                     Return Await command.ExecuteReaderAsync()
                 Catch ex As SqlException When attempt < retries
-                    ___BRDebug.Append($"query failed (try {attempt} of {retries}): {ex.Message}")
+                    BRDebug.Append($"query failed (try {attempt} of {retries}): {ex.Message}")
                 End Try
                 attempt += 1
                 Await Task.Delay(delayMilliseconds)

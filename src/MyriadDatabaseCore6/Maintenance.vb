@@ -88,7 +88,7 @@ Namespace MyriadDatabaseCore6
                         ' The server keeps a copy of the key under its service master key, so the
                         ' password needn't be kept.
                         Await ExecuteAsync(connection, $"CREATE MASTER KEY ENCRYPTION BY PASSWORD = 'Mk#{Guid.NewGuid:N}'")
-                        ___BRDebug.Append($"created the master key of {DatabaseName}")
+                        BRDebug.Append($"created the master key of {DatabaseName}")
                     End If
                 End Using
                 Return New BooleanResult(True)

@@ -20,7 +20,7 @@ Public Module MediaActions
     Friend Async Function ImportMediaFileAsync(sourceFileName As String, mediaId As Integer) As Task(Of Integer)
 
         With Program._MyriadDatabase
-            ___BRDebug.Append($"filename='{sourceFileName}', mediaId={mediaId}", DebugMode.Verbose, DebugIndent.None)
+            BRDebug.Append($"filename='{sourceFileName}', mediaId={mediaId}", DebugMode.Verbose, DebugIndent.None)
 
             ' A missing source file returns -1 before the database is touched, so no existing item
             ' is deleted.
@@ -42,7 +42,7 @@ Public Module MediaActions
             If existingItemData IsNot Nothing Then
                 Console.WriteLine(String.Format(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.DeletingExistingMediaItemValueInMediaIdValueEllipsisText, existingItemData.ItemTitle, mediaId.ToString))
                 If Await .Media.DeleteItemAsync(mediaId, Nothing, _CMDLineSilent) = False Then
-                    ___BRDebug.Append($"couldn't delete existing  {mediaId}", DebugMode.Verbose, DebugIndent.None)
+                    BRDebug.Append($"couldn't delete existing  {mediaId}", DebugMode.Verbose, DebugIndent.None)
                     Console.WriteLine()
                     Console.ForegroundColor = ConsoleColor.Red
                     Console.WriteLine(String.Format(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.ExitNeedToManuallyDeleteExistingMediaItemInValueText, mediaId.ToString))
@@ -101,7 +101,7 @@ Public Module MediaActions
 
         Dim result As Boolean
         With Program._MyriadDatabase
-            ___BRDebug.Append($"mediaId={mediaId}", DebugMode.Verbose, DebugIndent.None)
+            BRDebug.Append($"mediaId={mediaId}", DebugMode.Verbose, DebugIndent.None)
 
             Progress = New ProgressClassTracker()
             Progress.AddAction(String.Format(MyriadDatabaseCore6.My.Resources.DatabaseResources.DeletingMediaIdValueText, mediaId.ToString))
@@ -132,13 +132,13 @@ Public Module MediaActions
         ' A Nothing item is skipped quietly (only a verbose debug line), and 0 is returned so a
         ' batch is not stopped.
         If mediaItem Is Nothing Then
-            ___BRDebug.Append("Media item could not be read", DebugMode.Verbose, DebugIndent.None)
+            BRDebug.Append("Media item could not be read", DebugMode.Verbose, DebugIndent.None)
             Return 0
         End If
 
         Dim result As Boolean
         With Program._MyriadDatabase
-            ___BRDebug.Append($"filename='{destFileName}', mediaId={mediaItem.MediaId}", DebugMode.Verbose, DebugIndent.None)
+            BRDebug.Append($"filename='{destFileName}', mediaId={mediaItem.MediaId}", DebugMode.Verbose, DebugIndent.None)
 
             ' Any file already at the destination is removed first, so the export never writes
             ' over or appends to an old file.
@@ -384,7 +384,7 @@ Public Module MediaActions
                     Dim itemTypeEnum As MediaItemTypes
                     If System.Enum.TryParse(itemType, True, itemTypeEnum) = False Then
                         Dim s As String = $"itemType '{itemType}' is invalid"
-                        ___BRDebug.Append(s, DebugMode.Verbose, DebugIndent.None)
+                        BRDebug.Append(s, DebugMode.Verbose, DebugIndent.None)
                         Console.WriteLine()
                         Console.ForegroundColor = ConsoleColor.Red
                         Console.WriteLine(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.MustEnterValidItemTypeWithExamplesText)
@@ -627,7 +627,7 @@ Public Module MediaActions
             Dim databaseName As String = GetArgStringSection(Environment.GetCommandLineArgs, "/Database4")
             If String.IsNullOrWhiteSpace(databaseName) Then
                 Dim s As String = "no autotrack database name"
-                ___BRDebug.Append(s, DebugMode.Verbose, DebugIndent.None)
+                BRDebug.Append(s, DebugMode.Verbose, DebugIndent.None)
                 Console.WriteLine()
                 Console.ForegroundColor = ConsoleColor.Red
                 Console.WriteLine(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.MustSpecifyAutoTrackDatabaseWithExampleText)
@@ -709,7 +709,7 @@ Public Module MediaActions
                 ' fails TryParse and returns 0 without updating the group's last-run time.
                 If System.Enum.TryParse(itemType, True, itemTypeEnum) = False Then
                     Dim s As String = $"itemType '{itemType}' is invalid"
-                    ___BRDebug.Append(s, DebugMode.Verbose, DebugIndent.None)
+                    BRDebug.Append(s, DebugMode.Verbose, DebugIndent.None)
                     Console.WriteLine()
                     Console.ForegroundColor = ConsoleColor.Red
                     Console.WriteLine(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.MustEnterValidItemTypeEgSongLinkText)

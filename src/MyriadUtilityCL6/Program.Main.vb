@@ -80,7 +80,7 @@ Partial Module Program
 
                 Console.WriteLine(If(ConnectRes?.FailOrExceptionMessage, ""))
 
-                ___BRDebug.ExitMethod("No action specified")
+                BRDebug.ExitMethod("No action specified")
 
                 Console.ResetColor()
 
@@ -157,24 +157,24 @@ Partial Module Program
 
         ' Runs only after both Azure settings sources have had their chance to change DebugConfig.
         ' The Azure connection failure exit above happens before this point.
-        ___BRDebug.InitDebug(DebugConfig, True)
+        BRDebug.InitDebug(DebugConfig, True)
 
-        ___BRDebug.EnterMethod()
+        BRDebug.EnterMethod()
 
-        ___BRDebug.Append("Setting library debug modes")
+        BRDebug.Append("Setting library debug modes")
 
         ' Each library gets the same shared debug config as this tool.
-        Common6.CommonShared.SetDebugMode(___BRDebug.SharedConfig)
+        Common6.CommonShared.SetDebugMode(BRDebug.SharedConfig)
 
-        CommonUIShared.SetDebugMode(___BRDebug.SharedConfig)
+        CommonUIShared.SetDebugMode(BRDebug.SharedConfig)
 
-        DirectoryShared.SetDebugMode(___BRDebug.SharedConfig)
+        DirectoryShared.SetDebugMode(BRDebug.SharedConfig)
 
-        MediaEngCoreShared.SetDebugMode(___BRDebug.SharedConfig)
+        MediaEngCoreShared.SetDebugMode(BRDebug.SharedConfig)
 
-        DbCoreShared.SetDebugMode(___BRDebug.SharedConfig)
+        DbCoreShared.SetDebugMode(BRDebug.SharedConfig)
 
-        PlayoutCoreShared.SetDebugMode(___BRDebug.SharedConfig)
+        PlayoutCoreShared.SetDebugMode(BRDebug.SharedConfig)
 
         AppMetrics.InitializeApplication(New InitMetricsParams(MYRIADCOMMANDLINE6_APPINSIGHTS_CONNSTRING, UTILITYCL_RAYGUN_APIKEY, False), "CmdLineUtility")
         SetRaygunUserId(My.Computer.Name)
@@ -188,7 +188,7 @@ Partial Module Program
         Console.Write(PlayoutStringResources.CleaningUpAnyLeftOverDiagnosticFilesEllipsisText)
 
         'clean up any left over diagnostic files
-        ___BRDebug.Cleanup()
+        BRDebug.Cleanup()
 
         Console.WriteLine(GeneralResources.OkText)
 
@@ -227,7 +227,7 @@ Partial Module Program
 
             TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "missingAction"))
 
-            ___BRDebug.ExitMethod("No action specified")
+            BRDebug.ExitMethod("No action specified")
 
             Console.ResetColor()
 
@@ -280,7 +280,7 @@ Partial Module Program
 
                             TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "noProfileSelected"))
 
-                            ___BRDebug.ExitMethod("No profile selected")
+                            BRDebug.ExitMethod("No profile selected")
 
                             WaitForAnyKey()
 
@@ -309,7 +309,7 @@ Partial Module Program
 
                     TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "profileLoadFailed"))
 
-                    ___BRDebug.ExitMethod("failed to SharedSettings.LoadProfile")
+                    BRDebug.ExitMethod("failed to SharedSettings.LoadProfile")
                     WaitForAnyKey()
                     Return -1
                 End If
@@ -351,7 +351,7 @@ Partial Module Program
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "directoryLoadProfileFailed"))
 
-                                ___BRDebug.ExitMethod("Failed to load the Directory Profile")
+                                BRDebug.ExitMethod("Failed to load the Directory Profile")
                                 WaitForAnyKey()
                                 Return -1
                             End If
@@ -365,12 +365,12 @@ Partial Module Program
 
                             TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "directoryLocationError"))
 
-                            ___BRDebug.ExitMethod("Failed to load the Directory location setting")
+                            BRDebug.ExitMethod("Failed to load the Directory location setting")
                             WaitForAnyKey()
                             Return -1
                     End Select
                 Catch ex As Exception
-                    Dim ExceptionReport As String = ___BRDebug.ReportError(DatabaseResources.LoadingTheDirectoryDatabaseProfileSettingsErrorText, ex, _CMDLineSilent)
+                    Dim ExceptionReport As String = BRDebug.ReportError(DatabaseResources.LoadingTheDirectoryDatabaseProfileSettingsErrorText, ex, _CMDLineSilent)
 
                     Console.WriteLine()
                     Console.ForegroundColor = ConsoleColor.Red
@@ -378,7 +378,7 @@ Partial Module Program
                     Console.ResetColor()
                     Console.WriteLine()
                     TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "directoryLoadProfileException"))
-                    ___BRDebug.ExitMethod("Failed to load the Directory Profile")
+                    BRDebug.ExitMethod("Failed to load the Directory Profile")
                     WaitForAnyKey()
                     Return -1
                 End Try
@@ -401,19 +401,19 @@ Partial Module Program
                     Console.ResetColor()
                     Console.WriteLine()
                     TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "directoryOpenFailed"))
-                    ___BRDebug.ExitMethod("Failed to open the Directory Database")
+                    BRDebug.ExitMethod("Failed to open the Directory Database")
                     WaitForAnyKey()
                     Return -1
                 End If
             Catch ex As Exception
-                Dim ExceptionReport As String = ___BRDebug.ReportError(PlayoutStringResources.OpeningTheDirectoryDatabaseText, ex, _CMDLineSilent)
+                Dim ExceptionReport As String = BRDebug.ReportError(PlayoutStringResources.OpeningTheDirectoryDatabaseText, ex, _CMDLineSilent)
                 Console.WriteLine()
                 Console.ForegroundColor = ConsoleColor.Red
                 Console.WriteLine(PlayoutStringResources.ExitDirectoryDatabaseCouldNotBeOpenedErrorValueText, ExceptionReport)
                 Console.ResetColor()
                 Console.WriteLine()
                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "directoryOpenDatabaseException"))
-                ___BRDebug.ExitMethod("Failed to open the Directory Database")
+                BRDebug.ExitMethod("Failed to open the Directory Database")
                 WaitForAnyKey()
                 Return -1
             End Try
@@ -449,7 +449,7 @@ Partial Module Program
                         Console.WriteLine()
                         Console.WriteLine()
                         TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "databaseNotFound"))
-                        ___BRDebug.ExitMethod("Database not found")
+                        BRDebug.ExitMethod("Database not found")
                         WaitForAnyKey()
                         Return -1
                     End If
@@ -499,7 +499,7 @@ Partial Module Program
 
                         TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "noDatabases"))
 
-                        ___BRDebug.ExitMethod("No databases found")
+                        BRDebug.ExitMethod("No databases found")
 
                         WaitForAnyKey()
 
@@ -544,7 +544,7 @@ Partial Module Program
                     Console.ResetColor()
                     Console.WriteLine()
                     TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "openDatabaseFailed"))
-                    ___BRDebug.ExitMethod("Failed to Open the Myriad Database")
+                    BRDebug.ExitMethod("Failed to Open the Myriad Database")
                     WaitForAnyKey()
 
                     Return -1
@@ -554,7 +554,7 @@ Partial Module Program
                     Dim UtilitySoftwareType As LocationInfo.SoftwareTypeEnum = If(AzureStorage.CurrentSettings IsNot Nothing, LocationInfo.SoftwareTypeEnum.MyriadCommandLine, LocationInfo.SoftwareTypeEnum.Unknown)
 
                     'register this location and get the AzureQueue information used to send remote messages to here
-                    _SharedSettings.LocationId = .RegisterLocationAsync(New RegisterLocationParams(Environment.MachineName, UtilitySoftwareType, ___BRGeneral.GetApplicationInformationalVersion(True), Nothing, Profile)).GetAwaiter().GetResult.Result
+                    _SharedSettings.LocationId = .RegisterLocationAsync(New RegisterLocationParams(Environment.MachineName, UtilitySoftwareType, BRGeneral.GetApplicationInformationalVersion(True), Nothing, Profile)).GetAwaiter().GetResult.Result
 
                     .LocationId = _SharedSettings.LocationId
 
@@ -625,12 +625,12 @@ Partial Module Program
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "missingFilename"))
 
-                                ___BRDebug.ExitMethod("No filename")
+                                BRDebug.ExitMethod("No filename")
                                 WaitForAnyKey()
                                 Return -1
                             Else
 
-                                If Not ___BRGeneral.CheckFileExists(filename) Then
+                                If Not BRGeneral.CheckFileExists(filename) Then
                                     Console.WriteLine()
                                     Console.ForegroundColor = ConsoleColor.Red
                                     Console.WriteLine(PlayoutStringResources.ExitFileValueCannotBeFoundText, filename)
@@ -639,7 +639,7 @@ Partial Module Program
 
                                     TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "missingFilename"))
 
-                                    ___BRDebug.ExitMethod("No filename")
+                                    BRDebug.ExitMethod("No filename")
                                     WaitForAnyKey()
                                     Return -1
                                 Else
@@ -773,7 +773,7 @@ Partial Module Program
                                                 Try
                                                     .SaveReport(ReportFilename, _CMDLineSilent)
                                                 Catch ex As Exception
-                                                    ___BRDebug.ReportError(String.Format(PlayoutStringResources.SavingTheReportToValueErrorText, ReportFilename), ex, _CMDLineSilent)
+                                                    BRDebug.ReportError(String.Format(PlayoutStringResources.SavingTheReportToValueErrorText, ReportFilename), ex, _CMDLineSilent)
                                                 End Try
                                             End If
 
@@ -819,7 +819,7 @@ Partial Module Program
 
                                     TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "missingMediaId"))
 
-                                    ___BRDebug.ExitMethod("No MediaId")
+                                    BRDebug.ExitMethod("No MediaId")
                                     WaitForAnyKey()
                                     Return -1
                                 End If
@@ -832,14 +832,14 @@ Partial Module Program
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "missingFileOrMediaId"))
 
-                                ___BRDebug.ExitMethod("No filename/MediaId")
+                                BRDebug.ExitMethod("No filename/MediaId")
                                 WaitForAnyKey()
                                 Return -1
                             End If
 
                             ' The id must lie in 1..MaxMediaId, as the message says.
                             If Not _MyriadDatabase.Media.IsMediaIdValid(mediaId) Then
-                                ___BRDebug.Append($"mediaId {mediaId} is invalid, MaxMediaId is {_MyriadDatabase.DatabaseSettings.Media.MaxMediaId}")
+                                BRDebug.Append($"mediaId {mediaId} is invalid, MaxMediaId is {_MyriadDatabase.DatabaseSettings.Media.MaxMediaId}")
                                 Console.WriteLine()
                                 Console.ForegroundColor = ConsoleColor.Red
                                 Console.WriteLine(PlayoutStringResources.ExitMustEnterAMediaIdFrom1ToValueText, _MyriadDatabase.DatabaseSettings.Media.MaxMediaId)
@@ -850,7 +850,7 @@ Partial Module Program
 
                                 ' The database is closed before this early return.
                                 _MyriadDatabase.CloseDatabase()
-                                ___BRDebug.ExitMethod("invalid Media Id ")
+                                BRDebug.ExitMethod("invalid Media Id ")
                                 WaitForAnyKey()
                                 Return -1
                             End If
@@ -915,7 +915,7 @@ Partial Module Program
 
                                     TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "missingMediaIdAndExternalReference"))
 
-                                    ___BRDebug.ExitMethod("No filename/MediaId")
+                                    BRDebug.ExitMethod("No filename/MediaId")
                                     WaitForAnyKey()
                                     Return -1
 
@@ -934,7 +934,7 @@ Partial Module Program
 
                                         TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "externalReferenceNotFound"))
 
-                                        ___BRDebug.ExitMethod("External Reference not found")
+                                        BRDebug.ExitMethod("External Reference not found")
                                         WaitForAnyKey()
                                         Return -1
 
@@ -955,7 +955,7 @@ Partial Module Program
 
                                             TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "missingExportFileNameOrPath"))
 
-                                            ___BRDebug.ExitMethod("No filename/filepath")
+                                            BRDebug.ExitMethod("No filename/filepath")
                                             WaitForAnyKey()
                                             Return -1
                                         End If
@@ -995,14 +995,14 @@ Partial Module Program
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "missingFileOrMediaId"))
 
-                                ___BRDebug.ExitMethod("No filename/MediaId")
+                                BRDebug.ExitMethod("No filename/MediaId")
                                 WaitForAnyKey()
                                 Return -1
 
                             End If
 
                             If Not _MyriadDatabase.Media.IsMediaIdValid(mediaId) Then
-                                ___BRDebug.Append($"mediaId {mediaId} is invalid, MaxMediaId is {_MyriadDatabase.DatabaseSettings.Media.MaxMediaId}")
+                                BRDebug.Append($"mediaId {mediaId} is invalid, MaxMediaId is {_MyriadDatabase.DatabaseSettings.Media.MaxMediaId}")
                                 Console.WriteLine()
                                 Console.ForegroundColor = ConsoleColor.Red
                                 Console.WriteLine(PlayoutStringResources.ExitMustEnterAMediaIdFrom1ToValueText, _MyriadDatabase.DatabaseSettings.Media.MaxMediaId)
@@ -1012,7 +1012,7 @@ Partial Module Program
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "invalidMediaId"))
 
                                 _MyriadDatabase.CloseDatabase()
-                                ___BRDebug.ExitMethod("invalid Media Id ")
+                                BRDebug.ExitMethod("invalid Media Id ")
                                 WaitForAnyKey()
                                 Return -1
                             End If
@@ -1022,7 +1022,7 @@ Partial Module Program
                             ' Fails without exporting anything when the item can't be read.
                             ' The message goes only to the debug log.
                             If MediaItem Is Nothing Then
-                                ___BRDebug.Append(String.Format(PlayoutStringResources.MediaItemValueCouldNotBeReadText, mediaId))
+                                BRDebug.Append(String.Format(PlayoutStringResources.MediaItemValueCouldNotBeReadText, mediaId))
                                 Return -1
                             End If
 
@@ -1046,7 +1046,7 @@ Partial Module Program
                             ' The range is checked against MaxMediaId before the defaults and
                             ' clamping below are applied.
                             If Not _MyriadDatabase.Media.IsMediaIdValid(startMediaId) Then
-                                ___BRDebug.Append($"startMediaId {startMediaId} is invalid, MaxMediaId is {_MyriadDatabase.DatabaseSettings.Media.MaxMediaId}")
+                                BRDebug.Append($"startMediaId {startMediaId} is invalid, MaxMediaId is {_MyriadDatabase.DatabaseSettings.Media.MaxMediaId}")
                                 Console.WriteLine()
                                 Console.ForegroundColor = ConsoleColor.Red
                                 Console.WriteLine(PlayoutStringResources.ExitMustEnterAStartMediaIdFrom1ToValueText, _MyriadDatabase.DatabaseSettings.Media.MaxMediaId)
@@ -1061,13 +1061,13 @@ Partial Module Program
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "invalidStartMediaId"))
 
                                 _MyriadDatabase.CloseDatabase()
-                                ___BRDebug.ExitMethod("invalid startMediaId ")
+                                BRDebug.ExitMethod("invalid startMediaId ")
                                 WaitForAnyKey()
                                 Return -1
                             End If
 
                             If Not _MyriadDatabase.Media.IsMediaIdValid(endMediaId) Then
-                                ___BRDebug.Append($"endMediaId {endMediaId} is invalid, MaxMediaId is {_MyriadDatabase.DatabaseSettings.Media.MaxMediaId}")
+                                BRDebug.Append($"endMediaId {endMediaId} is invalid, MaxMediaId is {_MyriadDatabase.DatabaseSettings.Media.MaxMediaId}")
                                 Console.WriteLine()
                                 Console.ForegroundColor = ConsoleColor.Red
                                 Console.WriteLine(PlayoutStringResources.ExitMustEnterAnEndMediaIdFrom1ToValueText, _MyriadDatabase.DatabaseSettings.Media.MaxMediaId)
@@ -1082,7 +1082,7 @@ Partial Module Program
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "invalidEndMediaId"))
 
                                 _MyriadDatabase.CloseDatabase()
-                                ___BRDebug.ExitMethod("invalid endMediaId ")
+                                BRDebug.ExitMethod("invalid endMediaId ")
                                 WaitForAnyKey()
                                 Return -1
                             End If
@@ -1166,12 +1166,12 @@ Partial Module Program
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "missingStartDateOrEndDate"))
 
-                                ___BRDebug.ExitMethod("No start/end Date")
+                                BRDebug.ExitMethod("No start/end Date")
                                 WaitForAnyKey()
                                 Return -1
                             End If
 
-                            ___BRDebug.Append($"StartDateString={StartDateString}, EndDateString={EndDateString}")
+                            BRDebug.Append($"StartDateString={StartDateString}, EndDateString={EndDateString}")
 
                             Dim SelectedStartDate As Date = ParseDate(StartDateString)
 
@@ -1205,7 +1205,7 @@ Partial Module Program
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "startDateAfterEndDate"))
 
-                                ___BRDebug.ExitMethod("Start date after end date")
+                                BRDebug.ExitMethod("Start date after end date")
                                 WaitForAnyKey()
                                 Return -1
                             End If
@@ -1278,7 +1278,7 @@ Partial Module Program
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "noDatabaseMaintenanceInAzure"))
 
-                                ___BRDebug.ExitMethod("No DB Maintenance needed in Azure")
+                                BRDebug.ExitMethod("No DB Maintenance needed in Azure")
                                 WaitForAnyKey()
 
                                 Return -1
@@ -1394,7 +1394,7 @@ Partial Module Program
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "missingPathOrMediaIds"))
 
-                                ___BRDebug.ExitMethod("No path/MediaIds")
+                                BRDebug.ExitMethod("No path/MediaIds")
                                 WaitForAnyKey()
                                 Return -1
 
@@ -1410,7 +1410,7 @@ Partial Module Program
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "missingPathOrMediaIds"))
 
-                                ___BRDebug.ExitMethod("No path/MediaIds")
+                                BRDebug.ExitMethod("No path/MediaIds")
                                 WaitForAnyKey()
                                 Return -1
                             End If
@@ -1441,12 +1441,12 @@ Partial Module Program
 
                                     TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "missingStartDateOrEndDate"))
 
-                                    ___BRDebug.ExitMethod("No start/end Date")
+                                    BRDebug.ExitMethod("No start/end Date")
                                     WaitForAnyKey()
                                     Return -1
                                 End If
 
-                                ___BRDebug.Append($"StartDateString={StartDateString}, EndDateString={EndDateString}")
+                                BRDebug.Append($"StartDateString={StartDateString}, EndDateString={EndDateString}")
 
                                 Dim SelectedStartDate As Date = ParseDate(StartDateString)
 
@@ -1477,7 +1477,7 @@ Partial Module Program
 
                                     TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "startDateAfterEndDate"))
 
-                                    ___BRDebug.ExitMethod("Start date after end date")
+                                    BRDebug.ExitMethod("Start date after end date")
                                     WaitForAnyKey()
                                     Return -1
                                 End If
@@ -1518,7 +1518,7 @@ Partial Module Program
 
                                         TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "invalidConnectionNumber"))
 
-                                        ___BRDebug.ExitMethod($"Invalid ConnectionNumber {ConnectionNumber}")
+                                        BRDebug.ExitMethod($"Invalid ConnectionNumber {ConnectionNumber}")
                                         WaitForAnyKey()
                                         Return -1
                                     ElseIf Not RemoteConnectionObjectResult.Result.IsEnabled Then
@@ -1530,7 +1530,7 @@ Partial Module Program
 
                                         TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "disabledConnection"))
 
-                                        ___BRDebug.ExitMethod($"DisabledConnection {ConnectionNumber}")
+                                        BRDebug.ExitMethod($"DisabledConnection {ConnectionNumber}")
                                         WaitForAnyKey()
                                         Return -1
                                     ElseIf Not RemoteConnectionObjectResult.Result.FullReplication Then
@@ -1542,7 +1542,7 @@ Partial Module Program
 
                                         TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "notFullReplicationConnection"))
 
-                                        ___BRDebug.ExitMethod($"NotFullReplicationConnection {ConnectionNumber}")
+                                        BRDebug.ExitMethod($"NotFullReplicationConnection {ConnectionNumber}")
                                         WaitForAnyKey()
                                         Return -1
                                     Else
@@ -1577,7 +1577,7 @@ Partial Module Program
 
                                     TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "missingRemoteAddress"))
 
-                                    ___BRDebug.ExitMethod("No path/MediaIds")
+                                    BRDebug.ExitMethod("No path/MediaIds")
                                     WaitForAnyKey()
                                     Return -1
                                 End If
@@ -1609,7 +1609,7 @@ Partial Module Program
 
                                     TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "securityStoreReplicationInformationDisabled"))
 
-                                    ___BRDebug.ExitMethod("Security StoreReplicationInformation disabled")
+                                    BRDebug.ExitMethod("Security StoreReplicationInformation disabled")
                                     WaitForAnyKey()
                                     Return -1
                                 Else
@@ -1635,7 +1635,7 @@ Partial Module Program
                                     Else
                                         TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "userDeclinedStoreReplicationInformation"))
 
-                                        ___BRDebug.ExitMethod("StoreReplicationInformation declined")
+                                        BRDebug.ExitMethod("StoreReplicationInformation declined")
                                         WaitForAnyKey()
                                         Return -1
                                     End If
@@ -1650,7 +1650,7 @@ Partial Module Program
 
                                     TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "storeReplicationInformationDisabled"))
 
-                                    ___BRDebug.ExitMethod("StoreReplicationInformation disabled")
+                                    BRDebug.ExitMethod("StoreReplicationInformation disabled")
                                     WaitForAnyKey()
                                     Return -1
                                 Else
@@ -1674,7 +1674,7 @@ Partial Module Program
                                     Else
                                         TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "userDeclinedStoreReplicationInformation"))
 
-                                        ___BRDebug.ExitMethod("StoreReplicationInformation declined")
+                                        BRDebug.ExitMethod("StoreReplicationInformation declined")
                                         WaitForAnyKey()
                                         Return -1
                                     End If
@@ -1715,7 +1715,7 @@ _CMDLineSilent).GetAwaiter.GetResult
 
                                     TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "failedToConnect"))
 
-                                    ___BRDebug.ExitMethod($"Failed to connect {RemotePartnerResult}")
+                                    BRDebug.ExitMethod($"Failed to connect {RemotePartnerResult}")
                                     WaitForAnyKey()
                                     Return -1
                                 End If
@@ -1753,7 +1753,7 @@ _CMDLineSilent).GetAwaiter.GetResult
 
                                         TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "failedToConnect"))
 
-                                        ___BRDebug.ExitMethod($"Failed to connect {ConnectResult}")
+                                        BRDebug.ExitMethod($"Failed to connect {ConnectResult}")
                                         WaitForAnyKey()
                                         Return -1
                                     Else
@@ -1770,7 +1770,7 @@ _CMDLineSilent).GetAwaiter.GetResult
 
                                             TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "failedToGetCurrentMyriadUser"))
 
-                                            ___BRDebug.ExitMethod($"Failed to GetCurrentMyriadUser {MyriadUserResult?.FailOrExceptionMessage}")
+                                            BRDebug.ExitMethod($"Failed to GetCurrentMyriadUser {MyriadUserResult?.FailOrExceptionMessage}")
                                             WaitForAnyKey()
                                             Return -1
                                         ElseIf Not MyriadUserResult.Result.MyriadPermissions.General.CanSyncRead Then
@@ -1782,7 +1782,7 @@ _CMDLineSilent).GetAwaiter.GetResult
 
                                             TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "failedToGetCurrentMyriadUser"))
 
-                                            ___BRDebug.ExitMethod($"Failed to GetCurrentMyriadUser {MyriadUserResult?.FailOrExceptionMessage}")
+                                            BRDebug.ExitMethod($"Failed to GetCurrentMyriadUser {MyriadUserResult?.FailOrExceptionMessage}")
                                             WaitForAnyKey()
                                             Return -1
                                         End If
@@ -1812,7 +1812,7 @@ _CMDLineSilent).GetAwaiter.GetResult
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "failedToOpenDatabase"))
 
-                                ___BRDebug.ExitMethod($"Failed to open Database {OpenDatabase}")
+                                BRDebug.ExitMethod($"Failed to open Database {OpenDatabase}")
                                 WaitForAnyKey()
                                 Return -1
                             End If
@@ -1832,7 +1832,7 @@ _CMDLineSilent).GetAwaiter.GetResult
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "localStationReferenceNotSet"))
 
-                                ___BRDebug.ExitMethod("Local Station Reference not set")
+                                BRDebug.ExitMethod("Local Station Reference not set")
                                 WaitForAnyKey()
                                 Return -1
                             End If
@@ -1846,7 +1846,7 @@ _CMDLineSilent).GetAwaiter.GetResult
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "failedToReadStations"))
 
-                                ___BRDebug.ExitMethod($"Failed to read Stations {OpResult}")
+                                BRDebug.ExitMethod($"Failed to read Stations {OpResult}")
                                 WaitForAnyKey()
                                 Return -1
                             End If
@@ -1870,7 +1870,7 @@ _CMDLineSilent).GetAwaiter.GetResult
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "noMatchingRemoteStation"))
 
-                                ___BRDebug.ExitMethod($"No matching remote station for reference '{LocalStationInfo.StationReference}'")
+                                BRDebug.ExitMethod($"No matching remote station for reference '{LocalStationInfo.StationReference}'")
                                 WaitForAnyKey()
                                 Return -1
                             End If
@@ -1887,7 +1887,7 @@ _CMDLineSilent).GetAwaiter.GetResult
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "failedToOpenStation"))
 
-                                ___BRDebug.ExitMethod($"Failed to open station {OpenDatabase}")
+                                BRDebug.ExitMethod($"Failed to open station {OpenDatabase}")
                                 WaitForAnyKey()
                                 Return -1
                             End If
@@ -1906,7 +1906,7 @@ _CMDLineSilent).GetAwaiter.GetResult
 
                                     TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "noEnablerCode"))
 
-                                    ___BRDebug.ExitMethod("No Station Enabler Code")
+                                    BRDebug.ExitMethod("No Station Enabler Code")
                                     WaitForAnyKey()
                                     Return -1
 
@@ -1917,7 +1917,7 @@ _CMDLineSilent).GetAwaiter.GetResult
 
                                     TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "anywhereSync not allowed"))
 
-                                    ___BRDebug.ExitMethod("AnywhereSync not allowed")
+                                    BRDebug.ExitMethod("AnywhereSync not allowed")
                                     WaitForAnyKey()
                                     Return -1
                                 End If
@@ -1971,13 +1971,13 @@ _CMDLineSilent).GetAwaiter.GetResult
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "missingMediaIds"))
 
-                                ___BRDebug.ExitMethod("No MediaIds")
+                                BRDebug.ExitMethod("No MediaIds")
                                 WaitForAnyKey()
                                 Return -1
                             End If
 
                             If Not _MyriadDatabase.Media.IsMediaIdValid(MediaIdStart) Then
-                                ___BRDebug.Append($"startMediaId {MediaIdStart} is invalid, MaxMediaId is {_MyriadDatabase.DatabaseSettings.Media.MaxMediaId}")
+                                BRDebug.Append($"startMediaId {MediaIdStart} is invalid, MaxMediaId is {_MyriadDatabase.DatabaseSettings.Media.MaxMediaId}")
                                 Console.WriteLine()
                                 Console.ForegroundColor = ConsoleColor.Red
                                 Console.WriteLine(PlayoutStringResources.ExitMustEnterAStartMediaIdFrom1ToValueText, _MyriadDatabase.DatabaseSettings.Media.MaxMediaId)
@@ -1987,13 +1987,13 @@ _CMDLineSilent).GetAwaiter.GetResult
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "invalidStartMediaId"))
 
                                 _MyriadDatabase.CloseDatabase()
-                                ___BRDebug.ExitMethod("invalid startMediaId ")
+                                BRDebug.ExitMethod("invalid startMediaId ")
                                 WaitForAnyKey()
                                 Return -1
                             End If
 
                             If Not _MyriadDatabase.Media.IsMediaIdValid(MediaIdEnd) Then
-                                ___BRDebug.Append($"endMediaId {MediaIdEnd} is invalid, MaxMediaId is {_MyriadDatabase.DatabaseSettings.Media.MaxMediaId}")
+                                BRDebug.Append($"endMediaId {MediaIdEnd} is invalid, MaxMediaId is {_MyriadDatabase.DatabaseSettings.Media.MaxMediaId}")
                                 Console.WriteLine()
                                 Console.ForegroundColor = ConsoleColor.Red
                                 Console.WriteLine(PlayoutStringResources.ExitMustEnterAnEndMediaIdFrom1ToValueText, _MyriadDatabase.DatabaseSettings.Media.MaxMediaId)
@@ -2003,7 +2003,7 @@ _CMDLineSilent).GetAwaiter.GetResult
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "invalidEndMediaId"))
 
                                 _MyriadDatabase.CloseDatabase()
-                                ___BRDebug.ExitMethod("invalid endMediaId ")
+                                BRDebug.ExitMethod("invalid endMediaId ")
                                 WaitForAnyKey()
                                 Return -1
                             End If
@@ -2062,13 +2062,13 @@ _CMDLineSilent).GetAwaiter.GetResult
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "missingMediaIds"))
 
-                                ___BRDebug.ExitMethod("No MediaIds")
+                                BRDebug.ExitMethod("No MediaIds")
                                 WaitForAnyKey()
                                 Return -1
                             End If
 
                             If Not _MyriadDatabase.Media.IsMediaIdValid(startMediaId) Then
-                                ___BRDebug.Append($"startMediaId {startMediaId} is invalid, MaxMediaId is {_MyriadDatabase.DatabaseSettings.Media.MaxMediaId}")
+                                BRDebug.Append($"startMediaId {startMediaId} is invalid, MaxMediaId is {_MyriadDatabase.DatabaseSettings.Media.MaxMediaId}")
                                 Console.WriteLine()
                                 Console.ForegroundColor = ConsoleColor.Red
                                 Console.WriteLine(PlayoutStringResources.ExitMustEnterAStartMediaIdFrom1ToValueText, _MyriadDatabase.DatabaseSettings.Media.MaxMediaId)
@@ -2078,13 +2078,13 @@ _CMDLineSilent).GetAwaiter.GetResult
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "invalidStartMediaId"))
 
                                 _MyriadDatabase.CloseDatabase()
-                                ___BRDebug.ExitMethod("invalid startMediaId ")
+                                BRDebug.ExitMethod("invalid startMediaId ")
                                 WaitForAnyKey()
                                 Return -1
                             End If
 
                             If Not _MyriadDatabase.Media.IsMediaIdValid(endMediaId) Then
-                                ___BRDebug.Append($"endMediaId {endMediaId} is invalid, MaxMediaId is {_MyriadDatabase.DatabaseSettings.Media.MaxMediaId}")
+                                BRDebug.Append($"endMediaId {endMediaId} is invalid, MaxMediaId is {_MyriadDatabase.DatabaseSettings.Media.MaxMediaId}")
                                 Console.WriteLine()
                                 Console.ForegroundColor = ConsoleColor.Red
                                 Console.WriteLine(PlayoutStringResources.ExitMustEnterAnEndMediaIdFrom1ToValueText, _MyriadDatabase.DatabaseSettings.Media.MaxMediaId)
@@ -2094,7 +2094,7 @@ _CMDLineSilent).GetAwaiter.GetResult
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "invalidEndMediaId"))
 
                                 _MyriadDatabase.CloseDatabase()
-                                ___BRDebug.ExitMethod("invalid endMediaId ")
+                                BRDebug.ExitMethod("invalid endMediaId ")
                                 WaitForAnyKey()
                                 Return -1
                             End If
@@ -2151,12 +2151,12 @@ _CMDLineSilent).GetAwaiter.GetResult
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "missingStartDateOrEndDate"))
 
-                                ___BRDebug.ExitMethod("No start/end Date")
+                                BRDebug.ExitMethod("No start/end Date")
                                 WaitForAnyKey()
                                 Return -1
                             End If
 
-                            ___BRDebug.Append($"StartDateString={StartDateString}, EndDateString={EndDateString}")
+                            BRDebug.Append($"StartDateString={StartDateString}, EndDateString={EndDateString}")
 
                             Dim SelectedStartDate As Date = ParseDate(StartDateString)
 
@@ -2187,7 +2187,7 @@ _CMDLineSilent).GetAwaiter.GetResult
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "startDateAfterEndDate"))
 
-                                ___BRDebug.ExitMethod("Start date after end date")
+                                BRDebug.ExitMethod("Start date after end date")
                                 WaitForAnyKey()
                                 Return -1
                             End If
@@ -2234,7 +2234,7 @@ _CMDLineSilent).GetAwaiter.GetResult
 
                                         TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "missingExportFileNameOrPath"))
 
-                                        ___BRDebug.ExitMethod("No filename/filepath")
+                                        BRDebug.ExitMethod("No filename/filepath")
                                         WaitForAnyKey()
                                         Return -1
                                     End If
@@ -2327,23 +2327,23 @@ _CMDLineSilent).GetAwaiter.GetResult
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "missingPathOrMediaIds"))
 
-                                ___BRDebug.ExitMethod("No path/MediaIds")
+                                BRDebug.ExitMethod("No path/MediaIds")
                                 WaitForAnyKey()
                                 Return -1
                             End If
 
                             ' Valid passes straight through, a valid but missing folder is
                             ' created, and anything else ends the run.
-                            Dim CheckResult As ___BRGeneral.CheckDirectoryResultsEnum = ___BRGeneral.CheckDirectoryIsValid(ExportPath, True)
+                            Dim CheckResult As BRGeneral.CheckDirectoryResultsEnum = BRGeneral.CheckDirectoryIsValid(ExportPath, True)
 
                             Select Case CheckResult
-                                Case ___BRGeneral.CheckDirectoryResultsEnum.Valid
+                                Case BRGeneral.CheckDirectoryResultsEnum.Valid
 
-                                Case ___BRGeneral.CheckDirectoryResultsEnum.ValidButMissing
+                                Case BRGeneral.CheckDirectoryResultsEnum.ValidButMissing
 
                                     If Not SharedMethods.CreateDirectory(ExportPath, _CMDLineSilent) Then
 
-                                        ___BRDebug.Append($"exportPath '{ExportPath}' does not exist and couldn't be created")
+                                        BRDebug.Append($"exportPath '{ExportPath}' does not exist and couldn't be created")
 
                                         Console.WriteLine()
                                         Console.ForegroundColor = ConsoleColor.Red
@@ -2354,14 +2354,14 @@ _CMDLineSilent).GetAwaiter.GetResult
                                         TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "exportPath cannot be created"))
 
                                         _MyriadDatabase.CloseDatabase()
-                                        ___BRDebug.ExitMethod("exportPath cannot be created")
+                                        BRDebug.ExitMethod("exportPath cannot be created")
                                         WaitForAnyKey()
                                         Return -1
                                     End If
 
                                 Case Else
 
-                                    ___BRDebug.Append($"exportPath '{ExportPath}' is not valid ({CheckResult.ToString})")
+                                    BRDebug.Append($"exportPath '{ExportPath}' is not valid ({CheckResult.ToString})")
 
                                     Console.WriteLine()
                                     Console.ForegroundColor = ConsoleColor.Red
@@ -2373,7 +2373,7 @@ _CMDLineSilent).GetAwaiter.GetResult
 
                                     _MyriadDatabase.CloseDatabase()
 
-                                    ___BRDebug.ExitMethod("invalid exportPath")
+                                    BRDebug.ExitMethod("invalid exportPath")
 
                                     WaitForAnyKey()
 
@@ -2386,7 +2386,7 @@ _CMDLineSilent).GetAwaiter.GetResult
                                     ' falls back to the first id instead of ending the run.
                                     mediaIdStart = 1
                                 Else
-                                    ___BRDebug.Append($"startMediaId {mediaIdStart} is invalid, MaxMediaId is {_MyriadDatabase.DatabaseSettings.Media.MaxMediaId}")
+                                    BRDebug.Append($"startMediaId {mediaIdStart} is invalid, MaxMediaId is {_MyriadDatabase.DatabaseSettings.Media.MaxMediaId}")
                                     Console.WriteLine()
                                     Console.ForegroundColor = ConsoleColor.Red
                                     Console.WriteLine(PlayoutStringResources.ExitMustEnterAStartMediaIdFrom1ToValueText, _MyriadDatabase.DatabaseSettings.Media.MaxMediaId)
@@ -2396,7 +2396,7 @@ _CMDLineSilent).GetAwaiter.GetResult
                                     TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "invalidStartMediaId"))
 
                                     _MyriadDatabase.CloseDatabase()
-                                    ___BRDebug.ExitMethod("invalid startMediaId ")
+                                    BRDebug.ExitMethod("invalid startMediaId ")
                                     WaitForAnyKey()
                                     Return -1
                                 End If
@@ -2408,7 +2408,7 @@ _CMDLineSilent).GetAwaiter.GetResult
                                     ' back to _MyriadDatabase.MaxMediaId.
                                     mediaIdEnd = _MyriadDatabase.MaxMediaId
                                 Else
-                                    ___BRDebug.Append($"endMediaId {mediaIdEnd} is invalid, MaxMediaId is {_MyriadDatabase.DatabaseSettings.Media.MaxMediaId}")
+                                    BRDebug.Append($"endMediaId {mediaIdEnd} is invalid, MaxMediaId is {_MyriadDatabase.DatabaseSettings.Media.MaxMediaId}")
                                     Console.WriteLine()
                                     Console.ForegroundColor = ConsoleColor.Red
                                     Console.WriteLine(PlayoutStringResources.ExitMustEnterAnEndMediaIdFrom1ToValueText, _MyriadDatabase.DatabaseSettings.Media.MaxMediaId)
@@ -2418,7 +2418,7 @@ _CMDLineSilent).GetAwaiter.GetResult
                                     TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "invalidEndMediaId"))
 
                                     _MyriadDatabase.CloseDatabase()
-                                    ___BRDebug.ExitMethod("invalid endMediaId ")
+                                    BRDebug.ExitMethod("invalid endMediaId ")
                                     WaitForAnyKey()
                                     Return -1
                                 End If
@@ -2493,7 +2493,7 @@ _CMDLineSilent).GetAwaiter.GetResult
 
         Flush(True)
 
-        ___BRDebug.ExitMethod("Success")
+        BRDebug.ExitMethod("Success")
 
         Return 0
 

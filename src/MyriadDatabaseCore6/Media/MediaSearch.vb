@@ -99,7 +99,7 @@ Namespace MyriadDatabaseCore6
         ''' deleted is counted as failed and the others still go.
         ''' </summary>
         Public Async Function DeleteExpiredMediaAsync(startMediaId As Integer, endMediaId As Integer, progress As ProgressClass, Optional deleteFiles As Boolean = True, Optional silentMode As Boolean = False) As Task(Of DeleteExpiredMediaResult)
-            ___BRDebug.EnterMethod($"startMediaId={startMediaId}, endMediaId={endMediaId}")
+            BRDebug.EnterMethod($"startMediaId={startMediaId}, endMediaId={endMediaId}")
             Dim result As New DeleteExpiredMediaResult
             Dim expired As List(Of Integer)
             Using connection As SqlConnection = _Database.OpenConnection()
@@ -110,7 +110,7 @@ Namespace MyriadDatabaseCore6
                 If Await DeleteItemAsync(mediaId, Nothing, silentMode) Then result.ItemsDeleted += 1 Else result.FailedCount += 1
                 progress?.CurrentAction?.SetProgress(result.ItemsDeleted + result.FailedCount, expired.Count)
             Next
-            ___BRDebug.ExitMethod($"{result.ItemsDeleted} deleted, {result.FailedCount} failed")
+            BRDebug.ExitMethod($"{result.ItemsDeleted} deleted, {result.FailedCount} failed")
             Return result
         End Function
 

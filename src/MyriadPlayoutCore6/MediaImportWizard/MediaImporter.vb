@@ -285,7 +285,7 @@ Namespace MyriadPlayoutCore6.MediaImportWizard
         ''' </summary>
         Public Sub SaveReport(fileName As String, silentMode As Boolean)
             File.WriteAllLines(fileName, _Report)
-            ___BRDebug.Append($"report saved to {fileName}")
+            BRDebug.Append($"report saved to {fileName}")
         End Sub
 
     End Class
