@@ -93,18 +93,6 @@ Namespace Common6
             Append($"< {methodName} {text}", DebugMode.Normal, DebugIndent.Outdent)
         End Sub
 
-        Public Sub EnterMethod2(text As String, methodName As String, fileName As String, lineNumber As Integer)
-            EnterMethod(text, methodName)
-        End Sub
-
-        Public Sub ExitMethod2(text As String, methodName As String, fileName As String, lineNumber As Integer)
-            ExitMethod(text, methodName)
-        End Sub
-
-        Public Sub Append2(text As String)
-            Append(text)
-        End Sub
-
         ''' <summary>
         ''' Records the error in the debug log and returns the text that callers show the user.
         ''' Silent runs get the same text; nothing here waits for a user.

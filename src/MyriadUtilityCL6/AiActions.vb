@@ -18,7 +18,7 @@ Module AiActions
 
 		Const Method_Name = NameOf(GenerateAiVoiceLinkAsync)
 
-		BRDebug.EnterMethod2($"", Method_Name, "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadUtilityCL6\AiActions.vb", 13)
+		BRDebug.EnterMethod("", Method_Name)
 
 		' Created outside the Try, so an exception from the constructor reaches the caller, not
 		' the Catch below.
@@ -53,7 +53,7 @@ Module AiActions
 				Console.ForegroundColor = ConsoleColor.Red
 				Console.WriteLine(result?.FailOrExceptionMessage())
 				Console.ResetColor()
-				BRDebug.Append2($"Failed to prepare: {result?.FailOrExceptionMessage()}")
+				BRDebug.Append($"Failed to prepare: {result?.FailOrExceptionMessage()}")
 				Return result
 			End If
 
@@ -128,7 +128,7 @@ Module AiActions
 			Console.ResetColor()
 			Return New BooleanResult(failMessage, ex)
 		Finally
-			BRDebug.ExitMethod2($"", Method_Name, "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadUtilityCL6\AiActions.vb", 252)
+			BRDebug.ExitMethod("", Method_Name)
 		End Try
 
 	End Function
@@ -141,7 +141,7 @@ Module AiActions
 
 		Const Method_Name = NameOf(GenerateAiVoiceLinksForHoursAsync)
 
-		BRDebug.EnterMethod2($"", Method_Name, "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadUtilityCL6\AiActions.vb", 261)
+		BRDebug.EnterMethod("", Method_Name)
 
 		Console.WriteLine(String.Format(PlayoutStringResources.GeneratingAILinksFromValueToValueText, startDateLocal.ToString("g"), endDateLocal.ToString("g")))
 
@@ -166,7 +166,7 @@ Module AiActions
 				Console.ForegroundColor = ConsoleColor.Red
 				Console.WriteLine(result?.FailOrExceptionMessage())
 				Console.ResetColor()
-				BRDebug.Append2($"Failed to prepare: {result?.FailOrExceptionMessage()}")
+				BRDebug.Append($"Failed to prepare: {result?.FailOrExceptionMessage()}")
 				Return result
 			End If
 
@@ -204,7 +204,7 @@ Module AiActions
 			Console.ResetColor()
 			Return New BooleanResult(failMessage, ex)
 		Finally
-			BRDebug.ExitMethod2($"", Method_Name, "D:\Developer\Repos\MyriadPlayout6\Tools\MyriadUtilityCL6\AiActions.vb", 336)
+			BRDebug.ExitMethod("", Method_Name)
 		End Try
 
 	End Function
