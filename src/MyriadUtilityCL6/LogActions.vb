@@ -97,7 +97,7 @@ Public Module LogActions
             Dim availableStations = ""
             Dim stations = myriadDatabase.ReadStationInfos(StationInfo.StationTypeEnum.Station, True, True)
             If stations IsNot Nothing AndAlso stations.Count > 0 Then
-                availableStations = New String(String.Join(", ", stations.Select(Function(d) $"{d.StationId} ('{d.StationName}')")).ToArray)
+                availableStations = String.Join(", ", stations.Select(Function(d) $"{d.StationId} ('{d.StationName}')"))
                 If stations.Count = 1 Then
                     stationId = stations.First.StationId
                 End If
@@ -294,7 +294,7 @@ Public Module LogActions
             Dim availableStations = ""
             Dim stations = myriadDatabase.ReadStationInfos(StationInfo.StationTypeEnum.Station, True, True)
             If stations IsNot Nothing AndAlso stations.Count > 0 Then
-                availableStations = New String(String.Join(", ", stations.Select(Function(d) $"{d.StationId} ('{d.StationName}')")).ToArray)
+                availableStations = String.Join(", ", stations.Select(Function(d) $"{d.StationId} ('{d.StationName}')"))
                 If stations.Count = 1 Then
                     stationId = stations.First.StationId
                 End If
@@ -416,7 +416,7 @@ Public Module LogActions
             Dim availableStations = ""
             Dim stations = myriadDatabase.ReadStationInfos(StationInfo.StationTypeEnum.Station, True, True)
             If stations IsNot Nothing AndAlso stations.Count > 0 Then
-                availableStations = New String(String.Join(", ", stations.Select(Function(d) $"{d.StationId} ('{d.StationName}')")).ToArray)
+                availableStations = String.Join(", ", stations.Select(Function(d) $"{d.StationId} ('{d.StationName}')"))
                 If stations.Count = 1 Then
                     stationId = stations.First.StationId
                 End If
@@ -506,7 +506,7 @@ Public Module LogActions
             Dim availableStations = ""
             Dim stations = myriadDatabase.ReadStationInfos(StationInfo.StationTypeEnum.Station, True, True)
             If stations IsNot Nothing AndAlso stations.Count > 0 Then
-                availableStations = New String(String.Join(", ", stations.Select(Function(d) $"{d.StationId} ('{d.StationName}')")).ToArray)
+                availableStations = String.Join(", ", stations.Select(Function(d) $"{d.StationId} ('{d.StationName}')"))
                 If stations.Count = 1 Then
                     stationId = stations.First.StationId
                 End If
@@ -585,7 +585,7 @@ Public Module LogActions
             Dim availableStations = ""
             Dim stations = myriadDatabase.ReadStationInfos(StationInfo.StationTypeEnum.Station, True, True)
             If stations IsNot Nothing AndAlso stations.Count > 0 Then
-                availableStations = New String(String.Join(", ", stations.Select(Function(d) $"{d.StationId} ('{d.StationName}')")).ToArray)
+                availableStations = String.Join(", ", stations.Select(Function(d) $"{d.StationId} ('{d.StationName}')"))
                 If stations.Count = 1 Then
                     stationId = stations.First.StationId
                 End If
@@ -724,7 +724,7 @@ Public Module LogActions
             Dim availableStations = ""
             Dim stations = myriadDatabase.ReadStationInfos(StationInfo.StationTypeEnum.Station, True, _CMDLineSilent)
             If stations IsNot Nothing AndAlso stations.Count > 0 Then
-                availableStations = New String(String.Join(", ", stations.Select(Function(d) $"{d.StationId} ('{d.StationName}')")).ToArray)
+                availableStations = String.Join(", ", stations.Select(Function(d) $"{d.StationId} ('{d.StationName}')"))
                 If stations.Count = 1 Then
                     stationId = stations.First.StationId
                 End If
@@ -854,7 +854,7 @@ Public Module LogActions
             Dim availableStations = ""
             Dim stations = myriadDatabase.ReadStationInfos(StationInfo.StationTypeEnum.Station, True, True)
             If stations IsNot Nothing AndAlso stations.Count > 0 Then
-                availableStations = New String(String.Join(", ", stations.Select(Function(d) $"{d.StationId} ('{d.StationName}')")).ToArray)
+                availableStations = String.Join(", ", stations.Select(Function(d) $"{d.StationId} ('{d.StationName}')"))
                 If stations.Count = 1 Then
                     stationId = stations.First.StationId
                 End If

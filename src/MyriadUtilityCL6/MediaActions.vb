@@ -591,7 +591,7 @@ Public Module MediaActions
                 ' Lists every flag name except Unknown, including All.
                 Console.WriteLine(" /ImportInformation=" & String.Join(",", (From e In [Enum].GetValues(GetType(ImportFromAutoTrackParamsFlags)) Select CType(e, ImportFromAutoTrackParamsFlags)).
                     Where(Function(e) e <> ImportFromAutoTrackParamsFlags.Unknown).
-                    Select(Function(e) $"{e.ToString}").ToList))
+                    Select(Function(e) e.ToString).ToList))
                 Console.WriteLine()
                 Program.AppMetrics.TrackEvent("Exit", Metrics.GetPropertiesFromPairsArray({"reason", "No /ImportInformation"}), Nothing)
                 ExitMethod(s)

@@ -469,9 +469,8 @@ Partial Module Program
 
                     If DBs IsNot Nothing AndAlso DBs.Count > 0 Then
                         ' Builds a quoted, comma-separated list for the error message, e.g.
-                        ' Myriad1 and Myriad2 give "Myriad1", "Myriad2". The outer New String just
-                        ' copies the joined text.
-                        AvailableDatabases = New String((String.Join(", ", (From d As DatabaseDescription In DBs Select $"""{d.DBName}""").ToArray).ToArray))
+                        ' Myriad1 and Myriad2 give "Myriad1", "Myriad2".
+                        AvailableDatabases = String.Join(", ", From d As DatabaseDescription In DBs Select $"""{d.DBName}""")
 
                         'If only a single database then use it
                         If DBs.Count = 1 Then
@@ -1238,7 +1237,7 @@ Partial Module Program
 
                                 StationList.Add(station)
                             Else
-                                StationList.AddRange(_MyriadDatabase.GetEnabledStationsByType(StationInfo.StationTypeEnum.Playout, True).Select(Function(station) station))
+                                StationList.AddRange(_MyriadDatabase.GetEnabledStationsByType(StationInfo.StationTypeEnum.Playout, True))
                             End If
 
                             Progress.AddAction(PlayoutStringResources.MyriadDatabaseHousekeepingText)
@@ -1766,7 +1765,7 @@ _CMDLineSilent).GetAwaiter.GetResult
                                                 RemoteHTTPConnection.DisconnectAsync.GetAwaiter.GetResult
                                             End If
 
-                                            WriteFailedMessageToConsole($"{String.Format(ReplicationResources.CouldNotReadUsersSecurityPermissionsFailedWithResponseErrorText, MyriadUserResult?.FailOrExceptionMessage)}", 2001, 901)
+                                            WriteFailedMessageToConsole(String.Format(ReplicationResources.CouldNotReadUsersSecurityPermissionsFailedWithResponseErrorText, MyriadUserResult?.FailOrExceptionMessage), 2001, 901)
 
                                             TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "failedToGetCurrentMyriadUser"))
 
@@ -1778,7 +1777,7 @@ _CMDLineSilent).GetAwaiter.GetResult
                                                 RemoteHTTPConnection.DisconnectAsync.GetAwaiter.GetResult
                                             End If
 
-                                            WriteFailedMessageToConsole($"{DatabaseResources.UserAccountNoPermissionToSynchroniseDataDoesNotHaveReadPermissionText}", 2001, 901)
+                                            WriteFailedMessageToConsole(DatabaseResources.UserAccountNoPermissionToSynchroniseDataDoesNotHaveReadPermissionText, 2001, 901)
 
                                             TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "failedToGetCurrentMyriadUser"))
 
@@ -1808,7 +1807,7 @@ _CMDLineSilent).GetAwaiter.GetResult
 
                                 ' On the profile path RemoteHTTPConnection is Nothing, so the ?.
                                 ' only disconnects an HTTP connection.
-                                WriteFailedMessageToConsole($"{String.Format(ReplicationResources.CouldNotOpenDatabaseAtRemoteLocationFailedWithResponseText, OpenDatabase?.ToString)}", 2001, 901)
+                                WriteFailedMessageToConsole(String.Format(ReplicationResources.CouldNotOpenDatabaseAtRemoteLocationFailedWithResponseText, OpenDatabase?.ToString), 2001, 901)
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "failedToOpenDatabase"))
 
@@ -1828,7 +1827,7 @@ _CMDLineSilent).GetAwaiter.GetResult
                                 'disconnect here as we aren't going to replicate any data with the remote host
                                 RemoteHTTPConnection?.DisconnectAsync.GetAwaiter.GetResult
 
-                                WriteFailedMessageToConsole($"{ReplicationResources.MissingLocalStationReferenceErrorText}", 2001, 901)
+                                WriteFailedMessageToConsole(ReplicationResources.MissingLocalStationReferenceErrorText, 2001, 901)
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "localStationReferenceNotSet"))
 
@@ -1842,7 +1841,7 @@ _CMDLineSilent).GetAwaiter.GetResult
                             If OpResult Is Nothing OrElse OpResult.Result Is Nothing Then
                                 RemoteHTTPConnection?.DisconnectAsync.GetAwaiter.GetResult
 
-                                WriteFailedMessageToConsole(String.Format($"{DatabaseResources.CouldNotReadListStationsFromRemoteDatabaseFailedWithResponse0Text}", OpResult?.ToString), 2001, 901)
+                                WriteFailedMessageToConsole(String.Format(DatabaseResources.CouldNotReadListStationsFromRemoteDatabaseFailedWithResponse0Text, OpResult?.ToString), 2001, 901)
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "failedToReadStations"))
 
