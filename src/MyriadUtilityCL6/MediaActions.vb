@@ -265,8 +265,8 @@ Public Module MediaActions
 
             ' An option counts as specified if either the explicit date or the group name was
             ' given.
-            Dim lastModifiedAfterOptionSpecified As Boolean = If(lastModifiedAfterSpecified, True, lastModifiedAfterGroupSpecified)
-            Dim createdAfterOptionSpecified As Boolean = If(createdAfterSpecified, True, createdAfterGroupSpecified)
+            Dim lastModifiedAfterOptionSpecified As Boolean = lastModifiedAfterSpecified OrElse lastModifiedAfterGroupSpecified
+            Dim createdAfterOptionSpecified As Boolean = createdAfterSpecified OrElse createdAfterGroupSpecified
 
             ' Modified-after and created-after filters are mutually exclusive because only one
             ' date range is applied to the search.
@@ -396,7 +396,7 @@ Public Module MediaActions
                         Return 0
                     End If
                     newParameters.UseItemType = True
-                    newParameters.ItemType = CType(itemTypeEnum, MediaItemTypes)
+                    newParameters.ItemType = itemTypeEnum
                     ' The category filter only applies when an item type is also given, so
                     ' /Category without /ItemType is ignored. When no station was given, stationId
                     ' 0 is passed to the attribute.
@@ -481,11 +481,10 @@ Public Module MediaActions
     ''' Imports each such file into the database without writing to the media file.
     ''' </summary>
     ''' <returns></returns>
-    Friend Async Function ImportOrphanedMediaItemsAsync(startMediaId As Integer, endMediaId As Integer) As Task(Of Object)
+    Friend Async Function ImportOrphanedMediaItemsAsync(startMediaId As Integer, endMediaId As Integer) As Task(Of Integer)
         ' Imports files that exist on disk for ids in the range but have no media row. Always
         ' returns 0.
         With Program._MyriadDatabase
-            Dim overallStartTimeUTC As Date = Date.UtcNow
             ' These are the ids in the range that already have rows. Those ids are skipped in the
             ' loop below.
             Dim mediaFileList As List(Of Integer) = Program._MyriadDatabase.Media.ReadIdsInUse(startMediaId, endMediaId, False, Nothing, Nothing, _CMDLineSilent)
@@ -540,7 +539,6 @@ Public Module MediaActions
     Friend Async Function CreateMediaItemPreviewsAsync(startMediaId As Integer, endMediaId As Integer) As Task(Of Integer)
 
         With Program._MyriadDatabase
-            Dim overallStartTimeUTC As Date = Date.UtcNow
             Progress = New ProgressClassTracker(MyriadPlayoutCore6.My.Resources.PlayoutStringResources.CheckingCreatingMediaItemPreviewFilesText)
             ' There are two progress lines: one for the current file and one for the overall
             ' progress.
@@ -686,8 +684,8 @@ Public Module MediaActions
                 Dim createdAfterGroupSpecified As Boolean = createdAfterGroup.Trim.Length <> 0
                 Dim createdAfterSpecified As Boolean = createdAfter.Trim.Length <> 0
 
-                Dim lastModifiedAfterOptionSpecified As Boolean = If(lastModifiedAfterSpecified, True, lastModifiedAfterGroupSpecified)
-                Dim createdAfterOptionSpecified As Boolean = If(createdAfterSpecified, True, createdAfterGroupSpecified)
+                Dim lastModifiedAfterOptionSpecified As Boolean = lastModifiedAfterSpecified OrElse lastModifiedAfterGroupSpecified
+                Dim createdAfterOptionSpecified As Boolean = createdAfterSpecified OrElse createdAfterGroupSpecified
 
                 If lastModifiedAfterOptionSpecified = True AndAlso createdAfterOptionSpecified = True Then
                     Console.WriteLine()
