@@ -1344,7 +1344,7 @@ Partial Module Program
 
                                     ' The event counts as failed whenever FailOrExceptionMessage
                                     ' has text.
-                                    Dim NewEvent As New EventItem(2001, 1001, String.Format(PlayoutStringResources.SecurityDatabaseValueText, DirectoryResult?.ToString), If(String.IsNullOrWhiteSpace(DirectoryResult.FailOrExceptionMessage), DirectoryEventStatusEnum.Success, DirectoryEventStatusEnum.Failed))
+                                    Dim NewEvent As New EventItem(DirectoryEventTypeIds.SystemGeneral, DirectoryEventGroupIds.DatabaseMaintenance, String.Format(PlayoutStringResources.SecurityDatabaseValueText, DirectoryResult?.ToString), If(String.IsNullOrWhiteSpace(DirectoryResult.FailOrExceptionMessage), DirectoryEventStatusEnum.Success, DirectoryEventStatusEnum.Failed))
 
                                     NewEvent.IsSystemEvent = True
 
@@ -1604,7 +1604,7 @@ Partial Module Program
                                 'But this check gives an immediate message to the user.
 
                                 If _CMDLineSilent Then
-                                    WriteFailedMessageToConsole(String.Format(ReplicationResources.ExitLocalSecurityDatabaseNotConfiguredToSupportSynchronisationTickStoreAdditionalInfoToAllowReplicationText, vbLf), 2001, 901)
+                                    WriteFailedMessageToConsole(String.Format(ReplicationResources.ExitLocalSecurityDatabaseNotConfiguredToSupportSynchronisationTickStoreAdditionalInfoToAllowReplicationText, vbLf), DirectoryEventTypeIds.SystemGeneral, 901)
 
                                     TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "securityStoreReplicationInformationDisabled"))
 
@@ -1645,7 +1645,7 @@ Partial Module Program
                             ' written back only after a Y keypress, and silent runs fail instead.
                             If Not _MyriadDatabase.DatabaseSettings.Remote.StoreReplicationInformation Then
                                 If _CMDLineSilent Then
-                                    WriteFailedMessageToConsole(String.Format(ReplicationResources.ExitLocalDatabaseNotConfiguredToSupportSynchronisationToEnableTickStoreAdditionalInfoText, vbLf), 2001, 901)
+                                    WriteFailedMessageToConsole(String.Format(ReplicationResources.ExitLocalDatabaseNotConfiguredToSupportSynchronisationToEnableTickStoreAdditionalInfoText, vbLf), DirectoryEventTypeIds.SystemGeneral, 901)
 
                                     TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "storeReplicationInformationDisabled"))
 
@@ -1710,7 +1710,7 @@ Nothing,
 _CMDLineSilent).GetAwaiter.GetResult
 
                                 If RemotePartnerResult?.Result Is Nothing Then
-                                    WriteFailedMessageToConsole(String.Format(ReplicationResources.CouldNotConnectToRemoteSystemViaProfile0FailedWithResponse1Text, RemoteDatabaseSettings.AddressSummary, RemotePartnerResult.FailOrExceptionMessage), 2001, 901)
+                                    WriteFailedMessageToConsole(String.Format(ReplicationResources.CouldNotConnectToRemoteSystemViaProfile0FailedWithResponse1Text, RemoteDatabaseSettings.AddressSummary, RemotePartnerResult.FailOrExceptionMessage), DirectoryEventTypeIds.SystemGeneral, 901)
 
                                     TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "failedToConnect"))
 
@@ -1748,7 +1748,7 @@ _CMDLineSilent).GetAwaiter.GetResult
                                     ' The same happens on every later exit while it is open.
                                     If ConnectResult.Result <> ConnectResultEnum.Connected Then
                                         .DisconnectAsync.GetAwaiter.GetResult
-                                        WriteFailedMessageToConsole(String.Format(ReplicationResources.CouldNotConnectToRemoteAddressValueFailedWithResponseText, RemoteAddress, EnumDescription(ConnectResult.Result), ConnectResult.FailOrExceptionMessage), 2001, 901)
+                                        WriteFailedMessageToConsole(String.Format(ReplicationResources.CouldNotConnectToRemoteAddressValueFailedWithResponseText, RemoteAddress, EnumDescription(ConnectResult.Result), ConnectResult.FailOrExceptionMessage), DirectoryEventTypeIds.SystemGeneral, 901)
 
                                         TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "failedToConnect"))
 
@@ -1765,7 +1765,7 @@ _CMDLineSilent).GetAwaiter.GetResult
                                                 RemoteHTTPConnection.DisconnectAsync.GetAwaiter.GetResult
                                             End If
 
-                                            WriteFailedMessageToConsole(String.Format(ReplicationResources.CouldNotReadUsersSecurityPermissionsFailedWithResponseErrorText, MyriadUserResult?.FailOrExceptionMessage), 2001, 901)
+                                            WriteFailedMessageToConsole(String.Format(ReplicationResources.CouldNotReadUsersSecurityPermissionsFailedWithResponseErrorText, MyriadUserResult?.FailOrExceptionMessage), DirectoryEventTypeIds.SystemGeneral, 901)
 
                                             TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "failedToGetCurrentMyriadUser"))
 
@@ -1777,7 +1777,7 @@ _CMDLineSilent).GetAwaiter.GetResult
                                                 RemoteHTTPConnection.DisconnectAsync.GetAwaiter.GetResult
                                             End If
 
-                                            WriteFailedMessageToConsole(DatabaseResources.UserAccountNoPermissionToSynchroniseDataDoesNotHaveReadPermissionText, 2001, 901)
+                                            WriteFailedMessageToConsole(DatabaseResources.UserAccountNoPermissionToSynchroniseDataDoesNotHaveReadPermissionText, DirectoryEventTypeIds.SystemGeneral, 901)
 
                                             TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "failedToGetCurrentMyriadUser"))
 
@@ -1807,7 +1807,7 @@ _CMDLineSilent).GetAwaiter.GetResult
 
                                 ' On the profile path RemoteHTTPConnection is Nothing, so the ?.
                                 ' only disconnects an HTTP connection.
-                                WriteFailedMessageToConsole(String.Format(ReplicationResources.CouldNotOpenDatabaseAtRemoteLocationFailedWithResponseText, OpenDatabase?.ToString), 2001, 901)
+                                WriteFailedMessageToConsole(String.Format(ReplicationResources.CouldNotOpenDatabaseAtRemoteLocationFailedWithResponseText, OpenDatabase?.ToString), DirectoryEventTypeIds.SystemGeneral, 901)
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "failedToOpenDatabase"))
 
@@ -1827,7 +1827,7 @@ _CMDLineSilent).GetAwaiter.GetResult
                                 'disconnect here as we aren't going to replicate any data with the remote host
                                 RemoteHTTPConnection?.DisconnectAsync.GetAwaiter.GetResult
 
-                                WriteFailedMessageToConsole(ReplicationResources.MissingLocalStationReferenceErrorText, 2001, 901)
+                                WriteFailedMessageToConsole(ReplicationResources.MissingLocalStationReferenceErrorText, DirectoryEventTypeIds.SystemGeneral, 901)
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "localStationReferenceNotSet"))
 
@@ -1841,7 +1841,7 @@ _CMDLineSilent).GetAwaiter.GetResult
                             If OpResult Is Nothing OrElse OpResult.Result Is Nothing Then
                                 RemoteHTTPConnection?.DisconnectAsync.GetAwaiter.GetResult
 
-                                WriteFailedMessageToConsole(String.Format(DatabaseResources.CouldNotReadListStationsFromRemoteDatabaseFailedWithResponse0Text, OpResult?.ToString), 2001, 901)
+                                WriteFailedMessageToConsole(String.Format(DatabaseResources.CouldNotReadListStationsFromRemoteDatabaseFailedWithResponse0Text, OpResult?.ToString), DirectoryEventTypeIds.SystemGeneral, 901)
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "failedToReadStations"))
 
@@ -1865,7 +1865,7 @@ _CMDLineSilent).GetAwaiter.GetResult
                                 'didn't find a station on the remote system that could be used to map the remote locations' original database and attributes
                                 RemoteHTTPConnection?.DisconnectAsync.GetAwaiter.GetResult
 
-                                WriteFailedMessageToConsole(String.Format(PlayoutStringResources.NoMatchingStationCouldBeFoundInRemoteDatabaseWithStationReference0Text, LocalStationInfo.StationReference), 2001, 901)
+                                WriteFailedMessageToConsole(String.Format(PlayoutStringResources.NoMatchingStationCouldBeFoundInRemoteDatabaseWithStationReference0Text, LocalStationInfo.StationReference), DirectoryEventTypeIds.SystemGeneral, 901)
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "noMatchingRemoteStation"))
 
@@ -1882,7 +1882,7 @@ _CMDLineSilent).GetAwaiter.GetResult
                                 'Couldn't open database - flag and die
                                 RemoteHTTPConnection?.DisconnectAsync.GetAwaiter.GetResult
 
-                                WriteFailedMessageToConsole(String.Format(PlayoutStringResources.OpenRemoteStationFailedValueErrorText, StationId.GetValueOrDefault, OpenDatabase?.ToString), 2001, 901)
+                                WriteFailedMessageToConsole(String.Format(PlayoutStringResources.OpenRemoteStationFailedValueErrorText, StationId.GetValueOrDefault, OpenDatabase?.ToString), DirectoryEventTypeIds.SystemGeneral, 901)
 
                                 TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "failedToOpenStation"))
 
@@ -1901,7 +1901,7 @@ _CMDLineSilent).GetAwaiter.GetResult
                                 If StationEnablerCodeInfoResult Is Nothing OrElse StationEnablerCodeInfoResult.Result Is Nothing Then
                                     RemoteHTTPConnection?.DisconnectAsync.GetAwaiter.GetResult
 
-                                    WriteFailedMessageToConsole(String.Format(PlayoutStringResources.ReadRemoteStationsEnablerFailedErrorText, StationEnablerCodeInfoResult?.ToString), 2001, 901)
+                                    WriteFailedMessageToConsole(String.Format(PlayoutStringResources.ReadRemoteStationsEnablerFailedErrorText, StationEnablerCodeInfoResult?.ToString), DirectoryEventTypeIds.SystemGeneral, 901)
 
                                     TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "noEnablerCode"))
 
@@ -1912,7 +1912,7 @@ _CMDLineSilent).GetAwaiter.GetResult
                                 ElseIf StationEnablerCodeInfoResult.Result.CanAnywhereSyncAnything = False Then
                                     RemoteHTTPConnection?.DisconnectAsync.GetAwaiter.GetResult
 
-                                    WriteFailedMessageToConsole(PlayoutStringResources.RemoteStationSyncViaMyriadAnywhereNotEnabledErrorText, 2001, 901)
+                                    WriteFailedMessageToConsole(PlayoutStringResources.RemoteStationSyncViaMyriadAnywhereNotEnabledErrorText, DirectoryEventTypeIds.SystemGeneral, 901)
 
                                     TrackEvent("Exit", GetPropertiesFromPairsArray("reason", "anywhereSync not allowed"))
 
@@ -1941,7 +1941,7 @@ _CMDLineSilent).GetAwaiter.GetResult
 
                             ' The success event is only written when replication returned 0.
                             If Res = 0 Then
-                                _DirectoryDatabase?.AddEventAsync(New EventItem(2001, 901, ReplicationActions.ToString, DirectoryEventStatusEnum.Success) With {.IsSystemEvent = True}).GetAwaiter.GetResult()
+                                _DirectoryDatabase?.AddEventAsync(New EventItem(DirectoryEventTypeIds.SystemGeneral, 901, ReplicationActions.ToString, DirectoryEventStatusEnum.Success) With {.IsSystemEvent = True}).GetAwaiter.GetResult()
                             End If
 
                             TrackMetric("ReplicateWithRemoteDuration", SWStart.ElapsedMilliseconds)
