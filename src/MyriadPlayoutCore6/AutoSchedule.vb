@@ -104,14 +104,14 @@ Namespace MyriadPlayoutCore6
                 Dim songs As List(Of (Category As Integer, Song As LogItem))
                 Dim lastScheduled As Dictionary(Of Integer, Long)
                 Using connection As SqlConnection = PlayoutLog.MyriadDatabase.OpenConnection()
-                    songs = Await ReadAsync(connection, "SELECT a.Value, m.MediaId, m.Title, m.Artist, m.ExternalReference, m.LengthMs FROM ItemAttributes a JOIN Media m ON m.MediaId = a.MediaId WHERE a.AttributesStationId = @attributes AND a.AttributeType = 1 AND m.ItemType = @song",
+                    songs = Await ReadAsync(connection, "SELECT a.Value, m.MediaId, m.Title, m.Artist, m.ExternalReference, m.LengthMs FROM ItemAttributes a JOIN Media m ON m.MediaId = a.MediaId WHERE a.AttributesStationId = @attributes AND a.AttributeType = @category AND m.ItemType = @song",
                                             Function(r) (r.GetInt32(0), New LogItem With {.MediaId = r.GetInt32(1), .ItemType = MyriadItemTypes.Song, .Title = r.GetString(2),
                                                 .Artist = SafeItem(r, "Artist", ""), .ExternalReference = SafeItem(r, "ExternalReference", ""), .ReferenceLength = TimeSpan.FromMilliseconds(r.GetInt32(5))}),
-                                            "@attributes", PlayoutLog.MyriadDatabase.GetStationAttributesId(PlayoutLog.StationId), "@song", CInt(MediaItemTypes.Song))
+                                            "@attributes", PlayoutLog.MyriadDatabase.GetStationAttributesId(PlayoutLog.StationId), "@category", CInt(AttributeTypeInfo.AttributesTypeEnum.Category), "@song", CInt(MediaItemTypes.Song))
                     ' Hours of the range are left out: those replaced don't count, those kept are counted below.
                     lastScheduled = (Await ReadAsync(connection, "SELECT MediaId, MAX(ItemSequence) FROM LogItems WHERE StationId = @station AND MediaId > 0 AND ItemSequence NOT BETWEEN @first AND @last GROUP BY MediaId",
-                                                     Function(r) (r.GetInt32(0), Convert.ToInt64(r.GetValue(1))), "@station", PlayoutLog.StationId, "@first", first, "@last", last)).
-                                                     ToDictionary(Function(p) p.Item1, Function(p) p.Item2)
+                                                     Function(r) (MediaId:=r.GetInt32(0), Sequence:=Convert.ToInt64(r.GetValue(1))), "@station", PlayoutLog.StationId, "@first", first, "@last", last)).
+                                                     ToDictionary(Function(p) p.MediaId, Function(p) p.Sequence)
                 End Using
                 songs = songs.Where(Function(s) slots.Contains(s.Category)).ToList
                 If songs.Count = 0 Then Return Fail(params, result, "No songs in the hour template's categories")

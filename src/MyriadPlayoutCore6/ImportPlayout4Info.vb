@@ -91,28 +91,28 @@ Namespace MyriadPlayoutCore6
                     item.RunEndDateUtc = LocalToUtc(row("EndDate"))
                 End If
                 If Params.ImportHourRestrictions Then item.HourRestrictions = Text(row, "HourRestrictions")
-                For Each field In {(Params.ImportCRTitle, "Title"), (Params.ImportCRISRC, "ISRC"), (Params.ImportCRLicense, "License"), (Params.ImportCRLyricist, "Lyricist"),
+                For Each field As (Import As Boolean, Name As String) In {(Params.ImportCRTitle, "Title"), (Params.ImportCRISRC, "ISRC"), (Params.ImportCRLicense, "License"), (Params.ImportCRLyricist, "Lyricist"),
                         (Params.ImportCRComposer, "Composer"), (Params.ImportCRPerformer, "Performer"), (Params.ImportCRPromoter, "Promoter"), (Params.ImportCRPublisher, "Publisher"),
                         (Params.ImportCRRecordLabel, "RecordLabel"), (Params.ImportCRRecordingNumber, "RecordingNumber"), (Params.ImportCRCustom1, "Custom1"),
                         (Params.ImportCRCustom2, "Custom2"), (Params.ImportCRCustom3, "Custom3")}
-                    If Not field.Item1 Then Continue For
-                    item.Copyright.Remove(field.Item2)
-                    If Text(row, "CR" & field.Item2) > "" Then item.Copyright(field.Item2) = Text(row, "CR" & field.Item2)
+                    If Not field.Import Then Continue For
+                    item.Copyright.Remove(field.Name)
+                    If Text(row, "CR" & field.Name) > "" Then item.Copyright(field.Name) = Text(row, "CR" & field.Name)
                 Next
                 item.EditedDateUtc = Date.UtcNow
                 Await Database.Media.WriteItemAsync(item)
 
                 Using connection As SqlConnection = Database.OpenConnection()
-                    For Each attribute In {(Params.ImportCategory, AttributeTypeInfo.AttributesTypeEnum.Category, "Category"), (Params.ImportType, AttributeTypeInfo.AttributesTypeEnum.Type, "Type"),
+                    For Each attribute As (Import As Boolean, Type As AttributeTypeInfo.AttributesTypeEnum, Column As String) In {(Params.ImportCategory, AttributeTypeInfo.AttributesTypeEnum.Category, "Category"), (Params.ImportType, AttributeTypeInfo.AttributesTypeEnum.Type, "Type"),
                             (Params.ImportGender, AttributeTypeInfo.AttributesTypeEnum.Gender, "Gender"), (Params.ImportEra, AttributeTypeInfo.AttributesTypeEnum.Era, "Era"),
                             (Params.ImportCharacteristics, AttributeTypeInfo.AttributesTypeEnum.Characteristic, "Characteristics")}
-                        If Not attribute.Item1 Then Continue For
+                        If Not attribute.Import Then Continue For
                         Await ExecuteAsync(connection, "DELETE FROM ItemAttributes WHERE MediaId = @id AND AttributesStationId = @station AND AttributeType = @type",
-                                           "@id", item.MediaId, "@station", AttributesStationId, "@type", CInt(attribute.Item2))
+                                           "@id", item.MediaId, "@station", AttributesStationId, "@type", CInt(attribute.Type))
                         ' One number each, but characteristics are a list ("2,5"); 0 is none.
-                        For Each value As Integer In Text(row, attribute.Item3).Split(","c).Select(Function(v) CInt(Val(v))).Where(Function(v) v > 0).Distinct
+                        For Each value As Integer In Text(row, attribute.Column).Split(","c).Select(Function(v) CInt(Val(v))).Where(Function(v) v > 0).Distinct
                             Await ExecuteAsync(connection, "INSERT INTO ItemAttributes (MediaId, AttributesStationId, AttributeType, Value) VALUES (@id, @station, @type, @value)",
-                                               "@id", item.MediaId, "@station", AttributesStationId, "@type", CInt(attribute.Item2), "@value", value)
+                                               "@id", item.MediaId, "@station", AttributesStationId, "@type", CInt(attribute.Type), "@value", value)
                         Next
                     Next
                 End Using

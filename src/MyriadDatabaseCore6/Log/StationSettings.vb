@@ -8,7 +8,8 @@ Namespace MyriadDatabaseCore6
     ''' <summary>
     ''' A station's settings: one row of the playout database's Settings table (StationId = the
     ''' station, Name = "StationSettings") holding them as JSON, so what the row lacks keeps the
-    ''' default given here. Partial, so that later groups are added in their own files.
+    ''' default given here. Partial: its other groups (adverts, AI voice, hour template,
+    ''' housekeeping) are declared in their own files.
     ''' </summary>
     Partial Public Class StationSettings
         Public Const SettingName As String = "StationSettings"
