@@ -50,7 +50,7 @@ Public Class LogTests
 
     ''' <summary>The log's item types in sequence order, separated by spaces.</summary>
     Private Shared Function Types(system As TestSystem) As String
-        Return String.Join(" ", system.Query("Playout1", "SELECT ItemType FROM LogItems ORDER BY ItemSequence").Select(Function(r) CType(CInt(r(0)), MyriadItemTypes).ToString))
+        Return String.Join(" ", system.Query("Playout1", "SELECT ItemType FROM LogItems ORDER BY ItemSequence").Select(Function(r) CType(r(0), MyriadItemTypes).ToString))
     End Function
 
     ''' <summary>The media ids of the log's items other than hour starts and breaks.</summary>

@@ -16,7 +16,7 @@ Public Class MaintenanceTests
     End Sub
 
     ''' <summary>The stations of the log's hours / of the old history rows.</summary>
-    Private Shared Function Left(system As TestSystem) As String
+    Private Shared Function Remaining(system As TestSystem) As String
         Return String.Join(" ", system.Query("Playout1", "SELECT StationId FROM LogItems ORDER BY StationId").Select(Function(r) r(0))) & " / " &
             String.Join(" ", system.Query("Playout1", "SELECT StationId FROM History WHERE Description = 'old' ORDER BY StationId").Select(Function(r) r(0)))
     End Function
@@ -49,13 +49,13 @@ Public Class MaintenanceTests
             Assert.Equal(0, result.ExitCode)
             Assert.Contains("Playout database housekeeping result: True", result.Output)
             Assert.Contains("Security database housekeeping result: Success", result.Output)
-            Assert.Equal("1 1 2 / 1 2", Left(system))
+            Assert.Equal("1 1 2 / 1 2", Remaining(system))
             Assert.Empty(system.Query("PlayoutSecurity", "SELECT 1 FROM Events WHERE Description = 'old'"))
 
             ' All enabled stations: station 1 keeps the default 90 days of log and 365 of history.
             AddHour(system, 1, 100)
             Assert.Equal(0, system.Run("/action=RunHousekeeping", "/silent").ExitCode)
-            Assert.Equal("1 1 2 / 2", Left(system))
+            Assert.Equal("1 1 2 / 2", Remaining(system))
 
             Assert.Contains("Playout database housekeeping result: False", system.Run("/action=RunHousekeeping", "/StationId=7", "/silent").Output)
         End Using

@@ -1,3 +1,4 @@
+Imports GaldeLio.MyriadCore6
 Imports GaldeLio.MyriadDatabaseCore6
 
 ''' <summary>
@@ -26,9 +27,9 @@ Public Class ScheduleLogTests
 
     ''' <summary>Puts an hour of the given songs in the log.</summary>
     Private Shared Sub AddHour(system As TestSystem, day As Integer, hour As Integer, ParamArray mediaIds As Integer())
-        For Each id In {0}.Concat(mediaIds).Select(Function(m, i) (m, i))
+        For Each item In {0}.Concat(mediaIds).Select(Function(m, i) (m, i))
             system.Execute("Playout1", "INSERT INTO LogItems (StationId, ItemSequence, ItemType, MediaId, ReferenceDateTimeUtc) VALUES (1, @sequence, @type, @id, @date)",
-                           "@sequence", Sequence(day, hour) + id.i, "@type", If(id.i = 0, 5, 1), "@id", id.m, "@date", #2024-03-01#)
+                           "@sequence", Sequence(day, hour) + item.i, "@type", If(item.i = 0, 5, 1), "@id", item.m, "@date", #2024-03-01#)
         Next
     End Sub
 
@@ -38,7 +39,7 @@ Public Class ScheduleLogTests
 
     ''' <summary>The media ids of the log's items other than hour starts, in order, hours separated by "|".</summary>
     Private Shared Function Log(system As TestSystem) As String
-        Return String.Join(" ", system.Query("Playout1", "SELECT ItemType, MediaId FROM LogItems ORDER BY ItemSequence").Select(Function(r) If(CInt(r(0)) = 5, "|", CStr(r(1))))).Trim("|"c, " "c)
+        Return String.Join(" ", system.Query("Playout1", "SELECT ItemType, MediaId FROM LogItems ORDER BY ItemSequence").Select(Function(r) If(CInt(r(0)) = MyriadItemTypes.HourStart, "|", CStr(r(1))))).Trim("|"c, " "c)
     End Function
 
     <Fact>

@@ -134,7 +134,7 @@ Public Class Tokens
     Public Sub Send(net As Stream)
         Dim data = Buf.ToArray()
         Dim pos = 0
-        Dim id = 1
+        Dim packetNumber = 1
         Dim last = False
         Do
             Dim n = Math.Min(PacketSize - 8, data.Length - pos)
@@ -146,11 +146,11 @@ Public Class Tokens
             p(2) = (n + 8) >> 8
             p(3) = (n + 8) And 255
             p(5) = 51
-            p(6) = id And 255
+            p(6) = packetNumber And 255
             Array.Copy(data, pos, p, 8, n)
             net.Write(p, 0, p.Length)
             pos += n
-            id += 1
+            packetNumber += 1
         Loop Until last
         Buf.SetLength(0)
     End Sub
